@@ -13,7 +13,7 @@ Imports DB.BasicData.DAT.BasicDataDT
 Imports DB.LSBAct.DAT.ActMainDT
 Imports DB.LSBAct.DAT.ActVisaDT
 Imports DB.LSBAct.DAT.BaseCodeDT
-Imports DB.LSBAct.DAT.BasicData
+Imports DB.BasicData.DAT.BasicData
 Imports DB.SystemData.DAT.SysDataDT
 Public Class FrmPrint02
     Inherits System.Web.UI.Page

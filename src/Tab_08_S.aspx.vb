@@ -1,6 +1,6 @@
 Imports DB.Base.BIZ.BaseBiz
 Imports DB.LSBAct.DAT
-Imports DB.LSBAct.DAT.BasicData
+Imports DB.BasicData.DAT.BasicData
 Imports ToolsFun
 Imports ToolsFun.WebDateFun
 
