@@ -40,7 +40,7 @@ Partial Public Class ReportsClass
              ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcvSubNo As Integer, ByVal parAcpPayNo1 As Integer, ByVal parAcvSubNo1 As Integer, _
              Optional ByVal parCn As SqlClient.SqlConnection = Nothing) As Double
 
-        Dim strSql As String, dblM As Integer
+        Dim strSql As String, dblM As Double
         strSql = " SELECT sum(IsNull(PV1.acvMoney,0)) As TotalOffSet  " & vbCrLf
         strSql += " FROM  actPayVisa1 PV1 " & vbCrLf
         strSql += " JOIN actPayVisa PV ON " & vbCrLf
