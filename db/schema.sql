@@ -124,3 +124,51 @@ BEGIN
               AND (@outlayCode IS NULL OR V.acvOutlayCode LIKE @outlayCode + '%')), 0))
 END
 GO
+CREATE TABLE codTeam (teaCode varchar(10) NOT NULL PRIMARY KEY, teaName nvarchar(50) NULL)
+GO
+CREATE TABLE codBgtSource (codCodeVer int NOT NULL, orgCode varchar(5) NOT NULL, orgName nvarchar(50) NULL,
+  PRIMARY KEY (codCodeVer, orgCode))
+GO
+CREATE TABLE codSubCat (codCodeVer int NOT NULL, SubCatCode varchar(10) NOT NULL, SubCatName nvarchar(100) NULL,
+  SubCatLevel int NULL, PRIMARY KEY (codCodeVer, SubCatCode))
+GO
+-- The menu entries of the report pages: a page opens as <page>.aspx?MenuID=<PK_MnuNo> and reads
+-- its report and options from mnuMode.
+CREATE TABLE sysMenu (PK_MnuNo varchar(20) NOT NULL PRIMARY KEY, mnuName nvarchar(50) NULL, mnuUrl varchar(100) NULL,
+  mnuMode nvarchar(400) NULL)
+GO
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES
+('R0101', N'預算控制備查簿', 'FrmPrint01.aspx', N'FieldStr=來門預申承計用&RptFlag=1&PlanLevel=2,3&OulLevel=1,2&DataLevel=1'),
+('R0102', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=2&PlanLevel=2&OulLevel=1'),
+('R0103', N'各組室差旅費', 'FrmPrint01.aspx', N'FieldStr=預&RptFlag=3'),
+('R0104', N'款項目節流入流出表', 'FrmPrint01.aspx', N'FieldStr=預計&RptFlag=4'),
+('R0105', N'支出明細表', 'FrmPrint01.aspx', N'FieldStr=預申&RptFlag=5'),
+('R0106', N'特別收支明細表', 'FrmPrint01.aspx', N'FieldStr=預&RptFlag=6'),
+('R0107', N'補助計畫明細表', 'FrmPrint01.aspx', N'FieldStr=預&RptFlag=7'),
+('R0108', N'繳交表(二)', 'FrmPrint01.aspx', N'FieldStr=預&RptFlag=8'),
+('R0109', N'歲出保留申請表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=9'),
+('R0110', N'預算控制備查簿(全部單位)', 'FrmPrint01.aspx', N'FieldStr=來門預申承計用&RptFlag=1&mod=2'),
+('R0201', N'預算控制備查簿(期間)', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=101&PlanLevel=2&OulLevel=1'),
+('R0202', N'預算控制備查簿(期間)', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=102'),
+('R0203', N'預算控制備查簿(期間)', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=103'),
+('R0211', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=201'),
+('R0212', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=202'),
+('R0215', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=205'),
+('R0218', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=208'),
+('R0219', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=209'),
+('R0220', N'預算執行彙總表', 'FrmPrint01.aspx', N'FieldStr=預計用&RptFlag=210'),
+('R0301', N'預算流用明細表', 'FrmPrint02.aspx', N'RptFlag=1'),
+('R0302', N'預算流用明細表(全部單位)', 'FrmPrint02.aspx', N'RptFlag=1&mod=2'),
+('R0401', N'動支資料明細表', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=1&PlanLevel=2&OulLevel=1'),
+('R0402', N'預算表', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=2&PlanLevel=2&OulLevel=1'),
+('R0403', N'預算表(承辦)', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&BizField=1&RptFlag=2'),
+('R0404', N'預算控制備查簿', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=100'),
+('R0405', N'預算控制備查簿(明細)', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=101'),
+('R0406', N'動支資料明細表(全部單位)', 'FrmPrint04.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=1&mod=2'),
+('R0501', N'單位預算月報表', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=1&PlanLevel=2&OulLevel=1'),
+('R0502', N'單位預算執行明細表', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=2'),
+('R0503', N'單位預算執行明細表', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=60'),
+('R0504', N'預算控制備查簿', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=100'),
+('R0505', N'預算控制備查簿(明細)', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=101'),
+('R0506', N'單位預算月報表(全部單位)', 'FrmPrint05.aspx', N'FieldStr=預&PlanCodeFlag=1&OulCodeFlag=1&RptFlag=1&mod=2')
+GO

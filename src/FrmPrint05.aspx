@@ -21,7 +21,7 @@ function moveItem(from, to) {
         <asp:TextBox ID="TBEDate" runat="server" /><ComponentArt:Calendar ID="UCEDate" runat="server" />
         <asp:CheckBox ID="CBMonthly" runat="server" Text="按月列印" Visible="false" /></td></tr>
 <tr><td><asp:Label ID="Label1" runat="server" Text="組別" /></td><td><asp:DropDownList ID="DDLTeamName" runat="server" /></td></tr>
-<tr><td><asp:Label ID="LBYear" runat="server" Text="年度" /></td><td><asp:DropDownList ID="DDLAcmYear" runat="server" /></td></tr>
+<tr><td><asp:Label ID="LBYear" runat="server" Text="年度" /></td><td><asp:DropDownList ID="DDLAcmYear" runat="server" AutoPostBack="true" /></td></tr>
 </table>
 <table id="TABLE1" runat="server">
 <tr><td>可選欄位<br /><asp:ListBox ID="ListBox2" runat="server" SelectionMode="Multiple" Rows="8">
@@ -45,7 +45,7 @@ function moveItem(from, to) {
 <tr><td>案號</td><td><asp:TextBox ID="TBCaseNo" runat="server" /></td></tr>
 <tr><td>摘要</td><td><asp:TextBox ID="TBMemo" runat="server" /></td></tr>
 <tr><td><asp:Label ID="LBPayName" runat="server" Text="廠商" /></td><td><asp:TextBox ID="TBPayName" runat="server" /></td></tr>
-<tr><td>計畫</td><td><asp:ListBox ID="DDLPlan" runat="server" SelectionMode="Multiple" /> <asp:CheckBox ID="CBPlanKind" runat="server" Text="顯示類別" />
+<tr><td>計畫</td><td><asp:ListBox ID="DDLPlan" runat="server" SelectionMode="Multiple" AutoPostBack="true" /> <asp:CheckBox ID="CBPlanKind" runat="server" Text="顯示類別" />
     <asp:CheckBoxList ID="CBLPlanLevel" runat="server" RepeatDirection="Horizontal">
       <asp:ListItem Value="2">2</asp:ListItem><asp:ListItem Value="3">3</asp:ListItem><asp:ListItem Value="4">4</asp:ListItem><asp:ListItem Value="5">5</asp:ListItem>
     </asp:CheckBoxList></td></tr>

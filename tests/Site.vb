@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Net.Http
+Imports System.Text.RegularExpressions
 
 ''' <summary>A browser session against the site that run.sh started.</summary>
 Public Class Site
@@ -24,6 +25,29 @@ Public Class Site
 
     Public Function Post(ByVal Path As String, ByVal Form As IDictionary(Of String, String)) As HttpResponseMessage
         Return Client.PostAsync(Path, New FormUrlEncodedContent(Form)).Result
+    End Function
+
+    Public Function Html(ByVal Path As String) As String
+        Return [Get](Path).Content.ReadAsStringAsync.Result
+    End Function
+
+    ''' <summary>Posts the page back as its form would, with Fields changed; the first field raises the change event.</summary>
+    Public Function PostBack(ByVal Path As String, ByVal Page As String, ByVal ParamArray Fields() As String) As HttpResponseMessage
+        Dim Form As New Dictionary(Of String, String)
+        For Each Input As Match In Regex.Matches(Page, "<input[^>]*type=""hidden""[^>]*>")
+            Form(Regex.Match(Input.Value, "name=""([^""]*)""").Groups(1).Value) = WebUtility.HtmlDecode(Regex.Match(Input.Value, "value=""([^""]*)""").Groups(1).Value)
+        Next
+        Form("__EVENTTARGET") = Fields(0)
+        For i As Integer = 0 To Fields.Length - 1 Step 2
+            Form(Fields(i)) = Fields(i + 1)
+        Next
+        Return Post(Path, Form)
+    End Function
+
+    ''' <summary>The values of the options of the list named Name.</summary>
+    Public Shared Function Options(ByVal Page As String, ByVal Name As String) As List(Of String)
+        Dim List As String = Regex.Match(Page, "<select[^>]*name=""" & Name & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
+        Return Regex.Matches(List, "<option[^>]*value=""([^""]*)""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList
     End Function
 
 End Class
