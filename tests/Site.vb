@@ -31,13 +31,13 @@ Public Class Site
         Return [Get](Path).Content.ReadAsStringAsync.Result
     End Function
 
-    ''' <summary>Posts the page back as its form would, with Fields changed; the first field raises the change event.</summary>
-    Public Function PostBack(ByVal Path As String, ByVal Page As String, ByVal ParamArray Fields() As String) As HttpResponseMessage
+    ''' <summary>Posts the page back as its form would, with Fields (name, value, ...) set; Target names the list whose change it raises.</summary>
+    Public Function PostBack(ByVal Path As String, ByVal Page As String, ByVal Target As String, ByVal ParamArray Fields() As String) As HttpResponseMessage
         Dim Form As New Dictionary(Of String, String)
         For Each Input As Match In Regex.Matches(Page, "<input[^>]*type=""hidden""[^>]*>")
             Form(Regex.Match(Input.Value, "name=""([^""]*)""").Groups(1).Value) = WebUtility.HtmlDecode(Regex.Match(Input.Value, "value=""([^""]*)""").Groups(1).Value)
         Next
-        Form("__EVENTTARGET") = Fields(0)
+        Form("__EVENTTARGET") = Target
         For i As Integer = 0 To Fields.Length - 1 Step 2
             Form(Fields(i)) = Fields(i + 1)
         Next

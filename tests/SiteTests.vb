@@ -60,7 +60,7 @@ Public Class SiteTests
         Dim Browser As New Site
         Browser.SignIn("D01", 113)
         For Each Path In {"FrmPrint01.aspx?MenuID=R0110", "FrmPrint02.aspx?MenuID=R0302", "FrmPrint04.aspx?MenuID=R0406", "FrmPrint05.aspx?MenuID=R0506"}
-            Dim Page As String = Browser.PostBack(Path, Browser.Html(Path), "DDLBgtDep", "D02").Content.ReadAsStringAsync.Result
+            Dim Page As String = Browser.PostBack(Path, Browser.Html(Path), "DDLBgtDep", "DDLBgtDep", "D02").Content.ReadAsStringAsync.Result
             Assert.Equal({"", "113:B02"}, Site.Options(Page, "DDLBiz"))
         Next
     End Sub
@@ -70,7 +70,7 @@ Public Class SiteTests
         Dim Browser As New Site
         Browser.SignIn("D01", 113)
         For Each Path In {"FrmPrint04.aspx?MenuID=R0406", "FrmPrint05.aspx?MenuID=R0506"}
-            Dim Page As String = Browser.PostBack(Path, Browser.Html(Path), "DDLPlan", "113:02").Content.ReadAsStringAsync.Result
+            Dim Page As String = Browser.PostBack(Path, Browser.Html(Path), "DDLPlan", "DDLPlan", "113:02").Content.ReadAsStringAsync.Result
             Assert.Contains("113:03", Site.Options(Page, "DDLOul"))
             Assert.DoesNotContain("113:0201", Site.Options(Page, "DDLOul"))
         Next
