@@ -55,14 +55,24 @@ Namespace ExcelHelper
             Next
             While Sheet.NumMergedRegions > 0 : Sheet.RemoveMergedRegion(0) : End While
 
+            Dim Grouped As Boolean = DataGroupField <> "" AndAlso Dt.Columns.Contains(DataGroupField)
             Dim Rows As IEnumerable(Of DataRow) = Dt.Rows.Cast(Of DataRow)
-            If SortField <> "" AndAlso Dt.Columns.Contains(SortField) Then Rows = Rows.OrderBy(Function(Row) Row(SortField), New ValueComparer)
-            Dim Groups As New List(Of List(Of DataRow))
-            If DataGroupField <> "" AndAlso Dt.Columns.Contains(DataGroupField) Then
-                Groups = Rows.GroupBy(Function(Row) Row(DataGroupField)).OrderBy(Function(g) g.Key, New ValueComparer).Select(Function(g) g.ToList).ToList
-            Else
-                Groups.Add(Rows.ToList)
+            If SortField <> "" AndAlso Dt.Columns.Contains(SortField) Then
+                ' A row without a number (a subtotal) stays behind the row before it.
+                Dim Keys As New Dictionary(Of DataRow, String)
+                Dim Last As String = ""
+                For Each Row In Rows
+                    If Row(SortField) & "" <> "" Then Last = Row(SortField) & ""
+                    Keys(Row) = Last
+                Next
+                Rows = Rows.OrderBy(Function(Row) Keys(Row), New NumberComparer).ToList
             End If
+            If Grouped Then Rows = Rows.OrderBy(Function(Row) Row(DataGroupField) & "", New NumberComparer).ToList
+            Dim Groups As New List(Of List(Of DataRow)) From {New List(Of DataRow)}
+            For Each Row In Rows
+                If Grouped AndAlso Groups.Last.Count > 0 AndAlso Groups.Last.First()(DataGroupField) & "" <> Row(DataGroupField) & "" Then Groups.Add(New List(Of DataRow))
+                Groups.Last.Add(Row)
+            Next
 
             Dim At As Integer = 0
             Dim Headings As Integer = Template.Count - 1
@@ -167,13 +177,13 @@ Namespace ExcelHelper
 
     End Class
 
-    ''' <summary>Orders numbers as numbers and the rest as text.</summary>
-    Friend Class ValueComparer
-        Implements IComparer(Of Object)
+    ''' <summary>Orders numbers by value, and as text where one has a leading zero (codes such as "01002").</summary>
+    Friend Class NumberComparer
+        Implements IComparer(Of String)
 
-        Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer(Of Object).Compare
-            If IsNumeric(x) AndAlso IsNumeric(y) Then Return CDbl(x).CompareTo(CDbl(y))
-            Return String.CompareOrdinal(x & "", y & "")
+        Public Function Compare(ByVal x As String, ByVal y As String) As Integer Implements IComparer(Of String).Compare
+            If IsNumeric(x) AndAlso IsNumeric(y) AndAlso Not x.StartsWith("0") AndAlso Not y.StartsWith("0") Then Return CDbl(x).CompareTo(CDbl(y))
+            Return String.CompareOrdinal(x, y)
         End Function
     End Class
 

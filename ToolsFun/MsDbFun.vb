@@ -14,10 +14,9 @@ Namespace ToolsFun
             Return New SqlConnection(ConnString)
         End Function
 
+        ''' <summary>Closes the connection; the helpers here open it again when it is handed to them.</summary>
         Public Sub CloseConn(ByVal Conn As SqlConnection)
-            If Conn Is Nothing Then Return
-            Conn.Close()
-            Conn.Dispose()
+            If Conn IsNot Nothing Then Conn.Close()
         End Sub
 
         Public Function GetDbTable(ByVal Sql As String, Optional ByVal Params As IDataParameterCollection = Nothing, Optional ByVal Conn As SqlConnection = Nothing, Optional ByVal Trans As SqlTransaction = Nothing, Optional ByVal TimeOut As Integer = -1) As DataTable

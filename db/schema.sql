@@ -1,7 +1,9 @@
 -- The tables of the Reports module, in T-SQL. Years are Minguo years (113 = 2024); dates are
--- Western datetimes. A document (actMain) commits money by plan and outlay (actVisa); its award
--- and sub-levels are actMain1/actMain2 with their visas (actVisa1); payments (actPay, actPay1)
--- pay visas through actPayVisa/actPayVisa1.
+-- Western datetimes. A document (actMain) commits money by plan and outlay (actVisa); its level-1
+-- parts (actMain1, actVisa1) and awards (actMain2, actVisa2) take money from those lines; payments
+-- (actPay, actPayVisa) pay a line, and their settlements and returns (actPay1, actPayVisa1) follow.
+-- acmPassMod/acpPassMod is a document's pass state: 1, 2, 3 (commitment, level 1, award) and 6, 7
+-- (payment, settlement) once passed; 10, 11, 60, 70 while a commitment or payment waits.
 
 CREATE TABLE basBaseData (sysOrgName nvarchar(100) NULL)
 GO
@@ -29,7 +31,7 @@ GO
 CREATE TABLE bgtBudget (bgtYear int NOT NULL, bgtNo int NOT NULL, bgsNo int NULL, bgtDate datetime NULL,
   bgtDepCode varchar(10) NULL, bgtWorkUnitNo varchar(10) NULL, bgtOutlayYear int NULL, bgtPlanCode varchar(20) NULL,
   bgtOutlayCode varchar(20) NULL, bgtBgtSourceCode varchar(5) NULL, bgtAccKind varchar(5) NULL, bgtBizCode varchar(10) NULL,
-  bgtMoney money NULL, bgtMemo nvarchar(200) NULL, bgtKind int NULL, bgtTeaCode varchar(10) NULL,
+  bgtMoney money NULL, bgtMemo nvarchar(200) NULL, bgtKind varchar(2) NULL, bgtTeaCode varchar(10) NULL,
   bgtIndepFlag char(1) NULL, PRIMARY KEY (bgtYear, bgtNo))
 GO
 CREATE TABLE bgtMonth (bgtYear int NOT NULL, bgtNo int NOT NULL, bgtmMonth int NOT NULL, bgtmMoney money NULL,
@@ -39,16 +41,16 @@ CREATE TABLE actMain (acmYear int NOT NULL, acmNo int NOT NULL, acmWordNum varch
   acmSourWordNum varchar(30) NULL, acmPayName nvarchar(100) NULL, acmMemo nvarchar(200) NULL, acmBgtKind char(1) NULL,
   acmMarkDate datetime NULL, acmSubsidyCode varchar(10) NULL, acmBgtUnitNo varchar(10) NULL, acmWorkUnitNo varchar(10) NULL,
   acmWorkUserNo varchar(20) NULL, acmTeaCode varchar(10) NULL, acmbgtYear int NULL, acmbgtacmNo int NULL,
-  PRIMARY KEY (acmYear, acmNo))
+  acmPassMod int NULL, PRIMARY KEY (acmYear, acmNo))
 GO
 CREATE TABLE actMain1 (acmYear int NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acmPayName nvarchar(100) NULL,
   acmMemo nvarchar(200) NULL, acmSubsidyCode varchar(10) NULL, acmBgtUnitNo varchar(10) NULL, acmWorkUnitNo varchar(10) NULL,
-  acmWorkUserNo varchar(20) NULL, acmMarkDate datetime NULL, PRIMARY KEY (acmYear, acmNo, acmNo1))
+  acmWorkUserNo varchar(20) NULL, acmMarkDate datetime NULL, acmPassMod int NULL, PRIMARY KEY (acmYear, acmNo, acmNo1))
 GO
 CREATE TABLE actMain2 (acmYear int NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acmNo2 int NOT NULL,
   acmMemo nvarchar(200) NULL, acmPayName nvarchar(100) NULL, acmProdCaseVDate datetime NULL, acmProdCaseSDate datetime NULL,
   acmProdCaseEDate datetime NULL, acmBgtUnitNo varchar(10) NULL, acmWorkUnitNo varchar(10) NULL, acmMarkDate datetime NULL,
-  PRIMARY KEY (acmYear, acmNo, acmNo1, acmNo2))
+  acmPassMod int NULL, PRIMARY KEY (acmYear, acmNo, acmNo1, acmNo2))
 GO
 CREATE TABLE actMainProd (acmYear int NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acmProdCaseSDate datetime NULL,
   acmProdCaseEDate datetime NULL, PRIMARY KEY (acmYear, acmNo, acmNo1))
@@ -63,11 +65,17 @@ CREATE TABLE actVisa1 (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT N
   acvOutlayYear int NULL, acvPlanCode varchar(20) NULL, acvOutlayCode varchar(20) NULL, acvMoney money NULL,
   acvMemo nvarchar(200) NULL, inspect char(1) NULL, PRIMARY KEY (acmYear, acmNo, acvNo, acmNo1, acvNo1))
 GO
+-- Award lines (決標) of a document level, under a commitment line (acvNo) or a level-1 line (acvNo1).
+CREATE TABLE actVisa2 (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT NULL, acmNo1 int NOT NULL, acvNo1 int NOT NULL,
+  acmNo2 int NOT NULL, acvNo2 int NOT NULL, acvMoney money NULL, acvMemo nvarchar(200) NULL,
+  PRIMARY KEY (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2))
+GO
 CREATE TABLE actPay (acmYear int NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL,
-  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, PRIMARY KEY (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo))
+  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, acpPrePayFlag char(1) NULL, acpPassMod int NULL,
+  PRIMARY KEY (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo))
 GO
 CREATE TABLE actPay1 (acmYear int NOT NULL, acmNo int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL, acpPayNo1 int NOT NULL,
-  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, PRIMARY KEY (acmYear, acmNo, acpPayYear, acpPayNo, acpPayNo1))
+  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, acpPassMod int NULL, PRIMARY KEY (acmYear, acmNo, acpPayYear, acpPayNo, acpPayNo1))
 GO
 CREATE TABLE actPayVisa (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT NULL, acmNo1 int NOT NULL, acvNo1 int NOT NULL,
   acmNo2 int NOT NULL, acvNo2 int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL, acvSubNo int NOT NULL,
@@ -76,7 +84,7 @@ CREATE TABLE actPayVisa (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT
 GO
 CREATE TABLE actPayVisa1 (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT NULL, acmNo1 int NOT NULL, acvNo1 int NOT NULL,
   acmNo2 int NOT NULL, acvNo2 int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL, acvSubNo int NOT NULL,
-  acpPayNo1 int NOT NULL, acvSubNo1 int NOT NULL, acvPlanCode varchar(20) NULL, acvMoney money NULL,
+  acpPayNo1 int NOT NULL, acvSubNo1 int NOT NULL, acvPlanCode varchar(20) NULL, acvMoney money NULL, acvAdjustMoney money NULL,
   PRIMARY KEY (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1))
 GO
 -- The payments that report 8 lists, marked in Tab_08_S; absent key parts are 0 or -1.

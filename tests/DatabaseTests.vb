@@ -6,8 +6,8 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub Report11PairsTheInAndOutRowsOfEachTransfer()
-        Db.Clear("bgtBudgetSet", "bgtBudget", "codDepartName")
-        Db.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
+        Store.Clear("bgtBudgetSet", "bgtBudget", "codDepartName")
+        Store.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
                "Insert Into bgtBudgetSet (bgsYear, bgsNo, bgsDate, bgsMemo) Values (113, 1, '2024/3/1', N'流用一'), (113, 2, '2024/4/1', N'流用二')",
                "Insert Into bgtBudget (bgtYear, bgtNo, bgsNo, bgtDepCode, bgtOutlayYear, bgtOutlayCode, bgtMoney, bgtKind) Values " &
                "(113, 1, 1, 'D01', 113, '0201', 500, 4), (113, 2, 1, 'D02', 113, '0301', -500, 4), " &
@@ -29,8 +29,8 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SmallQueriesReadTheFirstRowAndEachDocumentLevel()
-        Db.Clear("basBaseData", "actMain", "actMain1", "actPay", "actVisa1")
-        Db.Run("Insert Into basBaseData Values (N'測試機關'), (N'第二列')",
+        Store.Clear("basBaseData", "actMain", "actMain1", "actPay", "actVisa1")
+        Store.Run("Insert Into basBaseData Values (N'測試機關'), (N'第二列')",
                "Insert Into actMain (acmYear, acmNo, acmMemo) Values (113, 7, N'主檔摘要')",
                "Insert Into actMain1 (acmYear, acmNo, acmNo1, acmMemo) Values (113, 7, 0, '')",
                "Insert Into actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpMemo) Values (113, 7, 0, 113, 5, N'付款摘要')",
@@ -45,8 +45,8 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub OffSetTotalSumsThePaymentsMovedToAnotherPlan()
-        Db.Clear("actPayVisa", "actPayVisa1")
-        Db.Run("Insert Into actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvPlanCode, acvMoney) " &
+        Store.Clear("actPayVisa", "actPayVisa1")
+        Store.Run("Insert Into actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvPlanCode, acvMoney) " &
                "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 'P1', 2000)",
                "Insert Into actPayVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acvPlanCode, acvMoney) " &
                "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 1, 1, 'P2', 1234.5), (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 2, 1, 'P1', 99)")

@@ -5,8 +5,8 @@ Imports NPOI.HSSF.UserModel
 Public Class ExcelTests
 
     Public Sub New()
-        Db.Clear("codDepartName", "codPlanCode", "codOutlayCode", "bgtBudgetSet", "bgtBudget")
-        Db.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
+        Store.Clear("codDepartName", "codPlanCode", "codOutlayCode", "bgtBudgetSet", "bgtBudget")
+        Store.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
                "Insert Into codPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnLevel) Values (113, '01', N'一般行政', 2), (113, '02', N'業務計畫', 2)",
                "Insert Into codOutlayCode (codCodeVer, oulOutlayCode, oulOutlayName, oulLevel) Values (113, '0201', N'教育訓練費', 2), (113, '03', N'設備費', 1)",
                "Insert Into bgtBudgetSet (bgsYear, bgsNo, bgsDate, bgsMemo) Values (113, 1, '2024/3/1', N'流用一'), (113, 2, '2024/4/1', N'流用二')",

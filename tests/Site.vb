@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports NPOI.HSSF.UserModel
 
 ''' <summary>A browser session against the site that run.sh started.</summary>
 Public Class Site
@@ -48,6 +49,24 @@ Public Class Site
     Public Shared Function Options(ByVal Page As String, ByVal Name As String) As List(Of String)
         Dim List As String = Regex.Match(Page, "<select[^>]*name=""" & Name & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
         Return Regex.Matches(List, "<option[^>]*value=""([^""]*)""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList
+    End Function
+
+    ''' <summary>Signs in as a user of D01 in 113 and prints the menu's report with the end date and unit given.</summary>
+    Public Shared Function Print(ByVal MenuID As String, ByVal DownLoad As Boolean, ByVal ParamArray Fields() As String) As HttpResponseMessage
+        Dim Browser As New Site
+        Browser.SignIn("D01", 113)
+        Dim Path As String = "FrmPrint01.aspx?MenuID=" & MenuID
+        Dim Form As New List(Of String)(Fields) From {"TBEDate", "113/12/31", "DDLBgtDep", "D01", "BtnPrint", "列印"}
+        If DownLoad Then Form.AddRange({"CBDownLoad", "on"})
+        Return Browser.PostBack(Path, Browser.Html(Path), "", Form.ToArray)
+    End Function
+
+    ''' <summary>The rows of an .xls reply, each as the text of its cells.</summary>
+    Public Shared Function Rows(ByVal Response As HttpResponseMessage) As List(Of String())
+        Assert.Equal("application/vnd.ms-excel", Response.Content.Headers.ContentType.MediaType)
+        Dim Book As New HSSFWorkbook(New IO.MemoryStream(Response.Content.ReadAsByteArrayAsync.Result))
+        Dim Sheet = Book.GetSheetAt(0)
+        Return Enumerable.Range(0, Sheet.LastRowNum + 1).Select(Function(r) If(Sheet.GetRow(r) Is Nothing, New String() {}, Sheet.GetRow(r).Cells.Select(Function(c) c.ToString).ToArray)).ToList
     End Function
 
 End Class

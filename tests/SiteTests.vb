@@ -2,8 +2,8 @@
 Public Class SiteTests
 
     Public Sub New()
-        Db.Clear("codDepartName", "codAccKindName", "codTeam", "codBgtSource", "codBizName", "codCtrlDepBiz", "codPlanCode", "codOutlayCode", "bgtBudget")
-        Db.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
+        Store.Clear("codDepartName", "codAccKindName", "codTeam", "codBgtSource", "codBizName", "codCtrlDepBiz", "codPlanCode", "codOutlayCode", "bgtBudget")
+        Store.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
                "Insert Into codAccKindName Values ('1', N'經常門')",
                "Insert Into codTeam Values ('T1', N'第一組'), ('T2', N'第二組')",
                "Insert Into codBgtSource Values (113, '20', N'本年度預算'), (112, '30', N'舊預算')",

@@ -10,14 +10,19 @@ Imports Npgsql
 
 Module Program
 
-    ''' <summary>What T-SQL has and PostgreSQL lacks, created in PostgreSQL at the start.</summary>
+    ''' <summary>What T-SQL has and PostgreSQL lacks, created in PostgreSQL at the start: its functions, + of text, and text = number compared as numbers.</summary>
     Private ReadOnly Prelude() As String = {
         "CREATE SCHEMA IF NOT EXISTS dbo",
         "CREATE OR REPLACE FUNCTION isnull(anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)'",
         "CREATE OR REPLACE FUNCTION isnull(timestamp, text) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$SELECT coalesce($1, CASE WHEN $2 = '' THEN timestamp '1900-01-01' ELSE $2::timestamp END)$$",
+        "CREATE OR REPLACE FUNCTION isnull(integer, text) RETURNS integer LANGUAGE sql IMMUTABLE AS $$SELECT coalesce($1, CASE WHEN $2 = '' THEN 0 ELSE $2::integer END)$$",
+        "CREATE OR REPLACE FUNCTION isnull(numeric, text) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$SELECT coalesce($1, CASE WHEN $2 = '' THEN 0 ELSE $2::numeric END)$$",
         "CREATE OR REPLACE FUNCTION tsql_concat(text, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1 || $2'",
         "DROP OPERATOR IF EXISTS + (text, text)",
         "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql_concat)",
+        "CREATE OR REPLACE FUNCTION tsql_eq(text, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer = $2'",
+        "DROP OPERATOR IF EXISTS = (text, integer)",
+        "CREATE OPERATOR = (LEFTARG = text, RIGHTARG = integer, FUNCTION = tsql_eq)",
         "CREATE OR REPLACE FUNCTION ltrim(numeric) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1::text'",
         "CREATE OR REPLACE FUNCTION str(numeric) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT lpad(round($1)::text, 10)'",
         "CREATE OR REPLACE FUNCTION replicate(text, integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT repeat($1, $2)'",

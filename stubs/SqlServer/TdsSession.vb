@@ -287,6 +287,7 @@ Public Class TdsSession
                 RunStatement(Statements(i), Out, More)
             Catch ex As PostgresException
                 Dim Number As Integer = If(ex.SqlState = "42P01", 208, If(ex.SqlState = "42703", 207, 50000))
+                Console.Error.WriteLine(ex.MessageText & " in: " & Statements(i).Text)
                 Out.Error_(Number, ex.MessageText)
                 Out.Done(&H2, 0, 0)
                 Return

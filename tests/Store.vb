@@ -1,7 +1,7 @@
 Imports ToolsFun
 
 ''' <summary>The test database: runs the rows a test writes, on the stand-in that run.sh started.</summary>
-Public Module Db
+Public Module Store
 
     Public Sub Run(ByVal ParamArray Sql() As String)
         For Each Statement In Sql
