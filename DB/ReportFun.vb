@@ -137,6 +137,23 @@ Namespace DB.LSBAct.DAT
             Return ToolsFun.MsDbFun.GetDbVal(Cmd)
         End Function
 
+        ''' <summary>The key of each group character: its column, as the report calls it, from the facts F.</summary>
+        Private ReadOnly GroupKeys As New Dictionary(Of Char, String) From {
+            {"帳"c, "F.acmTeaCode"}, {"門"c, "F.acvAccKind"}, {"來"c, "F.acvBgtSourceCode"}, {"預"c, "F.acmBgtUnitNo"}, {"申"c, "F.acmWorkUnitNo"},
+            {"計"c, "CP.plnPlanCode"}, {"用"c, "CU.oulOutlayCode"}, {"版"c, "F.acvOutlayYear"}, {"承"c, "F.acvBizCode"}, {"辦"c, "F.acmWorkUserNo"},
+            {"分"c, "SP.plnPlanCode"}, {"工"c, "SP.plnPlanCode"}}
+
+        ''' <summary>
+        ''' One row for each group that GroupOrder names (帳 team, 門 account kind, 來 budget source,
+        ''' 預 budget unit, 申 work unit, 計 plan and 用 outlay at the levels plnLevel and oulLevel
+        ''' give, each within its code year, 版 code year, 承 business, 辦 the one who handles it,
+        ''' 分 or 工 the plan at SubPlanLevel; 總, 群 and the other characters group nothing), with
+        ''' the budget up to EDateStr and its execution in the pay-detail set (PayDetailTmpTable when
+        ''' given, else built from EDateStr/SDateStr or the months EMonth/SMonth). 預算金額 is
+        ''' "budget;added;transferred", 凍結節約刪減數 "frozen;saved;cut" (budget kinds 1, 2, 3),
+        ''' 原分配預算數 "budget;transferred in;transferred out"; the columns the callers work out
+        ''' start at 0. Its SQL and parameters come back in SQL and Params.
+        ''' </summary>
         Public Function GetPayGroupDT(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing,
                 Optional ByVal acmYear As Integer = 0, Optional ByVal acmTeaCode As String = Nothing, Optional ByVal acvOutlayYear As Integer = 0,
                 Optional ByVal acvBgtSourceCode As String = Nothing, Optional ByVal acvAccKind As String = Nothing, Optional ByVal acmBgtUnitNo As String = Nothing,
@@ -151,10 +168,102 @@ Namespace DB.LSBAct.DAT
                 Optional ByVal Kind2Res3_11Flag As Boolean = True, Optional ByVal Kind3Res11Flag As Boolean = True, Optional ByVal Kind11Res12Flag As Boolean = True,
                 Optional ByVal ShowLevelFlag As Integer = 1, Optional ByVal GroupFilter As String = Nothing, Optional ByVal SubPlanLevel As Integer = 3,
                 Optional ByVal TopCnt As Integer = 0, Optional ByVal SDateChkMarkFlag As Boolean = False, Optional ByVal parAccNoFlag As String = "0",
-                Optional ByVal parBgtKind As String = "-1", Optional ByVal PayDetailTmpTable As String = Nothing, Optional ByVal conn As SqlConnection = Nothing,
+                Optional ByVal parBgtKind As String = "-1", Optional ByVal PayDetailTmpTable As String = Nothing, Optional ByVal Conn As SqlConnection = Nothing,
                 Optional ByVal p46 As Object = Nothing, Optional ByVal p47 As Boolean = False, Optional ByVal parPassMod As String = Nothing,
                 Optional ByVal parBgtWhereTxt As String = Nothing, Optional ByVal acpIsAudit As String = "1") As DataTable
-            Throw New NotImplementedException("ReportFun.GetPayGroupDT")
+            ' Months of the accounting year stand for its dates: EMonth 5 of 113 ends on 2024/05/31.
+            If EMonth > 0 Then EDateStr = acmYear & "/" & EMonth & "/" & Date.DaysInMonth(acmYear + 1911, EMonth)
+            If SMonth > 0 Then SDateStr = acmYear & "/" & SMonth & "/1"
+            Dim P As New ToolsFun.DbClass.ParameterCollection
+            Dim Pay As String = " Where 1 = 1", Bgt As String = " Where IsNull(B.bgtDate, BS.bgsDate) <= " & Param(P, "@EDate", CDate(ToolsFun.WebDateFun.StrToDate(EDateStr, 31)))
+            If acmYear > 0 Then Pay &= " And EV.acmYear = " & Param(P, "@acmYear", acmYear) : Bgt &= " And B.bgtYear = @acmYear"
+            If acvOutlayYear > 0 Then Pay &= " And EV.acvOutlayYear = " & Param(P, "@acvOutlayYear", acvOutlayYear) : Bgt &= " And B.bgtOutlayYear = @acvOutlayYear"
+            If acvBgtSourceCode <> "" Then Pay &= " And EV.acvBgtSourceCode = " & Param(P, "@acvBgtSourceCode", acvBgtSourceCode) : Bgt &= " And B.bgtBgtSourceCode = @acvBgtSourceCode"
+            If acvAccKind <> "" Then Pay &= " And EV.acvAccKind = " & Param(P, "@acvAccKind", acvAccKind) : Bgt &= " And B.bgtAccKind = @acvAccKind"
+            If acmBgtUnitNo <> "" Then Pay &= " And IsNull(NullIf(IsNull(EV.acvBgtDepCode, M.acmBgtUnitNo), ''), M.acmWorkUnitNo) = " & Param(P, "@acmBgtUnitNo", acmBgtUnitNo) : Bgt &= " And B.bgtDepCode = @acmBgtUnitNo"
+            If acmWorkUnitNo <> "" Then Pay &= " And IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) = " & Param(P, "@acmWorkUnitNo", acmWorkUnitNo) : Bgt &= " And IsNull(B.bgtWorkUnitNo, B.bgtDepCode) = @acmWorkUnitNo"
+            If acvBizCode <> "" Then Pay &= " And EV.acvBizCode = " & Param(P, "@acvBizCode", acvBizCode) : Bgt &= " And B.bgtBizCode = @acvBizCode"
+            If plnPlanCode <> "" Then Pay &= " And EV.acvPlanCode Like " & Param(P, "@plnPlanCode", plnPlanCode) & " + '%'" : Bgt &= " And B.bgtPlanCode Like @plnPlanCode + '%'"
+            If oulOutlayCode <> "" Then Pay &= " And EV.acvOutlayCode Like " & Param(P, "@oulOutlayCode", oulOutlayCode) & " + '%'" : Bgt &= " And B.bgtOutlayCode Like @oulOutlayCode + '%'"
+            If acmTeaCode <> "" Then Pay &= " And M.acmTeaCode = " & Param(P, "@acmTeaCode", acmTeaCode) : Bgt &= " And B.bgtTeaCode = @acmTeaCode"
+            ' The document's own filters leave the budget as it is.
+            If acmWorkUserNo <> "" Then Pay &= " And M.acmWorkUserNo Like '%' + " & Param(P, "@acmWorkUserNo", acmWorkUserNo) & " + '%'"
+            If acmMemo <> "" Then Pay &= " And IsNull(EV.acvMemo, M.acmMemo) Like '%' + " & Param(P, "@acmMemo", acmMemo) & " + '%'"
+            If acmPayName <> "" Then Pay &= " And IsNull(EV.acmPayName, M.acmPayName) Like '%' + " & Param(P, "@acmPayName", acmPayName) & " + '%'"
+            If acmWordNum <> "" Then Pay &= " And M.acmWordNum Like " & Param(P, "@acmWordNum", acmWordNum) & " + '%'"
+            If acmProdCaseNum <> "" Then Pay &= " And M.acmSourWordNum Like " & Param(P, "@acmProdCaseNum", acmProdCaseNum) & " + '%'"
+            If ChkV2Flag Then Pay &= " And EV.acmNo2 > 0"
+            If ChkV2ResFlag Then Pay &= " And EV.acvMoney_ResFlag = 3"
+            If ChkPrePayFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1'"
+            If ChkNoFinalFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1' And EV.acvMoney_Kind = 11 And EV.acvMoney <> 0"
+            If acpIsAudit <> "" Then Pay &= " And (EV.acvMoney_Kind < 11 Or IsNull(AP.acpIsAudit, '1') = " & Param(P, "@acpIsAudit", acpIsAudit) & ")"
+            If Filter <> "" Then Pay &= " And " & Filter
+            ' Budget kind 0 is this year's budget, 1 what earlier years carry in.
+            If parBgtKind = "0" Then Bgt &= " And IsNull(B.bgtOutlayYear, B.bgtYear) = B.bgtYear"
+            If parBgtKind = "1" Then Bgt &= " And B.bgtOutlayYear < B.bgtYear"
+            Bgt &= " " & parBgtWhereTxt
+            Dim Source As String = If(PayDetailTmpTable <> "", PayDetailTmpTable, "(" & GetPayDetailSQL(EDateStr, SDateStr, 2, acmYear, UserRes1Flag, Kind1Res2_3_11Flag, Kind2Res3_11Flag, Kind3Res11Flag, Kind11Res12Flag, parPassMod) & ")")
+            Dim Month As Integer = If(EMonth > 0, EMonth, CDate(ToolsFun.WebDateFun.StrToDate(EDateStr, 31)).Month)
+            Dim Facts As String =
+                " Select M.acmTeaCode, EV.acvAccKind, EV.acvBgtSourceCode, IsNull(NullIf(IsNull(EV.acvBgtDepCode, M.acmBgtUnitNo), ''), M.acmWorkUnitNo) As acmBgtUnitNo, " &
+                " IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) As acmWorkUnitNo, EV.acvPlanCode, EV.acvOutlayCode, EV.acvOutlayYear, EV.acvBizCode, M.acmWorkUserNo, " &
+                " 0 As Bgt0, 0 As Bgt1, 0 As Bgt2, 0 As TransIn, 0 As TransOut, 0 As Frozen, 0 As Saved, 0 As Cut, 0 As Alloc, " &
+                " (Case When IsNull(EV.acvPrePayFlag, '0') <> '1' And EV.acvMoney_Kind >= 11 And EV.acmYear = IsNull(EV.acpPayYear1, EV.acpPayYear) Then EV.acvMoney Else 0 End) As Paid, " &
+                " (Case When IsNull(EV.acvPrePayFlag, '0') = '1' And EV.acvMoney_Kind >= 11 And EV.acmYear = IsNull(EV.acpPayYear1, EV.acpPayYear) Then EV.acvMoney Else 0 End) As PrePaid, " &
+                " (Case When EV.acvMoney_ResFlag <> 3 Or EV.acvMoney_Kind Not In (1, 2) Then EV.acvMoney Else 0 End) As Visa, " &
+                " (Case When EV.acvMoney_ResFlag = 3 And EV.acvMoney_Kind In (1, 2) Then EV.acvMoney Else 0 End) As Surplus, " &
+                " (Case When EV.acvMoney_Kind = 3 Then EV.V2Money Else 0 End) As Awarded, (Case When EV.acvMoney_Kind = 3 Then EV.acvMoney Else 0 End) As AwardOpen, " &
+                " (Case When EV.acvMoney_Kind = 12 Then IsNull(EV.acvAdjustMoney, 0) Else 0 End) As Back " &
+                " From " & Source & " EV Join actMain M On M.acmYear = EV.acmYear And M.acmNo = EV.acmNo " &
+                " Left Join actPay AP On AP.acmYear = EV.acmYear And AP.acmNo = EV.acmNo And AP.acmNo1 = EV.acmNo1 And AP.acpPayYear = EV.acpPayYear And AP.acpPayNo = EV.acpPayNo" & Pay &
+                " Union All Select B.bgtTeaCode, B.bgtAccKind, B.bgtBgtSourceCode, B.bgtDepCode, IsNull(B.bgtWorkUnitNo, B.bgtDepCode), B.bgtPlanCode, B.bgtOutlayCode, B.bgtOutlayYear, B.bgtBizCode, Null, " &
+                " (Case When IsNull(B.bgtKind, '0') Not In ('1', '2', '3', '4') And IsNull(B.bgtBgtSourceCode, '') Not In ('20', '30', '40', '50') Then B.bgtMoney Else 0 End), " &
+                " (Case When IsNull(B.bgtKind, '0') Not In ('1', '2', '3', '4') And B.bgtBgtSourceCode In ('20', '30', '40', '50') Then B.bgtMoney Else 0 End), " &
+                " (Case When B.bgtKind = '4' Then B.bgtMoney Else 0 End), (Case When B.bgtKind = '4' And B.bgtMoney > 0 Then B.bgtMoney Else 0 End), " &
+                " (Case When B.bgtKind = '4' And B.bgtMoney < 0 Then -B.bgtMoney Else 0 End), (Case When B.bgtKind = '1' Then B.bgtMoney Else 0 End), " &
+                " (Case When B.bgtKind = '2' Then B.bgtMoney Else 0 End), (Case When B.bgtKind = '3' Then B.bgtMoney Else 0 End), " &
+                " (Case When IsNull(B.bgtKind, '0') Not In ('1', '2') Then IsNull((Select Sum(BM.bgtmMoney) From bgtMonth BM Where BM.bgtYear = B.bgtYear And BM.bgtNo = B.bgtNo And BM.bgtmMonth <= " & Month & "), 0) Else 0 End), " &
+                " 0, 0, 0, 0, 0, 0, 0 From bgtBudget B Left Join bgtBudgetSet BS On BS.bgsYear = B.bgtYear And BS.bgsNo = B.bgsNo" & Bgt
+            Dim Keys As New List(Of String)
+            For Each c As Char In GroupOrder & ""
+                If Not GroupKeys.ContainsKey(c) Then Continue For
+                If "計用分工".IndexOf(c) >= 0 AndAlso Not Keys.Contains("F.acvOutlayYear") Then Keys.Add("F.acvOutlayYear")
+                If Not Keys.Contains(GroupKeys(c)) Then Keys.Add(GroupKeys(c))
+            Next
+            Dim Joins As String = ""
+            If Keys.Contains("CP.plnPlanCode") Then Joins &= " Join codPlanCode CP On CP.codCodeVer = F.acvOutlayYear And F.acvPlanCode Like CP.plnPlanCode + '%'" & LevelFilter("CP.plnLevel", plnLevel)
+            If Keys.Contains("CU.oulOutlayCode") Then Joins &= " Join codOutlayCode CU On CU.codCodeVer = F.acvOutlayYear And F.acvOutlayCode Like CU.oulOutlayCode + '%'" & LevelFilter("CU.oulLevel", oulLevel)
+            If Keys.Contains("SP.plnPlanCode") Then Joins &= " Join codPlanCode SP On SP.codCodeVer = F.acvOutlayYear And F.acvPlanCode Like SP.plnPlanCode + '%' And SP.plnLevel = " & SubPlanLevel
+            Dim Named As List(Of String) = Keys.Select(Function(k) k & " As " & If(k = "SP.plnPlanCode", "SubPlanCode", k.Substring(k.IndexOf("."c) + 1))).ToList
+            Dim Sums As String = "Convert(varchar(20), IsNull(Sum(F.Bgt0), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.Bgt1), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.Bgt2), 0)) As 預算金額, " &
+                "Convert(varchar(20), IsNull(Sum(F.Frozen), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.Saved), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.Cut), 0)) As 凍結節約刪減數, " &
+                "Convert(varchar(20), IsNull(Sum(F.Bgt0 + F.Bgt1), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.TransIn), 0)) + ';' + Convert(varchar(20), IsNull(Sum(F.TransOut), 0)) As 原分配預算數, " &
+                String.Join("", {"預備金或追加減預算金額", "流入流出金額", "凍結數", "節約數", "刪減數", "未核銷會簽數", "可動支餘額", "流入金額", "流出金額", "流用後分配預算數"}.Select(Function(c) "Cast(0 As money) As " & c & ", ")) &
+                "Cast(0 As float) As 執行率, Cast(0 As float) As 流入百分比, Cast(0 As float) As 流出百分比, Cast(Null As nvarchar(200)) As 流入流出說明, " &
+                "IsNull(Sum(F.Alloc), 0) As 累計分配數, IsNull(Sum(F.Paid), 0) As 實支數, IsNull(Sum(F.PrePaid), 0) As 暫付數, IsNull(Sum(F.Visa), 0) As 會簽數, " &
+                "IsNull(Sum(F.Surplus), 0) As 標餘款, IsNull(Sum(F.Awarded), 0) As 決標數, IsNull(Sum(F.AwardOpen), 0) As 決標未執行數, IsNull(Sum(F.Back), 0) As 繳回款"
+            SQL = " Select " & If(TopCnt > 0, "Top " & TopCnt & " ", "") & String.Join("", Named.Select(Function(k) k & ", ")) & Sums & " From (" & Facts & ") F" & Joins &
+                If(Keys.Count > 0, " Group By " & String.Join(", ", Keys) & " Order By " & String.Join(", ", Keys), "")
+            ' SelectField names the plan as CP and the code year bare, as in a plan-grouped query.
+            If SelectField <> "" Then
+                SQL = " Select G.*" & SelectField & " From (" & SQL & ") G" &
+                    If(Keys.Contains("CP.plnPlanCode"), " Left Join codPlanCode CP On CP.codCodeVer = G.acvOutlayYear And CP.plnPlanCode = G.plnPlanCode", "")
+            End If
+            Params = P
+            Return ToolsFun.MsDbFun.GetDbTable(SQL, Params, Conn)
+        End Function
+
+        ''' <summary>" And Column ..." for a level list: "2 ,3" picks those levels, other text such as ">= 2" is a comparison.</summary>
+        Private Function LevelFilter(ByVal Column As String, ByVal Levels As String) As String
+            If Trim(Levels & "") = "" Then Return ""
+            If System.Text.RegularExpressions.Regex.IsMatch(Levels, "^[\d ,]+$") Then Return " And " & Column & " In (" & String.Join(",", Levels.Split(","c).Select(Function(l) CInt(l))) & ")"
+            Return " And " & Column & " " & Levels
+        End Function
+
+        ''' <summary>Adds the parameter and gives back its name, for the SQL text.</summary>
+        Private Function Param(ByVal P As ToolsFun.DbClass.ParameterCollection, ByVal Name As String, ByVal Value As Object) As String
+            P.Add(New SqlParameter(Name, Value))
+            Return Name
         End Function
 
         Public Function GetPayBookDT(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing,

@@ -71,7 +71,7 @@ CREATE TABLE actVisa2 (acmYear int NOT NULL, acmNo int NOT NULL, acvNo int NOT N
   PRIMARY KEY (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2))
 GO
 CREATE TABLE actPay (acmYear int NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL,
-  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, acpPrePayFlag char(1) NULL, acpPassMod int NULL,
+  acpMemo nvarchar(200) NULL, acpMarkDate datetime NULL, acpPrePayFlag char(1) NULL, acpPassMod int NULL, acpIsAudit char(1) NULL,
   PRIMARY KEY (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo))
 GO
 CREATE TABLE actPay1 (acmYear int NOT NULL, acmNo int NOT NULL, acpPayYear int NOT NULL, acpPayNo int NOT NULL, acpPayNo1 int NOT NULL,

@@ -141,7 +141,7 @@ Partial Public Class ReportsClass
             BudgetName2 = "全部"
         End If
         If acvBizCode <> vbNullString Then
-            BizName = GetDbVal(GetBizNameSql("Select bizName ", acvBizCode, , , , , , 1), , conn)
+            BizName = GetDbVal(GetBizNameSql("Select bizName ", acvOutlayYear, acvBizCode, , , , , 1), , conn)
         Else
             BizName = "全部"
         End If

@@ -105,7 +105,7 @@ Optional ByVal SDateStr As String = Nothing, _
             DepStr = "全部"
         End If
         If acvBizCode <> Nothing Then
-            BizStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBizNameSql("Select bizName ", acvBizCode, Nothing, Nothing, Nothing, Nothing, Nothing, 1), Nothing, conn, Nothing, -1)
+            BizStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBizNameSql("Select bizName ", acvOutlayYear, acvBizCode, Nothing, Nothing, Nothing, Nothing, 1), Nothing, conn, Nothing, -1)
 
         Else
             BizStr = "全部"

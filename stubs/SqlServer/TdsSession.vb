@@ -21,8 +21,8 @@ Public Class TdsSession
     Private Tran As NpgsqlTransaction
     Private TranId As Long
     Private PacketSize As Integer = 4096
-    ''' <summary>The ##tables this session created; they go when the session ends or is reset.</summary>
-    Private ReadOnly Globals As New List(Of String)
+    ''' <summary>The session that last created each ##table; it goes when that session ends or is reset.</summary>
+    Private Shared ReadOnly Globals As New Concurrent.ConcurrentDictionary(Of String, TdsSession)
 
     Public Sub New(ByVal Client As TcpClient, ByVal PgConnString As String)
         Me.Client = Client
@@ -76,10 +76,10 @@ Public Class TdsSession
             Tran.Rollback()
             Tran = Nothing
         End If
-        For Each Name In Globals
+        For Each Name In Globals.Where(Function(g) g.Value Is Me).Select(Function(g) g.Key).ToList
             Using Cmd As New NpgsqlCommand("DROP TABLE IF EXISTS " & Name, Pg) : Cmd.ExecuteNonQuery() : End Using
+            Globals.TryRemove(Name, Nothing)
         Next
-        Globals.Clear()
     End Sub
 
     ''' <summary>One request, put together from its packets; Nothing when the client has gone.</summary>
@@ -305,7 +305,7 @@ Public Class TdsSession
             Next
             Using Reader = Cmd.ExecuteReader()
                 If Reader.FieldCount = 0 Then
-                    Globals.AddRange(Stmt.CreatedGlobals)
+                    For Each Name In Stmt.CreatedGlobals : Globals(Name) = Me : Next
                     If Reader.RecordsAffected < 0 Then Out.Done(More, &HC6, 0) Else Out.Done(More Or &H10, &HC3, Reader.RecordsAffected)
                     Return
                 End If
