@@ -175,29 +175,21 @@ Namespace DB.LSBAct.DAT
             If EMonth > 0 Then EDateStr = acmYear & "/" & EMonth & "/" & Date.DaysInMonth(acmYear + 1911, EMonth)
             If SMonth > 0 Then SDateStr = acmYear & "/" & SMonth & "/1"
             Dim P As New ToolsFun.DbClass.ParameterCollection
-            Dim Pay As String = " Where 1 = 1", Bgt As String = " Where IsNull(B.bgtDate, BS.bgsDate) <= " & Param(P, "@EDate", CDate(ToolsFun.WebDateFun.StrToDate(EDateStr, 31)))
-            If acmYear > 0 Then Pay &= " And EV.acmYear = " & Param(P, "@acmYear", acmYear) : Bgt &= " And B.bgtYear = @acmYear"
-            If acvOutlayYear > 0 Then Pay &= " And EV.acvOutlayYear = " & Param(P, "@acvOutlayYear", acvOutlayYear) : Bgt &= " And B.bgtOutlayYear = @acvOutlayYear"
-            If acvBgtSourceCode <> "" Then Pay &= " And EV.acvBgtSourceCode = " & Param(P, "@acvBgtSourceCode", acvBgtSourceCode) : Bgt &= " And B.bgtBgtSourceCode = @acvBgtSourceCode"
-            If acvAccKind <> "" Then Pay &= " And EV.acvAccKind = " & Param(P, "@acvAccKind", acvAccKind) : Bgt &= " And B.bgtAccKind = @acvAccKind"
-            If acmBgtUnitNo <> "" Then Pay &= " And IsNull(NullIf(IsNull(EV.acvBgtDepCode, M.acmBgtUnitNo), ''), M.acmWorkUnitNo) = " & Param(P, "@acmBgtUnitNo", acmBgtUnitNo) : Bgt &= " And B.bgtDepCode = @acmBgtUnitNo"
-            If acmWorkUnitNo <> "" Then Pay &= " And IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) = " & Param(P, "@acmWorkUnitNo", acmWorkUnitNo) : Bgt &= " And IsNull(B.bgtWorkUnitNo, B.bgtDepCode) = @acmWorkUnitNo"
-            If acvBizCode <> "" Then Pay &= " And EV.acvBizCode = " & Param(P, "@acvBizCode", acvBizCode) : Bgt &= " And B.bgtBizCode = @acvBizCode"
-            If plnPlanCode <> "" Then Pay &= " And EV.acvPlanCode Like " & Param(P, "@plnPlanCode", plnPlanCode) & " + '%'" : Bgt &= " And B.bgtPlanCode Like @plnPlanCode + '%'"
-            If oulOutlayCode <> "" Then Pay &= " And EV.acvOutlayCode Like " & Param(P, "@oulOutlayCode", oulOutlayCode) & " + '%'" : Bgt &= " And B.bgtOutlayCode Like @oulOutlayCode + '%'"
-            If acmTeaCode <> "" Then Pay &= " And M.acmTeaCode = " & Param(P, "@acmTeaCode", acmTeaCode) : Bgt &= " And B.bgtTeaCode = @acmTeaCode"
-            ' The document's own filters leave the budget as it is.
-            If acmWorkUserNo <> "" Then Pay &= " And M.acmWorkUserNo Like '%' + " & Param(P, "@acmWorkUserNo", acmWorkUserNo) & " + '%'"
-            If acmMemo <> "" Then Pay &= " And IsNull(EV.acvMemo, M.acmMemo) Like '%' + " & Param(P, "@acmMemo", acmMemo) & " + '%'"
-            If acmPayName <> "" Then Pay &= " And IsNull(EV.acmPayName, M.acmPayName) Like '%' + " & Param(P, "@acmPayName", acmPayName) & " + '%'"
-            If acmWordNum <> "" Then Pay &= " And M.acmWordNum Like " & Param(P, "@acmWordNum", acmWordNum) & " + '%'"
-            If acmProdCaseNum <> "" Then Pay &= " And M.acmSourWordNum Like " & Param(P, "@acmProdCaseNum", acmProdCaseNum) & " + '%'"
-            If ChkV2Flag Then Pay &= " And EV.acmNo2 > 0"
-            If ChkV2ResFlag Then Pay &= " And EV.acvMoney_ResFlag = 3"
-            If ChkPrePayFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1'"
-            If ChkNoFinalFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1' And EV.acvMoney_Kind = 11 And EV.acvMoney <> 0"
+            Dim Pay As String = PayFilters(P, acmYear, acmTeaCode, acvOutlayYear, acvBgtSourceCode, acvAccKind, acmBgtUnitNo, acmWorkUnitNo, acvBizCode, plnPlanCode, oulOutlayCode,
+                                           acmWorkUserNo, acmMemo, acmPayName, acmWordNum, acmProdCaseNum, ChkV2Flag, ChkV2ResFlag, ChkPrePayFlag, ChkNoFinalFlag, Filter)
             If acpIsAudit <> "" Then Pay &= " And (EV.acvMoney_Kind < 11 Or IsNull(AP.acpIsAudit, '1') = " & Param(P, "@acpIsAudit", acpIsAudit) & ")"
-            If Filter <> "" Then Pay &= " And " & Filter
+            ' The budget takes the filters that name budget columns too.
+            Dim Bgt As String = " Where IsNull(B.bgtDate, BS.bgsDate) <= " & Param(P, "@EDate", CDate(ToolsFun.WebDateFun.StrToDate(EDateStr, 31)))
+            If acmYear > 0 Then Bgt &= " And B.bgtYear = @acmYear"
+            If acvOutlayYear > 0 Then Bgt &= " And B.bgtOutlayYear = @acvOutlayYear"
+            If acvBgtSourceCode <> "" Then Bgt &= " And B.bgtBgtSourceCode = @acvBgtSourceCode"
+            If acvAccKind <> "" Then Bgt &= " And B.bgtAccKind = @acvAccKind"
+            If acmBgtUnitNo <> "" Then Bgt &= " And B.bgtDepCode = @acmBgtUnitNo"
+            If acmWorkUnitNo <> "" Then Bgt &= " And IsNull(B.bgtWorkUnitNo, B.bgtDepCode) = @acmWorkUnitNo"
+            If acvBizCode <> "" Then Bgt &= " And B.bgtBizCode = @acvBizCode"
+            If plnPlanCode <> "" Then Bgt &= " And B.bgtPlanCode Like @plnPlanCode + '%'"
+            If oulOutlayCode <> "" Then Bgt &= " And B.bgtOutlayCode Like @oulOutlayCode + '%'"
+            If acmTeaCode <> "" Then Bgt &= " And B.bgtTeaCode = @acmTeaCode"
             ' Budget kind 0 is this year's budget, 1 what earlier years carry in.
             If parBgtKind = "0" Then Bgt &= " And IsNull(B.bgtOutlayYear, B.bgtYear) = B.bgtYear"
             If parBgtKind = "1" Then Bgt &= " And B.bgtOutlayYear < B.bgtYear"
@@ -253,6 +245,109 @@ Namespace DB.LSBAct.DAT
             Return ToolsFun.MsDbFun.GetDbTable(SQL, Params, Conn)
         End Function
 
+        ''' <summary>
+        ''' The detail lines of the budget-control ledger: one for each row of the pay-detail set
+        ''' (PayDetailTmpTable when given, else built from the dates), with the commitment's date and
+        ''' number, its memo and payee, and the amount of the row in the column its kind shows:
+        ''' 簽證金額 the line's amount, 動支金額 what it draws (the award's when awarded), 標餘款 what the
+        ''' award left over, 決標金額 the award, 暫付金額 a prepayment, 實支金額 a payment or a settlement
+        ''' (轉正數 too when it settles a prepayment), 繳回款 money returned and 動支餘額 what is still
+        ''' reserved; acmMonth and acmDay date the row. SelectField is added to the select list, the
+        ''' set named EV and actMain M. Its SQL and parameters come back in SQL and Params.
+        ''' </summary>
+        Public Function GetPayBookDT(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing,
+                Optional ByVal acmYear As Integer = 0, Optional ByVal acmTeaCode As String = Nothing, Optional ByVal acvOutlayYear As Integer = 0,
+                Optional ByVal acvBgtSourceCode As String = Nothing, Optional ByVal acvAccKind As String = Nothing, Optional ByVal acmBgtUnitNo As String = Nothing,
+                Optional ByVal acmWorkUnitNo As String = Nothing, Optional ByVal acvBizCode As String = Nothing, Optional ByVal plnPlanCode As String = Nothing,
+                Optional ByVal oulOutlayCode As String = Nothing, Optional ByVal acmWorkUserNo As String = Nothing, Optional ByVal acmMemo As String = Nothing,
+                Optional ByVal acmPayName As String = Nothing, Optional ByVal acmWordNum As String = Nothing, Optional ByVal acmProdCaseNum As String = Nothing,
+                Optional ByVal ChkV2Flag As Boolean = False, Optional ByVal ChkV2ResFlag As Boolean = False, Optional ByVal ChkPrePayFlag As Boolean = False,
+                Optional ByVal ChkNoFinalFlag As Boolean = False, Optional ByVal SelectField As String = Nothing, Optional ByRef SQL As String = Nothing,
+                Optional ByRef Params As IDataParameterCollection = Nothing, Optional ByVal EMonth As Integer = -1, Optional ByVal SMonth As Integer = -1,
+                Optional ByVal Filter As String = Nothing, Optional ByVal parAccNoFlag As String = "0", Optional ByVal p30 As Integer = -1,
+                Optional ByVal PayDetailTmpTable As String = Nothing, Optional ByVal Conn As SqlConnection = Nothing, Optional ByVal p33 As Boolean = False,
+                Optional ByVal parPassMod As String = Nothing) As DataTable
+            If EMonth > 0 Then EDateStr = acmYear & "/" & EMonth & "/" & Date.DaysInMonth(acmYear + 1911, EMonth)
+            If SMonth > 0 Then SDateStr = acmYear & "/" & SMonth & "/1"
+            Dim P As New ToolsFun.DbClass.ParameterCollection
+            Dim Pay As String = PayFilters(P, acmYear, acmTeaCode, acvOutlayYear, acvBgtSourceCode, acvAccKind, acmBgtUnitNo, acmWorkUnitNo, acvBizCode, plnPlanCode, oulOutlayCode,
+                                           acmWorkUserNo, acmMemo, acmPayName, acmWordNum, acmProdCaseNum, ChkV2Flag, ChkV2ResFlag, ChkPrePayFlag, ChkNoFinalFlag, Filter)
+            Dim Source As String = If(PayDetailTmpTable <> "", PayDetailTmpTable, "(" & GetPayDetailSQL(EDateStr, SDateStr, 2, acmYear, , , , , , parPassMod) & ")")
+            Dim RowDate As String = "(Case EV.acvMoney_Kind When 1 Then M.acmMarkDate When 2 Then EV.acmMarkDateM1 When 3 Then EV.acmMarkDateM2 When 11 Then EV.acpMarkDateP Else EV.acpMarkDateP1 End)"
+            Dim Paid As String = "(Case When EV.acvMoney_Kind = 11 And IsNull(EV.acvPrePayFlag, '0') <> '1' Then EV.PVMoney When EV.acvMoney_Kind = 12 Then EV.PV1Money End)"
+            SQL = " Select M.acmMarkDate As 簽證日期, EV.acmMarkDateM2 As 決標日期, (Case When EV.acvMoney_Kind >= 11 Then EV.acpMarkDateP End) As 報支日期, " &
+                " (Case When EV.acvMoney_Kind = 12 Then EV.acpMarkDateP1 End) As 轉正日期, (Case When EV.acvMoney_Kind = 11 And EV.acvPrePayFlag = '1' Then EV.acpMarkDateP End) As 暫付日期, " &
+                " (Case When EV.acvMoney_Kind = 11 And IsNull(EV.acvPrePayFlag, '0') <> '1' Then EV.acpMarkDateP When EV.acvMoney_Kind = 12 Then EV.acpMarkDateP1 End) As 實支日期, " &
+                " M.acmWordNum As 動支編號, (Case When IsNull(M.acmBgtKind, '0') = '1' Then N'結轉' Else '' End) As 結轉, M.acmWorkUserNo As 承辦人, " &
+                " IsNull(EV.acvMemo, IsNull(M2.M2Memo, IsNull(M1.M1Memo, M.acmMemo))) As 摘要, EV.acmPayName As 廠商, " &
+                " (Case When EV.acvMoney_Kind = 12 And EV.acvAdjustMoney > 0 Then LTrim(EV.acpPayNo1) Else '' End) As 繳回號, IsNull(EV.V1Money, EV.VMoney) As 簽證金額, " &
+                " (Case When EV.acvMoney_Kind = 12 Then IsNull(EV.acvAdjustMoney, 0) Else 0 End) As 調整數, " &
+                " (Case When EV.acvMoney_ResFlag = 3 And EV.acvMoney_Kind In (1, 2) Then EV.acvMoney Else 0 End) As 標餘款, EV.V2Money As 決標金額, " &
+                " IsNull(EV.V2Money, IsNull(EV.V1Money, EV.VMoney)) As 動支金額, (Case When EV.acvMoney_Kind = 11 And EV.acvPrePayFlag = '1' Then EV.PVMoney Else 0 End) As 暫付金額, " &
+                " (Case When EV.acvMoney_Kind = 12 And PP.acpPrePayFlag = '1' Then EV.PV1Money Else 0 End) As 轉正數, IsNull(" & Paid & ", 0) As 實支金額, " &
+                " (Case When EV.acvMoney_Kind = 12 Then IsNull(EV.acvAdjustMoney, 0) Else 0 End) As 繳回款, " &
+                " (Case When EV.acvMoney_Kind < 10 And IsNull(EV.acvMoney_ResFlag, 0) <> 3 Then EV.acvMoney Else 0 End) As 動支餘額, " &
+                " Month(" & RowDate & ") As acmMonth, Day(" & RowDate & ") As acmDay " & SelectField &
+                " From " & Source & " EV Join actMain M On M.acmYear = EV.acmYear And M.acmNo = EV.acmNo " &
+                " Left Join (Select acmYear As M1Year, acmNo As M1No, acmNo1 As M1No1, acmMemo As M1Memo From actMain1) M1 On M1.M1Year = EV.acmYear And M1.M1No = EV.acmNo And M1.M1No1 = EV.acmNo1 " &
+                " Left Join (Select acmYear As M2Year, acmNo As M2No, acmNo1 As M2No1, acmNo2 As M2No2, acmMemo As M2Memo, acmProdCaseVDate, acmProdCaseEDate From actMain2) M2 " &
+                "   On M2.M2Year = EV.acmYear And M2.M2No = EV.acmNo And M2.M2No1 = EV.acmNo1 And M2.M2No2 = EV.acmNo2 " &
+                " Left Join (Select acmYear As PPYear, acmNo As PPNo, acmNo1 As PPNo1, acpPayYear As PPPayYear, acpPayNo As PPPayNo, acpPrePayFlag From actPay) PP " &
+                "   On PP.PPYear = EV.acmYear And PP.PPNo = EV.acmNo And PP.PPNo1 = EV.acmNo1 And PP.PPPayYear = EV.acpPayYear And PP.PPPayNo = EV.acpPayNo" & Pay
+            Params = P
+            Return ToolsFun.MsDbFun.GetDbTable(SQL, Params, Conn)
+        End Function
+
+        ''' <summary>
+        ''' The money returned (繳回) on a commitment line up to EDateStr: on the whole line, or with
+        ''' LevelFlag on its level-1 part acmNo1/acvNo1 and, when acmNo2 is given, its award.
+        ''' </summary>
+        Public Function GetSumAdjustMoney(ByVal EDateStr As String, Optional ByVal SDateStr As String = Nothing, Optional ByVal acmYear As Integer = 0, Optional ByVal acmNo As Integer = 0, Optional ByVal acvNo As Integer = 0,
+                Optional ByVal acmNo1 As Integer = 0, Optional ByVal acvNo1 As Integer = 0, Optional ByVal acmNo2 As Integer = 0, Optional ByVal acvNo2 As Integer = 0,
+                Optional ByVal p10 As Integer = 0, Optional ByVal p11 As Integer = 0, Optional ByVal p12 As Integer = 0, Optional ByVal p13 As Integer = 0, Optional ByVal p14 As Integer = 0,
+                Optional ByVal LevelFlag As Boolean = False, Optional ByVal Conn As SqlConnection = Nothing, Optional ByVal parPassMod As String = Nothing) As Double
+            Dim Cmd As New SqlCommand(" Select IsNull(Sum(X.acvAdjustMoney), 0) From actPayVisa1 X Join actPay1 P1 On P1.acmYear = X.acmYear And P1.acmNo = X.acmNo " &
+                " And P1.acpPayYear = X.acpPayYear And P1.acpPayNo = X.acpPayNo And P1.acpPayNo1 = X.acpPayNo1 " &
+                " Where X.acmYear = @acmYear And X.acmNo = @acmNo And X.acvNo = @acvNo And P1.acpMarkDate <= @EDate " &
+                If(LevelFlag, " And X.acmNo1 = @acmNo1 And X.acvNo1 = @acvNo1" & If(acmNo2 > 0, " And X.acmNo2 = @acmNo2 And X.acvNo2 = @acvNo2", ""), "") &
+                If(parPassMod & "" = "", "", " And P1.acpPassMod In (" & String.Join(",", parPassMod.Split(","c).Select(Function(m) CInt(m))) & ")"))
+            For Each Key In {("@acmYear", acmYear), ("@acmNo", acmNo), ("@acvNo", acvNo), ("@acmNo1", acmNo1), ("@acvNo1", acvNo1), ("@acmNo2", acmNo2), ("@acvNo2", acvNo2)}
+                Cmd.Parameters.AddWithValue(Key.Item1, Key.Item2)
+            Next
+            Cmd.Parameters.Add("@EDate", SqlDbType.DateTime).Value = ToolsFun.WebDateFun.StrToDate(EDateStr, 31)
+            Return CDbl(ToolsFun.MsDbFun.GetDbVal(Cmd, Nothing, Conn))
+        End Function
+
+        ''' <summary>" Where ..." of the pay-detail rows EV (with actMain M) for the filters the reports share; the values go into P.</summary>
+        Private Function PayFilters(ByVal P As ToolsFun.DbClass.ParameterCollection, ByVal acmYear As Integer, ByVal acmTeaCode As String, ByVal acvOutlayYear As Integer,
+                ByVal acvBgtSourceCode As String, ByVal acvAccKind As String, ByVal acmBgtUnitNo As String, ByVal acmWorkUnitNo As String, ByVal acvBizCode As String,
+                ByVal plnPlanCode As String, ByVal oulOutlayCode As String, ByVal acmWorkUserNo As String, ByVal acmMemo As String, ByVal acmPayName As String,
+                ByVal acmWordNum As String, ByVal acmProdCaseNum As String, ByVal ChkV2Flag As Boolean, ByVal ChkV2ResFlag As Boolean, ByVal ChkPrePayFlag As Boolean,
+                ByVal ChkNoFinalFlag As Boolean, ByVal Filter As String) As String
+            Dim Pay As String = " Where 1 = 1"
+            If acmYear > 0 Then Pay &= " And EV.acmYear = " & Param(P, "@acmYear", acmYear)
+            If acvOutlayYear > 0 Then Pay &= " And EV.acvOutlayYear = " & Param(P, "@acvOutlayYear", acvOutlayYear)
+            If acvBgtSourceCode <> "" Then Pay &= " And EV.acvBgtSourceCode = " & Param(P, "@acvBgtSourceCode", acvBgtSourceCode)
+            If acvAccKind <> "" Then Pay &= " And EV.acvAccKind = " & Param(P, "@acvAccKind", acvAccKind)
+            If acmBgtUnitNo <> "" Then Pay &= " And IsNull(NullIf(IsNull(EV.acvBgtDepCode, M.acmBgtUnitNo), ''), M.acmWorkUnitNo) = " & Param(P, "@acmBgtUnitNo", acmBgtUnitNo)
+            If acmWorkUnitNo <> "" Then Pay &= " And IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) = " & Param(P, "@acmWorkUnitNo", acmWorkUnitNo)
+            If acvBizCode <> "" Then Pay &= " And EV.acvBizCode = " & Param(P, "@acvBizCode", acvBizCode)
+            If plnPlanCode <> "" Then Pay &= " And EV.acvPlanCode Like " & Param(P, "@plnPlanCode", plnPlanCode) & " + '%'"
+            If oulOutlayCode <> "" Then Pay &= " And EV.acvOutlayCode Like " & Param(P, "@oulOutlayCode", oulOutlayCode) & " + '%'"
+            If acmTeaCode <> "" Then Pay &= " And M.acmTeaCode = " & Param(P, "@acmTeaCode", acmTeaCode)
+            If acmWorkUserNo <> "" Then Pay &= " And M.acmWorkUserNo Like '%' + " & Param(P, "@acmWorkUserNo", acmWorkUserNo) & " + '%'"
+            If acmMemo <> "" Then Pay &= " And IsNull(EV.acvMemo, M.acmMemo) Like '%' + " & Param(P, "@acmMemo", acmMemo) & " + '%'"
+            If acmPayName <> "" Then Pay &= " And IsNull(EV.acmPayName, M.acmPayName) Like '%' + " & Param(P, "@acmPayName", acmPayName) & " + '%'"
+            If acmWordNum <> "" Then Pay &= " And M.acmWordNum Like " & Param(P, "@acmWordNum", acmWordNum) & " + '%'"
+            If acmProdCaseNum <> "" Then Pay &= " And M.acmSourWordNum Like " & Param(P, "@acmProdCaseNum", acmProdCaseNum) & " + '%'"
+            If ChkV2Flag Then Pay &= " And EV.acmNo2 > 0"
+            If ChkV2ResFlag Then Pay &= " And EV.acvMoney_ResFlag = 3"
+            If ChkPrePayFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1'"
+            If ChkNoFinalFlag Then Pay &= " And IsNull(EV.acvPrePayFlag, '0') = '1' And EV.acvMoney_Kind = 11 And EV.acvMoney <> 0"
+            If Filter <> "" Then Pay &= " And " & Filter
+            Return Pay
+        End Function
+
         ''' <summary>" And Column ..." for a level list: "2 ,3" picks those levels, other text such as ">= 2" is a comparison.</summary>
         Private Function LevelFilter(ByVal Column As String, ByVal Levels As String) As String
             If Trim(Levels & "") = "" Then Return ""
@@ -264,28 +359,6 @@ Namespace DB.LSBAct.DAT
         Private Function Param(ByVal P As ToolsFun.DbClass.ParameterCollection, ByVal Name As String, ByVal Value As Object) As String
             P.Add(New SqlParameter(Name, Value))
             Return Name
-        End Function
-
-        Public Function GetPayBookDT(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing,
-                Optional ByVal acmYear As Integer = 0, Optional ByVal acmTeaCode As String = Nothing, Optional ByVal acvOutlayYear As Integer = 0,
-                Optional ByVal acvBgtSourceCode As String = Nothing, Optional ByVal acvAccKind As String = Nothing, Optional ByVal acmBgtUnitNo As String = Nothing,
-                Optional ByVal acmWorkUnitNo As String = Nothing, Optional ByVal acvBizCode As String = Nothing, Optional ByVal plnPlanCode As String = Nothing,
-                Optional ByVal oulOutlayCode As String = Nothing, Optional ByVal acmWorkUserNo As String = Nothing, Optional ByVal acmMemo As String = Nothing,
-                Optional ByVal acmPayName As String = Nothing, Optional ByVal acmWordNum As String = Nothing, Optional ByVal acmProdCaseNum As String = Nothing,
-                Optional ByVal ChkV2Flag As Boolean = False, Optional ByVal ChkV2ResFlag As Boolean = False, Optional ByVal ChkPrePayFlag As Boolean = False,
-                Optional ByVal ChkNoFinalFlag As Boolean = False, Optional ByVal SelectField As String = Nothing, Optional ByRef SQL As String = Nothing,
-                Optional ByRef Params As IDataParameterCollection = Nothing, Optional ByVal EMonth As Integer = -1, Optional ByVal SMonth As Integer = -1,
-                Optional ByVal Filter As String = Nothing, Optional ByVal parAccNoFlag As String = "0", Optional ByVal p30 As Integer = -1,
-                Optional ByVal PayDetailTmpTable As String = Nothing, Optional ByVal conn As SqlConnection = Nothing, Optional ByVal p33 As Boolean = False,
-                Optional ByVal parPassMod As String = Nothing) As DataTable
-            Throw New NotImplementedException("ReportFun.GetPayBookDT")
-        End Function
-
-        Public Function GetSumAdjustMoney(ByVal EDateStr As String, Optional ByVal SDateStr As String = Nothing, Optional ByVal acmYear As Integer = 0, Optional ByVal acmNo As Integer = 0, Optional ByVal acvNo As Integer = 0,
-                Optional ByVal acmNo1 As Integer = 0, Optional ByVal acvNo1 As Integer = 0, Optional ByVal acmNo2 As Integer = 0, Optional ByVal acvNo2 As Integer = 0,
-                Optional ByVal p10 As Integer = 0, Optional ByVal p11 As Integer = 0, Optional ByVal p12 As Integer = 0, Optional ByVal p13 As Integer = 0, Optional ByVal p14 As Integer = 0,
-                Optional ByVal p15 As Boolean = False, Optional ByVal conn As SqlConnection = Nothing, Optional ByVal parPassMod As String = Nothing) As String
-            Throw New NotImplementedException("ReportFun.GetSumAdjustMoney")
         End Function
 
     End Module
