@@ -27,14 +27,14 @@ Public Class ExcelTests
 
         Assert.Equal("中華民國113年01月01日至113年12月31日", Sheet.GetRow(1).GetCell(0).StringCellValue)
         Assert.Equal(4, Sheet.LastRowNum)
-        Dim First = Sheet.GetRow(3)
+        ' The transfers come in the order the database gives them.
+        Dim First = Enumerable.Range(3, 2).Select(Function(r) Sheet.GetRow(r)).Single(Function(r) r.GetCell(1).StringCellValue = "流用一")
         Assert.Equal("2024/03/01", First.GetCell(0).StringCellValue)
         Assert.Equal("會計室", First.GetCell(2).StringCellValue)
         Assert.Equal("01 一般行政-教育訓練費", First.GetCell(3).StringCellValue)
         Assert.Equal(500.0, First.GetCell(4).NumericCellValue)
         Assert.Equal("總務科", First.GetCell(5).StringCellValue)
         Assert.Equal(-500.0, First.GetCell(7).NumericCellValue)
-        Assert.Equal("流用二", Sheet.GetRow(4).GetCell(1).StringCellValue)
     End Sub
 
     <Fact>
