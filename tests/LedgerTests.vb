@@ -85,6 +85,8 @@ Public Class LedgerTests
     Public Sub TheLedgerMembersNoPageCallsWorkWhenCalled()
         Dim V3 = ReportsClass.ShowRpt100V3("預", "113/12/31", "113/01/01", 113, Nothing, 113, acmBgtUnitNo:="D01")
         Assert.Contains(V3.Rows.Cast(Of DataRow), Function(r) r("摘要").ToString.EndsWith("付款甲"))
+        ' What SysKind RALRITOR shows as 應付費用 on 甲's lines: the 1000 committed less the 500 paid.
+        Assert.Equal(500.0, ReportsClass.GetGetEstimateMoneySum1(113, 1, -1, "113/12/31", "113/01/01"))
         Dim Book As New RptPayBook
         Book.SetDataTable = New DataTable
         Book.Dispose()
