@@ -1,6 +1,6 @@
 ' Stand-in for SQL Server: one client session. It speaks TDS 7.4 as Mono's SqlClient does
-' (PRELOGIN without encryption, LOGIN7, SQL batches, sp_executesql, transactions, attention and
-' the reset of a pooled connection) and runs the statements on its own PostgreSQL session.
+' (PRELOGIN without encryption, LOGIN7, SQL batches, sp_executesql, attention and the reset of a
+' pooled connection) and runs the statements on its own PostgreSQL session.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Numerics
@@ -18,8 +18,6 @@ Public Class TdsSession
     Private ReadOnly Net As NetworkStream
     Private ReadOnly PgConnString As String
     Private Pg As NpgsqlConnection
-    Private Tran As NpgsqlTransaction
-    Private TranId As Long
     Private PacketSize As Integer = 4096
     ''' <summary>The session that last created each ##table; it goes when that session ends or is reset.</summary>
     Private Shared ReadOnly Globals As New Concurrent.ConcurrentDictionary(Of String, TdsSession)
@@ -50,7 +48,6 @@ Public Class TdsSession
                     Case &H10 : NewPacketSize = Login(Data, Out)
                     Case &H1 : Execute(Encoding.Unicode.GetString(Data, SkipHeaders(Data), Data.Length - SkipHeaders(Data)), Nothing, Out)
                     Case &H3 : Rpc(Data, Out)
-                    Case &HE : TransactionManager(Data, Out)
                     Case &H6 : Out.Done(&H20, 0, 0)
                     Case Else : Throw New InvalidDataException("TDS packet type " & Type)
                 End Select
@@ -70,12 +67,8 @@ Public Class TdsSession
         End Try
     End Sub
 
-    ''' <summary>Ends what the session left: its transaction and its ##tables.</summary>
+    ''' <summary>Ends what the session left: its ##tables.</summary>
     Private Sub Reset()
-        If Tran IsNot Nothing Then
-            Tran.Rollback()
-            Tran = Nothing
-        End If
         For Each Name In Globals.Where(Function(g) g.Value Is Me).Select(Function(g) g.Key).ToList
             Using Cmd As New NpgsqlCommand("DROP TABLE IF EXISTS " & Name, Pg) : Cmd.ExecuteNonQuery() : End Using
             Globals.TryRemove(Name, Nothing)
@@ -155,22 +148,6 @@ Public Class TdsSession
         Return Requested
     End Function
 
-    Private Sub TransactionManager(ByVal Data() As Byte, ByVal Out As TdsWriter)
-        Dim Request As Integer = BitConverter.ToUInt16(Data, SkipHeaders(Data))
-        Dim Descriptor() As Byte = BitConverter.GetBytes(TranId)
-        Select Case Request
-            Case 5
-                Tran = Pg.BeginTransaction()
-                TranId += 1
-                Out.EnvChange(8, BitConverter.GetBytes(TranId), New Byte() {})
-            Case 7, 8
-                If Request = 7 Then Tran?.Commit() Else Tran?.Rollback()
-                Tran = Nothing
-                Out.EnvChange(If(Request = 7, 9, 10), New Byte() {}, Descriptor)
-        End Select
-        Out.Done(0, 0, 0)
-    End Sub
-
     ''' <summary>sp_executesql: the statement, its declarations, then the named parameters.</summary>
     Private Sub Rpc(ByVal Data() As Byte, ByVal Out As TdsWriter)
         Dim r As New BinaryReader(New MemoryStream(Data))
@@ -199,13 +176,6 @@ Public Class TdsSession
     Private Shared Function ReadValue(ByVal r As BinaryReader) As Object
         Dim Type As Byte = r.ReadByte
         Select Case Type
-            Case &H30 : Return CShort(r.ReadByte)
-            Case &H34 : Return r.ReadInt16
-            Case &H38 : Return r.ReadInt32
-            Case &H7F : Return r.ReadInt64
-            Case &H32 : Return r.ReadByte <> 0
-            Case &H3E : Return r.ReadDouble
-            Case &H3D : Return ReadDateTime(r, 8)
             Case &H26, &H68, &H6D, &H6E, &H6F
                 r.ReadByte()
                 Dim Len As Integer = r.ReadByte
@@ -226,7 +196,7 @@ Public Class TdsSession
                 Dim Magnitude As New BigInteger(r.ReadBytes(Len - 1), isUnsigned:=True)
                 Dim Value As Decimal = CDec(Magnitude) / CDec(Math.Pow(10, Scale))
                 Return If(Positive, Value, -Value)
-            Case &HE7, &HA7, &HEF, &HAF
+            Case &HE7, &HA7
                 Dim MaxLen As Integer = r.ReadUInt16
                 r.ReadBytes(5)
                 Dim Bytes() As Byte
@@ -237,25 +207,13 @@ Public Class TdsSession
                     Bytes = If(Len = &HFFFF, Nothing, r.ReadBytes(Len))
                 End If
                 If Bytes Is Nothing Then Return DBNull.Value
-                Return If(Type = &HE7 OrElse Type = &HEF, Encoding.Unicode, Cp1252).GetString(Bytes)
-            Case &H63, &H23
+                Return If(Type = &HE7, Encoding.Unicode, Cp1252).GetString(Bytes)
+            Case &H63
                 r.ReadInt32()
                 r.ReadBytes(5)
                 Dim Len As Integer = r.ReadInt32
                 If Len = -1 Then Return DBNull.Value
-                Return If(Type = &H63, Encoding.Unicode, Cp1252).GetString(r.ReadBytes(Len))
-            Case &H28
-                Dim Len As Integer = r.ReadByte
-                If Len = 0 Then Return DBNull.Value
-                Return Date.MinValue.AddDays(r.ReadUInt16 Or (CInt(r.ReadByte) << 16))
-            Case &H2A
-                Dim Scale As Integer = r.ReadByte
-                Dim Len As Integer = r.ReadByte
-                If Len = 0 Then Return DBNull.Value
-                Dim TimeBytes(7) As Byte
-                r.Read(TimeBytes, 0, Len - 3)
-                Dim Time As Long = BitConverter.ToInt64(TimeBytes, 0) * CLng(Math.Pow(10, 7 - Scale))
-                Return Date.MinValue.AddDays(r.ReadUInt16 Or (CInt(r.ReadByte) << 16)).AddTicks(Time)
+                Return Encoding.Unicode.GetString(r.ReadBytes(Len))
             Case Else
                 Throw New InvalidDataException("parameter type " & Type)
         End Select
@@ -296,7 +254,7 @@ Public Class TdsSession
     End Sub
 
     Private Sub RunStatement(ByVal Stmt As PgStatement, ByVal Out As TdsWriter, ByVal More As Integer)
-        Using Cmd As New NpgsqlCommand(Stmt.Text, Pg, Tran)
+        Using Cmd As New NpgsqlCommand(Stmt.Text, Pg)
             For Each Value In Stmt.Params
                 Dim Param As New NpgsqlParameter With {.Value = Value}
                 ' Text goes as an untyped literal, so that PostgreSQL reads it as the type it meets.
