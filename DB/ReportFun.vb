@@ -46,7 +46,7 @@ Namespace DB.LSBAct.DAT
                 "Where Y.acmYear = V.acmYear And Y.acmNo = V.acmNo And Y.acvNo = V.acvNo And Y.acmNo1 = " & No1 & " And Y.acvNo1 = " & VNo1 & UpTo("YM.acmMarkDate") & "), 0)"
             Dim Paid As Func(Of String, String, String, String, String) = Function(No1, VNo1, No2, VNo2) "IsNull((Select Sum(Y.acvMoney) From actPayVisa Y Join actPay YP On YP.acmYear = Y.acmYear And YP.acmNo = Y.acmNo And YP.acmNo1 = Y.acmNo1 And YP.acpPayYear = Y.acpPayYear And YP.acpPayNo = Y.acpPayNo " &
                 "Where Y.acmYear = V.acmYear And Y.acmNo = V.acmNo And Y.acvNo = V.acvNo And Y.acmNo1 = " & No1 & " And Y.acvNo1 = " & VNo1 & " And Y.acmNo2 = " & No2 & " And Y.acvNo2 = " & VNo2 & UpTo("YP.acpMarkDate") & "), 0)"
-            Dim Settled As Func(Of String, String) = Function(PV) "IsNull((Select Sum(Y.acvMoney) From actPayVisa1 Y Join actPay1 YP On YP.acmYear = Y.acmYear And YP.acmNo = Y.acmNo And YP.acpPayYear = Y.acpPayYear And YP.acpPayNo = Y.acpPayNo And YP.acpPayNo1 = Y.acpPayNo1 " &
+            Dim Settled As Func(Of String, String) = Function(PV) "IsNull((Select Sum(Y.acvMoney + IsNull(Y.acvAdjustMoney, 0)) From actPayVisa1 Y Join actPay1 YP On YP.acmYear = Y.acmYear And YP.acmNo = Y.acmNo And YP.acpPayYear = Y.acpPayYear And YP.acpPayNo = Y.acpPayNo And YP.acpPayNo1 = Y.acpPayNo1 " &
                 "Where Y.acmYear = " & PV & ".acmYear And Y.acmNo = " & PV & ".acmNo And Y.acvNo = " & PV & ".acvNo And Y.acmNo1 = " & PV & ".acmNo1 And Y.acvNo1 = " & PV & ".acvNo1 And Y.acmNo2 = " & PV & ".acmNo2 And Y.acvNo2 = " & PV & ".acvNo2 " &
                 "And Y.acpPayYear = " & PV & ".acpPayYear And Y.acpPayNo = " & PV & ".acpPayNo And Y.acvSubNo = " & PV & ".acvSubNo" & UpTo("YP.acpMarkDate") & "), 0)"
             Dim Levels As String = " Left Join actVisa1 V1 On V1.acmYear = X.acmYear And V1.acmNo = X.acmNo And V1.acvNo = X.acvNo And V1.acmNo1 = X.acmNo1 And V1.acvNo1 = X.acvNo1 " &
@@ -198,7 +198,7 @@ Namespace DB.LSBAct.DAT
             Dim Month As Integer = If(EMonth > 0, EMonth, CDate(ToolsFun.WebDateFun.StrToDate(EDateStr, 31)).Month)
             Dim Facts As String =
                 " Select M.acmTeaCode, EV.acvAccKind, EV.acvBgtSourceCode, IsNull(NullIf(IsNull(EV.acvBgtDepCode, M.acmBgtUnitNo), ''), M.acmWorkUnitNo) As acmBgtUnitNo, " &
-                " IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) As acmWorkUnitNo, EV.acvPlanCode, EV.acvOutlayCode, EV.acvOutlayYear, EV.acvBizCode, M.acmWorkUserNo, " &
+                " IsNull(EV.acmWorkUnitNo, M.acmWorkUnitNo) As acmWorkUnitNo, EV.acvPlanCode, EV.acvOutlayCode, EV.acvOutlayYear, EV.acvBizCode, IsNull(M.acmWorkUserNo, '') As acmWorkUserNo, " &
                 " 0 As Bgt0, 0 As Bgt1, 0 As Bgt2, 0 As TransIn, 0 As TransOut, 0 As Frozen, 0 As Saved, 0 As Cut, 0 As Alloc, " &
                 " (Case When IsNull(EV.acvPrePayFlag, '0') <> '1' And EV.acvMoney_Kind >= 11 And EV.acmYear = IsNull(EV.acpPayYear1, EV.acpPayYear) Then EV.acvMoney Else 0 End) As Paid, " &
                 " (Case When IsNull(EV.acvPrePayFlag, '0') = '1' And EV.acvMoney_Kind >= 11 And EV.acmYear = IsNull(EV.acpPayYear1, EV.acpPayYear) Then EV.acvMoney Else 0 End) As PrePaid, " &
@@ -242,7 +242,22 @@ Namespace DB.LSBAct.DAT
                     If(Keys.Contains("CP.plnPlanCode"), " Left Join codPlanCode CP On CP.codCodeVer = G.acvOutlayYear And CP.plnPlanCode = G.plnPlanCode", "")
             End If
             Params = P
-            Return ToolsFun.MsDbFun.GetDbTable(SQL, Params, Conn)
+            Dim Table As DataTable = ToolsFun.MsDbFun.GetDbTable(SQL, Params, Conn)
+            ' A budget has no handler (辦): each handler's row takes the budget of its group's other keys.
+            If Keys.Contains("F.acmWorkUserNo") Then
+                Dim Others As List(Of String) = Named.Select(Function(n) n.Substring(n.LastIndexOf(" ") + 1)).Where(Function(c) c <> "acmWorkUserNo").ToList
+                For Each Budget As DataRow In Table.Select("acmWorkUserNo Is Null")
+                    Dim Handlers = Table.Select("acmWorkUserNo Is Not Null").Where(Function(r) Others.All(Function(c) r(c).Equals(Budget(c)))).ToList
+                    If Handlers.Count = 0 Then Continue For
+                    For Each Row As DataRow In Handlers
+                        For Each c As String In {"預算金額", "凍結節約刪減數", "原分配預算數", "累計分配數"}
+                            Row(c) = Budget(c)
+                        Next
+                    Next
+                    Table.Rows.Remove(Budget)
+                Next
+            End If
+            Return Table
         End Function
 
         ''' <summary>
@@ -252,7 +267,8 @@ Namespace DB.LSBAct.DAT
         ''' 簽證金額 the line's amount, 動支金額 what it draws (the award's when awarded), 標餘款 what the
         ''' award left over, 決標金額 the award, 暫付金額 a prepayment, 實支金額 a payment or a settlement
         ''' (轉正數 too when it settles a prepayment), 繳回款 money returned and 動支餘額 what is still
-        ''' reserved; acmMonth and acmDay date the row. SelectField is added to the select list, the
+        ''' reserved; acmMonth and acmDay date the row, from SDateStr on when the set is handed in as
+        ''' PayDetailTmpTable. SelectField is added to the select list, the
         ''' set named EV and actMain M. Its SQL and parameters come back in SQL and Params.
         ''' </summary>
         Public Function GetPayBookDT(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing,
@@ -274,6 +290,7 @@ Namespace DB.LSBAct.DAT
                                            acmWorkUserNo, acmMemo, acmPayName, acmWordNum, acmProdCaseNum, ChkV2Flag, ChkV2ResFlag, ChkPrePayFlag, ChkNoFinalFlag, Filter)
             Dim Source As String = If(PayDetailTmpTable <> "", PayDetailTmpTable, "(" & GetPayDetailSQL(EDateStr, SDateStr, 2, acmYear, , , , , , parPassMod) & ")")
             Dim RowDate As String = "(Case EV.acvMoney_Kind When 1 Then M.acmMarkDate When 2 Then EV.acmMarkDateM1 When 3 Then EV.acmMarkDateM2 When 11 Then EV.acpMarkDateP Else EV.acpMarkDateP1 End)"
+            If PayDetailTmpTable <> "" AndAlso DateLiteral(SDateStr, 1) <> "" Then Pay &= " And " & RowDate & " >= " & Param(P, "@SDate", CDate(ToolsFun.WebDateFun.StrToDate(SDateStr, 1)))
             Dim Paid As String = "(Case When EV.acvMoney_Kind = 11 And IsNull(EV.acvPrePayFlag, '0') <> '1' Then EV.PVMoney When EV.acvMoney_Kind = 12 Then EV.PV1Money End)"
             SQL = " Select M.acmMarkDate As 簽證日期, EV.acmMarkDateM2 As 決標日期, (Case When EV.acvMoney_Kind >= 11 Then EV.acpMarkDateP End) As 報支日期, " &
                 " (Case When EV.acvMoney_Kind = 12 Then EV.acpMarkDateP1 End) As 轉正日期, (Case When EV.acvMoney_Kind = 11 And EV.acvPrePayFlag = '1' Then EV.acpMarkDateP End) As 暫付日期, " &
@@ -318,13 +335,19 @@ Namespace DB.LSBAct.DAT
             Return CDbl(ToolsFun.MsDbFun.GetDbVal(Cmd, Nothing, Conn))
         End Function
 
-        ''' <summary>" Where ..." of the pay-detail rows EV (with actMain M) for the filters the reports share; the values go into P.</summary>
+        ''' <summary>
+        ''' " Where ..." of the pay-detail rows EV (with actMain M) for the filters the reports share;
+        ''' the values go into P. Plan, outlay and business codes may come as the lists' "year:code".
+        ''' </summary>
         Private Function PayFilters(ByVal P As ToolsFun.DbClass.ParameterCollection, ByVal acmYear As Integer, ByVal acmTeaCode As String, ByVal acvOutlayYear As Integer,
                 ByVal acvBgtSourceCode As String, ByVal acvAccKind As String, ByVal acmBgtUnitNo As String, ByVal acmWorkUnitNo As String, ByVal acvBizCode As String,
                 ByVal plnPlanCode As String, ByVal oulOutlayCode As String, ByVal acmWorkUserNo As String, ByVal acmMemo As String, ByVal acmPayName As String,
                 ByVal acmWordNum As String, ByVal acmProdCaseNum As String, ByVal ChkV2Flag As Boolean, ByVal ChkV2ResFlag As Boolean, ByVal ChkPrePayFlag As Boolean,
                 ByVal ChkNoFinalFlag As Boolean, ByVal Filter As String) As String
             Dim Pay As String = " Where 1 = 1"
+            acvBizCode = Mid(acvBizCode, InStr(acvBizCode, ":") + 1)
+            plnPlanCode = Mid(plnPlanCode, InStr(plnPlanCode, ":") + 1)
+            oulOutlayCode = Mid(oulOutlayCode, InStr(oulOutlayCode, ":") + 1)
             If acmYear > 0 Then Pay &= " And EV.acmYear = " & Param(P, "@acmYear", acmYear)
             If acvOutlayYear > 0 Then Pay &= " And EV.acvOutlayYear = " & Param(P, "@acvOutlayYear", acvOutlayYear)
             If acvBgtSourceCode <> "" Then Pay &= " And EV.acvBgtSourceCode = " & Param(P, "@acvBgtSourceCode", acvBgtSourceCode)

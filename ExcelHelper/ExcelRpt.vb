@@ -11,7 +11,7 @@ Namespace ExcelHelper
     ''' A report workbook: an .xls template filled from DataTables, written out as .xls or HTML.
     ''' A template sheet ends with its detail row: each "{Column}" in it is filled from one row of
     ''' the table, once for every row. The rows above it are the headings; a "{Column}" there shows
-    ''' that column of the first row of the group.
+    ''' that column of the first row of the group that has a value in it.
     ''' </summary>
     Public Class ExcelRpt
 
@@ -21,7 +21,7 @@ Namespace ExcelHelper
         ''' <summary>The folder the report is written to, ending in "\".</summary>
         Public Property OutputFilePath As String
         ''' <summary>The column that groups the rows: each group repeats the headings, on a page of its own.</summary>
-        Public Property DataGroupField As String
+        Public Property DataGroupField As String = "DataGroupNo"
         ''' <summary>True sends the report as a download, False shows it in the browser.</summary>
         Public Property IsDownloadFile As Boolean
 
@@ -82,19 +82,19 @@ Namespace ExcelHelper
                     Sheet.AddMergedRegion(New CellRangeAddress(Region.FirstRow + At, Region.LastRow + At, Region.FirstColumn, Region.LastColumn))
                 Next
                 For h As Integer = 0 To Headings - 1
-                    FillRow(Template(h), Sheet, At, If(Group.Count > 0, Group(0), Nothing))
+                    FillRow(Template(h), Sheet, At, Group)
                     At += 1
                 Next
                 For Each Row In Group
-                    FillRow(Template(Headings), Sheet, At, Row)
+                    FillRow(Template(Headings), Sheet, At, {Row})
                     At += 1
                 Next
             Next
             Workbook.RemoveSheetAt(Workbook.GetSheetIndex(Copy))
         End Sub
 
-        ''' <summary>Writes the template row at row At of the sheet, its "{Column}" cells from Data.</summary>
-        Private Shared Sub FillRow(ByVal Template As IRow, ByVal Sheet As ISheet, ByVal At As Integer, ByVal Data As DataRow)
+        ''' <summary>Writes the template row at row At of the sheet, its "{Column}" cells from the rows Data.</summary>
+        Private Shared Sub FillRow(ByVal Template As IRow, ByVal Sheet As ISheet, ByVal At As Integer, ByVal Data As IEnumerable(Of DataRow))
             Dim Row As IRow = Sheet.CreateRow(At)
             If Template Is Nothing Then Return
             Row.Height = Template.Height
@@ -115,9 +115,12 @@ Namespace ExcelHelper
             Next
         End Sub
 
-        Private Shared Function Value(ByVal Data As DataRow, ByVal Column As String) As Object
-            If Data Is Nothing OrElse Not Data.Table.Columns.Contains(Column) Then Return DBNull.Value
-            Return Data(Column)
+        ''' <summary>The column of the first row that has a value in it: a group's total rows have no title.</summary>
+        Private Shared Function Value(ByVal Data As IEnumerable(Of DataRow), ByVal Column As String) As Object
+            For Each Row As DataRow In Data
+                If Row.Table.Columns.Contains(Column) AndAlso Row(Column) & "" <> "" Then Return Row(Column)
+            Next
+            Return DBNull.Value
         End Function
 
         ''' <summary>Numbers go in as numbers (also as text, unless a leading zero makes them a code), dates as yyyy/MM/dd.</summary>
@@ -202,7 +205,8 @@ Namespace ExcelHelper
             ReportPath = If(ReportPath & "" = "", Server.MapPath("./") & "TempReport\", Server.MapPath(ReportPath))
             If Not Directory.Exists(ReportPath) Then Directory.CreateDirectory(ReportPath)
             If Not ReportPath.EndsWith("\") Then ReportPath &= "\"
-            Dim Rpt As New ExcelRpt With {.OutputFilePath = ReportPath, .DataGroupField = GroupField, .IsDownloadFile = DownLoadFlag}
+            Dim Rpt As New ExcelRpt With {.OutputFilePath = ReportPath, .IsDownloadFile = DownLoadFlag}
+            If GroupField <> Nothing Then Rpt.DataGroupField = GroupField
             Rpt.OpenExcel(Server.MapPath("./") & If(DownLoadFlag, "Templates\Excel\", "Templates\Html\Html") & RptName)
             Rpt.DataTableToExcel(Dt, 1, SortField)
             If Rpt.WorkSheetCount >= 2 Then Rpt.DeleteWorkSheet(2)

@@ -16,8 +16,7 @@
 <tr style="<%= strShowFlag.GetValue(3) %>"><td>計畫</td><td><asp:DropDownList ID="DDLPlan" runat="server" /></td></tr>
 <tr style="<%= strShowFlag.GetValue(4) %>"><td>用途別</td><td><asp:DropDownList ID="DDLOul" runat="server" /></td></tr>
 <tr style="<%= strShowFlag.GetValue(5) %>"><td>摘要</td><td><asp:TextBox ID="TBMemo" runat="server" /></td></tr>
-<tr><td></td><td><asp:CheckBox ID="CBDownLoad" runat="server" Text="下載" Checked="true" />
-    <asp:Button ID="BtnPrint" runat="server" Text="列印" /></td></tr>
+<tr><td></td><td><asp:Button ID="BtnPrint" runat="server" Text="列印" /></td></tr>
 </table>
 </form>
 </body>

@@ -1132,6 +1132,7 @@ Partial Public Class ReportsClass
                     rowKK("DataGroupNo") = Format(GroupNo, "00#")
                     rowKK("DataNo") = 2
                     rowKK("DataDate") = "中華民國" & msDate.Split("/")(0) & "年" & msDate.Split("/")(1) & "月" & msDate.Split("/")(2) & "日  至 " & meDate.Split("/")(0) & "年" & meDate.Split("/")(1) & "月" & meDate.Split("/")(2) & "日"
+                    rowKK("ReportTitle") = parReportTitle
                     rowKK("增減調整數") = Val(RptDT1.Rows(i)("預算金額").split(";")(1)) + Val(RptDT1.Rows(i)("預算金額").split(";")(2))
                     rowKK("全年預算數") = Val(RptDT1.Rows(i)("預算金額").split(";")(0))  '全年分配數
                     rowKK("全年簽證數") = RptDT1.Rows(i)("會簽數") '全年簽證數

@@ -111,6 +111,7 @@ Partial Public Class ReportsClass
                     DT.Rows(I)("原分配預算數") = DT.Rows(I)("原分配預算數").split(";")(0)
                     DT.Rows(I)("流入百分比") = IIf(Val(DT.Rows(I)("原分配預算數")) > 0, Val(DT.Rows(I)("流入金額")) / Val(DT.Rows(I)("原分配預算數")), 0)
                     DT.Rows(I)("流出百分比") = IIf(Val(DT.Rows(I)("原分配預算數")) > 0, Val(DT.Rows(I)("流出金額")) / Val(DT.Rows(I)("原分配預算數")), 0)
+                    DT.Rows(I)("流用後分配預算數") = Val(DT.Rows(I)("原分配預算數") & "") + Val(DT.Rows(I)("流入金額") & "") - Val(DT.Rows(I)("流出金額") & "")
                 Next
             End If
         Else

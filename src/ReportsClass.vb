@@ -1356,6 +1356,7 @@ Partial Public Class ReportsClass
                                           svYearMonthE.Split("/")(0) & "年" & _
                                                        svYearMonthE.Split("/")(1) & "月" & _
                                                        svYearMonthE.Split("/")(2) & "日"
+                        dr4("ReportTitle") = parReportTitle
                         dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                             CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                         dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
@@ -1432,6 +1433,7 @@ Partial Public Class ReportsClass
                                                 svYearMonthE.Split("/")(0) & "年" & _
                                                              svYearMonthE.Split("/")(1) & "月" & _
                                                              svYearMonthE.Split("/")(2) & "日"
+                        dr4("ReportTitle") = parReportTitle
 
                         dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                             CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))

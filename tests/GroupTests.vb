@@ -23,7 +23,8 @@ Public Class GroupTests
         ' D01: 5000 and the 400 of 112, 200 added, 300 sent to D02; 800 committed, 200 of it
         ' left over from the award, 500 paid, 300 awarded and not yet paid.
         Assert.Equal("D01 5400.0000;200.0000;-300.0000 100.0000;0;0 800 200 500 0 300 800 0", Text(dt.Rows(0), "acmBgtUnitNo", "預算金額", "凍結節約刪減數", "會簽數", "標餘款", "實支數", "暫付數", "決標未執行數", "決標數", "繳回款"))
-        Assert.Equal("D02 2000.0000;0;300.0000 600 300 100 100", Text(dt.Rows(1), "acmBgtUnitNo", "預算金額", "會簽數", "實支數", "暫付數", "繳回款"))
+        ' D02: 600 committed, 400 prepaid and settled as 300 spent and 100 returned.
+        Assert.Equal("D02 2000.0000;0;300.0000 500 300 0 100", Text(dt.Rows(1), "acmBgtUnitNo", "預算金額", "會簽數", "實支數", "暫付數", "繳回款"))
     End Sub
 
     <Fact>
@@ -47,11 +48,12 @@ Public Class GroupTests
         Dim D01 = Rows.First(Function(r) r.Length > 6 AndAlso r(0) = "D01" AndAlso r(5) = "0101")
         ' 200 - 300 + 5000 less 800 committed, 200 left over and 100 frozen; (500 + 300) / 4900.
         Assert.Equal({"3800", "0.1632653061"}, D01.Skip(15).Take(2))
+        ' Report 3 shows what ShowRpt03 computes, not the budget's parts.
         Rows = Site.Rows(Site.Print("R0103", True))
-        Assert.Equal({"D01", "5400.0000;200.0000;-300.0000", "800", "500", "0"}, Rows.First(Function(r) r.Length > 0 AndAlso r(0) = "D01").Take(5))
-        ' Report 4 cuts the plan's alias 2/5/2/2 and shows the transfers in and out.
+        Assert.Equal({"D01", "800", "500", "0", "0"}, Rows.First(Function(r) r.Length > 0 AndAlso r(0) = "D01"))
+        ' Report 4 cuts the plan's alias 2/5/2/2 and shows the transfers in and out and the budget after them.
         Rows = Site.Rows(Site.Print("R0104", True))
-        Assert.Equal({"01", "23456", "78", "90", "0251", "5200", "0", "300"}, Rows.First(Function(r) r.Length > 5 AndAlso r(0) = "01" AndAlso r(4) = "0251").Take(8))
+        Assert.Equal({"01", "23456", "78", "90", "0251", "5200", "0", "300", "4900"}, Rows.First(Function(r) r.Length > 5 AndAlso r(0) = "01" AndAlso r(4) = "0251").Take(9))
     End Sub
 
     <Fact>
@@ -62,10 +64,13 @@ Public Class GroupTests
             Dim Response = Browser.PostBack(Menu, Browser.Html(Menu), "", "TBEDate", "113/12/31", "DDLBgtDep", "D01", "CBDownLoad", "on", "BtnPrint", "列印")
             Assert.Contains("D01", Site.Rows(Response).Select(Function(r) If(r.Length > 0, r(0), "")))
         Next
-        ' With 辦 the summary goes by whoever handles the documents, in Report02-1.
+        ' With 辦 the summary goes by whoever handles the documents, in Report02-1, each with the budget of the group.
+        Store.Run("Update actMain Set acmWorkUserNo = N'王小明' Where acmNo = 1")
         Dim Path As String = "FrmPrint04.aspx?MenuID=R0403"
         Dim Handled = Browser.PostBack(Path, Browser.Html(Path), "", "TBEDate", "113/12/31", "DDLBgtDep", "D01", "CBDownLoad", "on", "BtnPrint", "列印")
         Assert.Contains("Report02-1", Handled.Content.Headers.GetValues("Content-Disposition").First)
+        Dim Handler = Site.Rows(Handled).First(Function(r) r.Length > 4 AndAlso r(1) = "D01")
+        Assert.Equal({"王小明", "D01", "01", "5000"}, {Handler(0), Handler(1), Handler(2), Handler(4)})
         ' The audit filter leaves out 甲's payment until it is audited; the payment filter keeps only payments.
         Store.Run("Update actPay Set acpIsAudit = '0' Where acmNo = 1")
         Path = "FrmPrint05.aspx?MenuID=R0502"

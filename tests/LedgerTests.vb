@@ -33,6 +33,9 @@ Public Class LedgerTests
         Assert.Equal({"500", "300"}, Line(Rows, "1130001-0-1-1-0").Skip(11).Take(2).Select(Function(c) c.Trim))
         Assert.Equal("結轉(王小明)結轉丁", Line(Rows, "1130021-0-0-0-0")(3))
         Assert.Equal("500", Total(Rows, "本期間合計")(11).Trim)
+        ' Every group, lines or not, comes under its own heading: the title first, the plan's levels named.
+        Assert.Equal(Rows.Where(Function(r) r.Length > 3 AndAlso r(3).Trim = "截至本期間止累計數").Count, Rows.Where(Function(r) r.Length = 1 AndAlso r(0) = "預算控制備查簿").Count)
+        Assert.Contains(Rows, Function(r) r.Length = 1 AndAlso r(0).StartsWith("計畫：一般行政 行政管理"))
     End Sub
 
     <Fact>
@@ -42,15 +45,17 @@ Public Class LedgerTests
         Assert.Equal({"1,000", "800"}, {Total(Rows, "本月( 3月 )合計")(4), Total(Rows, "本月( 3月 )合計")(7)})
         Assert.Equal("500", Total(Rows, "本月( 4月 )合計", "1130001-0-1-1-0")(11).Trim)
         Assert.Equal("1,150", Total(Rows, "截至本月止累計數")(4))
-        ' From 4/1 the period holds only the payment, the year to date everything before it too.
+        ' From 4/1 the period lists only the payment, the year to date totals everything before it too.
         Rows = Site.Rows(Site.Print("R0201", True, "TBBDate", "113/04/01"))
         Assert.Equal("中華民國113年04月01日  至 113年12月31日", Rows(1)(0))
-        Assert.Equal({"500", "1,150"}, {Total(Rows, "本期間合計")(4), Total(Rows, "截至本期間止累計數")(4)})
+        Assert.DoesNotContain(Rows, Function(r) r.Length > 3 AndAlso r(2) = "1130001-0-1-0-0")
+        Assert.Equal({"500", "1,150"}, {Total(Rows, "本期間合計", "1130001-0-1-1-0")(4), Total(Rows, "截至本期間止累計數", "1130001-0-1-1-0")(4)})
     End Sub
 
     <Fact>
     Public Sub Report5ListsThePostagePaid()
-        Dim Rows = Site.Rows(Site.Print("R0105", True, "TBBDate", "113/01/01"))
+        ' The plan comes from the list as "year:code".
+        Dim Rows = Site.Rows(Site.Print("R0105", True, "TBBDate", "113/01/01", "DDLPlan", "113:0101"))
         Dim Paid = Rows.First(Function(r) r.Length > 0 AndAlso r(0) = "1")
         Assert.Equal({"郵電戊", "250", "會計室", "戊公司", "113/05"}, {Paid(2), Paid(3), Paid(4), Paid(5), Paid(7)})
     End Sub

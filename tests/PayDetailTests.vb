@@ -16,18 +16,21 @@ Public Class PayDetailTests
     <Fact>
     Public Sub Report6ListsThePayeesOfOutlay0251()
         Dim Rows = Site.Rows(Site.Print("R0106", True))
-        ' 甲 paid 500; 200 is left of the commitment after the award and 300 of the award.
-        Assert.Equal({"00001", "113", "甲公司", "決標甲", "行政管理", "", "0", "500", "500", "1000"}, Row(Rows, "00001"))
-        Assert.Equal("總計", Row(Rows, "00003")(3))
+        ' 甲 paid 500 of its award of 800, whose contract ends 2024/12/15; 200 is left of the
+        ' commitment after the award and 300 of the award.
+        Dim Line = Row(Rows, "00001")
+        Assert.Equal({"00001", "113", "甲公司", "決標甲", "行政管理", "", "800", "0", "500", "500", "1000"}, Line.Take(6).Concat(Line.Skip(7).Take(5)))
+        Assert.StartsWith("2024/12/15", Line(6))
+        Assert.Equal({"總計", "預算總數 7.3千元"}, {Row(Rows, "00003")(3), Row(Rows, "00003")(12)})
     End Sub
 
     <Fact>
     Public Sub Report7ListsTheSubsidiesByCategory()
         Dim Rows = Site.Rows(Site.Print("R0107", True))
-        ' 乙's 400 went out (300 settled, 100 still prepaid), 200 is still committed, 100 came back.
-        Assert.Equal({"0401002", "　　乙協會", "補助乙", "行政管理", "400", "200", "600", "100"}, Row(Rows, "0401002").Take(8))
+        ' 乙's prepaid 400 was settled as 300 spent and 100 come back; 200 is still committed.
+        Assert.Equal({"0401002", "　　乙協會", "補助乙", "行政管理", "300", "200", "500", "100"}, Row(Rows, "0401002").Take(8))
         Assert.Equal("學生獎助", Row(Rows, "0401")(1))
-        Assert.Equal("600", Row(Rows, "99")(6))
+        Assert.Equal("500", Row(Rows, "99")(6))
     End Sub
 
     <Fact>
@@ -69,7 +72,8 @@ Public Class PayDetailTests
     Public Sub TheSetSplitsEachLineIntoWhatIsReservedPaidAndPrepaid()
         Dim Sql As String = "Select acmNo, acvMoney_Kind, acvMoney_ResFlag, IsNull(acvPrePayFlag, '') As PrePay, acvMoney, IsNull(acvAdjustMoney, 0) As Back From ("
         Dim Whole = Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/12/31", Nothing, 3, 113) & ") EV")
-        Assert.Equal({"1 1 3  200 0", "1 3 1  300 0", "1 11 1 0 500 0", "2 1 2  200 0", "2 11 1 1 100 0", "2 12 1 0 300 100"}, Whole)
+        ' 乙's prepayment of 400 is closed by the 300 settled and the 100 returned.
+        Assert.Equal({"1 1 3  200 0", "1 3 1  300 0", "1 11 1 0 500 0", "2 1 2  200 0", "2 11 1 1 0 0", "2 12 1 0 300 100"}, Whole)
         ' Up to 4/15 the settlement of 4/20 has not happened: the whole prepayment is open.
         Assert.Equal({"2 11 1 1 400 0"}, Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/04/15", "113/04/02", 3, 113) & ") EV Where acmNo = 2 And acvMoney_Kind > 1"))
         ' From 4/2 on, what happened before is left out.
@@ -83,8 +87,8 @@ Public Class PayDetailTests
         ' ShowRpt07 files 乙's subsidy under its code 0401.
         Dim Rpt07 = ReportsClass.ShowRpt07(113, "113/01/01", "113/12/31")
         Dim Line = Rpt07.Select("DataNo = '0401002'").Single
-        Assert.Equal({"　　乙協會", "400", "200", "600", "100"}, {Line("OulName"), Val(Line("Pay")) & "", Val(Line("KeepMoney")) & "", Val(Line("TotalMoney")) & "", Val(Line("ReturnMoney")) & ""})
-        Assert.Equal("600", Rpt07.Select("DataNo = '09'").Single()("TotalMoney"))
+        Assert.Equal({"　　乙協會", "300", "200", "500", "100"}, {Line("OulName"), Val(Line("Pay")) & "", Val(Line("KeepMoney")) & "", Val(Line("TotalMoney")) & "", Val(Line("ReturnMoney")) & ""})
+        Assert.Equal("500", Rpt07.Select("DataNo = '09'").Single()("TotalMoney"))
 
         ' UpdateInspect marks a key once however often it is called, and unmarks it.
         Dim Cmd As New SqlCommand

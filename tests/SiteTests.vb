@@ -3,7 +3,7 @@ Public Class SiteTests
 
     Public Sub New()
         Store.Clear("codDepartName", "codAccKindName", "codTeam", "codBgtSource", "codBizName", "codCtrlDepBiz", "codPlanCode", "codOutlayCode", "bgtBudget")
-        Store.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科')",
+        Store.Run("Insert Into codDepartName Values ('D01', N'會計室'), ('D02', N'總務科'), ('D03', N'圖書館')",
                "Insert Into codAccKindName Values ('1', N'經常門')",
                "Insert Into codTeam Values ('T1', N'第一組'), ('T2', N'第二組')",
                "Insert Into codBgtSource Values (113, '20', N'本年度預算'), (112, '30', N'舊預算')",
@@ -22,7 +22,7 @@ Public Class SiteTests
         For Each Path In {"FrmPrint01.aspx?MenuID=R0101", "FrmPrint02.aspx?MenuID=R0301", "FrmPrint04.aspx?MenuID=R0401", "FrmPrint05.aspx?MenuID=R0501"}
             Dim Page As String = Browser.Html(Path)
             Assert.Equal({"", "D01"}, Site.Options(Page, "DDLBgtDep"))
-            Assert.Equal({"", "D01", "D02"}, Site.Options(Page, "DDLWorkDep"))
+            Assert.Equal({"", "D01", "D02", "D03"}, Site.Options(Page, "DDLWorkDep"))
             Assert.Equal({"", "1"}, Site.Options(Page, "DDLAccKind"))
             Assert.Equal({"", "113:B01"}, Site.Options(Page, "DDLBiz"))
             Assert.Contains("113:0201", Site.Options(Page, "DDLOul"))
@@ -42,6 +42,10 @@ Public Class SiteTests
             Assert.Contains("value=""預計用""", Page)
         Next
         Assert.Equal({"", "113:0201", "113:03"}, Site.Options(Browser.Html("Tab_08_S.aspx"), "DDLOul"))
+        ' FrmPrint05's plans follow "......" and the two 全部 items, also for a unit that has none.
+        Browser.SignIn("D03", 113)
+        Dim Plans As String = Browser.PostBack("FrmPrint05.aspx?MenuID=R0501", Browser.Html("FrmPrint05.aspx?MenuID=R0501"), "DDLBgtDep", "DDLBgtDep", "D03").Content.ReadAsStringAsync.Result
+        Assert.Equal({"", "A", "B"}, Site.Options(Plans, "DDLPlan"))
     End Sub
 
     <Fact>
