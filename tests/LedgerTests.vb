@@ -67,6 +67,8 @@ Public Class LedgerTests
         For Each Menu In {"FrmPrint04.aspx?MenuID=R0401", "FrmPrint04.aspx?MenuID=R0404", "FrmPrint04.aspx?MenuID=R0405", "FrmPrint05.aspx?MenuID=R0504", "FrmPrint05.aspx?MenuID=R0505"}
             Dim Rows = Site.Rows(Browser.PostBack(Menu, Browser.Html(Menu), "", "TBBDate", "113/01/01", "TBEDate", "113/12/31", "DDLBgtDep", "D01", "CBDownLoad", "on", "BtnPrint", "列印"))
             Assert.Contains("()付款甲", Line(Rows, "1130001-0-1-1-0"))
+            ' The heading takes the title from the first of the group's rows that has one.
+            Assert.Contains(Rows(0)(0), {"預算控制備查簿", "動支資料明細表"})
         Next
         ' The order flag titles FrmPrint05's ledger 動支資料明細表 and orders it by number.
         Dim Path As String = "FrmPrint05.aspx?MenuID=R0501"
