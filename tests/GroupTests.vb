@@ -69,8 +69,8 @@ Public Class GroupTests
         Dim Path As String = "FrmPrint04.aspx?MenuID=R0403"
         Dim Handled = Browser.PostBack(Path, Browser.Html(Path), "", "TBEDate", "113/12/31", "DDLBgtDep", "D01", "CBDownLoad", "on", "BtnPrint", "列印")
         Assert.Contains("Report02-1", Handled.Content.Headers.GetValues("Content-Disposition").First)
-        Dim Handler = Site.Rows(Handled).First(Function(r) r.Length > 4 AndAlso r(1) = "D01")
-        Assert.Equal({"王小明", "D01", "01", "5000"}, {Handler(0), Handler(1), Handler(2), Handler(4)})
+        Dim D01 = Site.Rows(Handled).Where(Function(r) r.Length > 4 AndAlso r(1) = "D01")
+        Assert.Equal({"王小明 D01 01 5000", "王小明 D01 0101 5000"}, D01.Select(Function(r) String.Join(" ", r(0), r(1), r(2), r(4))))
         ' The audit filter leaves out 甲's payment until it is audited; the payment filter keeps only payments.
         Store.Run("Update actPay Set acpIsAudit = '0' Where acmNo = 1")
         Path = "FrmPrint05.aspx?MenuID=R0502"

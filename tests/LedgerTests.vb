@@ -54,8 +54,12 @@ Public Class LedgerTests
 
     <Fact>
     Public Sub Report5ListsThePostagePaid()
-        ' The plan comes from the list as "year:code".
-        Dim Rows = Site.Rows(Site.Print("R0105", True, "TBBDate", "113/01/01", "DDLPlan", "113:0101"))
+        ' The plan, picked after the unit, comes from its list as "year:code".
+        Dim Browser As New Site
+        Browser.SignIn("D01", 113)
+        Dim Path As String = "FrmPrint01.aspx?MenuID=R0105"
+        Dim Page As String = Browser.PostBack(Path, Browser.Html(Path), "DDLBgtDep", "DDLBgtDep", "D01").Content.ReadAsStringAsync.Result
+        Dim Rows = Site.Rows(Browser.PostBack(Path, Page, "", "DDLPlan", "113:0101", "TBBDate", "113/01/01", "TBEDate", "113/12/31", "CBDownLoad", "on", "BtnPrint", "列印"))
         Dim Paid = Rows.First(Function(r) r.Length > 0 AndAlso r(0) = "1")
         Assert.Equal({"郵電戊", "250", "會計室", "戊公司", "113/05"}, {Paid(2), Paid(3), Paid(4), Paid(5), Paid(7)})
     End Sub
