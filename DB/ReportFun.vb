@@ -7,7 +7,7 @@ Namespace DB.LSBAct.DAT
         ' EDateStr. acvMoney_Kind tells the piece: 1 what a commitment line (actVisa) still holds,
         ' 2 what a level-1 line (actVisa1) holds, 3 what an award (actVisa2) has not yet paid,
         ' 11 a payment (actPayVisa, a prepayment when acvPrePayFlag is "1") less what its
-        ' settlements took, 12 a settlement or return (actPayVisa1; acvAdjustMoney is the money
+        ' settlements took and returned, 12 a settlement or return (actPayVisa1; acvAdjustMoney is the money
         ' returned). A commitment or level-1 line's own row is flagged acvMoney_ResFlag 3 when
         ' awards took from it (what it holds is then 標餘款), else 2; every other row 1. Document
         ' levels that a row does not reach are 0, payment parts NULL. VMoney ... PV1Money are the

@@ -58,7 +58,9 @@ Public Class PayDetailTests
         Dim Boxes = Regex.Matches(Page, "name=""(DataGrid1[^""]*CBdgSelect)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList
         Assert.Equal(3, Boxes.Count)
         Assert.Equal(3, Regex.Matches(Page, "<td>0</td>\s*<td>&nbsp;</td>|<td>0</td>\s*<td>113</td>").Count)
-        Page = Browser.PostBack("Tab_08_S.aspx", Page, "", "DDLOul", "113:0251", Boxes(2), "on", "BtnSave", "儲存").Content.ReadAsStringAsync.Result
+        ' The rows of one document come in no set order: tick the payment's own row, of 500.
+        Dim Payment As String = Regex.Match(Regex.Match(Page, "<tr>(?:(?!</tr>).)*500\.0000.*?</tr>", RegexOptions.Singleline).Value, "name=""(DataGrid1[^""]*CBdgSelect)""").Groups(1).Value
+        Page = Browser.PostBack("Tab_08_S.aspx", Page, "", "DDLOul", "113:0251", Payment, "on", "BtnSave", "儲存").Content.ReadAsStringAsync.Result
         Assert.Equal(1, CInt(ToolsFun.MsDbFun.GetDbVal("Select Count(*) From RptDtl08 Where acmYear = 113 And acmNo = 1 And acpPayNo = 1 And inspect = 1")))
         Assert.Equal({"行政管理", "500", "500", "決標甲", "甲公司"}, Site.Rows(Site.Print("R0108", True)).Last.Take(5))
 
