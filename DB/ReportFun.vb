@@ -9,7 +9,8 @@ Namespace DB.LSBAct.DAT
         ' 11 a payment (actPayVisa, a prepayment when acvPrePayFlag is "1") less what its
         ' settlements took and returned, 12 a settlement or return (actPayVisa1; acvAdjustMoney is the money
         ' returned). A commitment or level-1 line's own row is flagged acvMoney_ResFlag 3 when
-        ' awards took from it (what it holds is then 標餘款), else 2; every other row 1. Document
+        ' awards took from it (what it holds is then 標餘款), a commitment line's 2 when level-1
+        ' lines took from it (its money went on to them), else 1; every other row 1. Document
         ' levels that a row does not reach are 0, payment parts NULL. VMoney ... PV1Money are the
         ' amounts of the lines above it.
 
@@ -60,11 +61,11 @@ Namespace DB.LSBAct.DAT
             Dim Parts As New List(Of String)
             If UserRes1Flag Then Parts.Add(Row("V.acmYear, V.acmNo, V.acmNo, 0, 0, V.acvNo, 0, 0, " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " &
                 "V.acvOutlayYear, V.acvOutlayCode, V.acvPlanCode, " & Lines & "V.acvMemo, V.acvMoney" & Taken(Kind1Res2_3_11Flag, LevelOne & " + " & Awards("0", "0") & " + " & Paid("0", "0", "0", "0")) & ", " & NM & ", 1, " &
-                "(Case When " & Awards("0", "0") & " <> 0 Then 3 Else 2 End), CAST(NULL AS char(1)), M.acmPayName, M.acmWorkUnitNo, " & ND & ", " & ND & ", " & ND & ", " & ND & ", V.acvMoney, " & NM & ", " & NM & ", " & NM & ", " & NM,
+                "(Case When " & Awards("0", "0") & " <> 0 Then 3 When " & LevelOne & " <> 0 Then 2 Else 1 End), CAST(NULL AS char(1)), M.acmPayName, M.acmWorkUnitNo, " & ND & ", " & ND & ", " & ND & ", " & ND & ", V.acvMoney, " & NM & ", " & NM & ", " & NM & ", " & NM,
                 " From actVisa V Join actMain M On M.acmYear = V.acmYear And M.acmNo = V.acmNo Where 1 = 1" & Within("M.acmMarkDate") & Year & Passed("M.acmPassMod")))
             Parts.Add(Row("X.acmYear, X.acmNo, X.acmNo, X.acmNo1, 0, X.acvNo, X.acvNo1, 0, " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " &
                 Plan & "IsNull(V1.acvPlanCode, V.acvPlanCode), " & Lines & "X.acvMemo, X.acvMoney" & Taken(Kind2Res3_11Flag, Awards("X.acmNo1", "X.acvNo1") & " + " & Paid("X.acmNo1", "X.acvNo1", "0", "0")) & ", " & NM & ", 2, " &
-                "(Case When " & Awards("X.acmNo1", "X.acvNo1") & " <> 0 Then 3 Else 2 End), CAST(NULL AS char(1)), IsNull(M1.acmPayName, M.acmPayName), IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo), M1.acmMarkDate, " & ND & ", " & ND & ", " & ND & ", V.acvMoney, X.acvMoney, " & NM & ", " & NM & ", " & NM,
+                "(Case When " & Awards("X.acmNo1", "X.acvNo1") & " <> 0 Then 3 Else 1 End), CAST(NULL AS char(1)), IsNull(M1.acmPayName, M.acmPayName), IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo), M1.acmMarkDate, " & ND & ", " & ND & ", " & ND & ", V.acvMoney, X.acvMoney, " & NM & ", " & NM & ", " & NM,
                 " From actVisa1 X" & Line & " Join actVisa1 V1 On V1.acmYear = X.acmYear And V1.acmNo = X.acmNo And V1.acvNo = X.acvNo And V1.acmNo1 = X.acmNo1 And V1.acvNo1 = X.acvNo1 " &
                 " Join actMain1 M1 On M1.acmYear = X.acmYear And M1.acmNo = X.acmNo And M1.acmNo1 = X.acmNo1 Where 1 = 1" & Within("M1.acmMarkDate") & Year & Passed("M1.acmPassMod")))
             Parts.Add(Row("X.acmYear, X.acmNo, X.acmNo, X.acmNo1, X.acmNo2, X.acvNo, X.acvNo1, X.acvNo2, " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " & NI & ", " &
@@ -234,7 +235,7 @@ Namespace DB.LSBAct.DAT
                 "Cast(0 As float) As 執行率, Cast(0 As float) As 流入百分比, Cast(0 As float) As 流出百分比, Cast(Null As nvarchar(200)) As 流入流出說明, " &
                 "IsNull(Sum(F.Alloc), 0) As 累計分配數, IsNull(Sum(F.Paid), 0) As 實支數, IsNull(Sum(F.PrePaid), 0) As 暫付數, IsNull(Sum(F.Visa), 0) As 會簽數, " &
                 "IsNull(Sum(F.Surplus), 0) As 標餘款, IsNull(Sum(F.Awarded), 0) As 決標數, IsNull(Sum(F.AwardOpen), 0) As 決標未執行數, IsNull(Sum(F.Back), 0) As 繳回款"
-            SQL = " Select " & If(TopCnt > 0, "Top " & TopCnt & " ", "") & String.Join("", Named.Select(Function(k) k & ", ")) & Sums & " From (" & Facts & ") F" & Joins &
+            SQL = " Select " & If(TopCnt > 0 AndAlso Not Keys.Contains("F.acmWorkUserNo"), "Top " & TopCnt & " ", "") & String.Join("", Named.Select(Function(k) k & ", ")) & Sums & " From (" & Facts & ") F" & Joins &
                 If(Keys.Count > 0, " Group By " & String.Join(", ", Keys) & " Order By " & String.Join(", ", Keys), "")
             ' SelectField names the plan as CP and the code year bare, as in a plan-grouped query.
             If SelectField <> "" Then
@@ -256,6 +257,10 @@ Namespace DB.LSBAct.DAT
                     Next
                     Table.Rows.Remove(Budget)
                 Next
+                ' With 辦, 筆數 counts the rows after that step.
+                While TopCnt > 0 AndAlso Table.Rows.Count > TopCnt
+                    Table.Rows.RemoveAt(TopCnt)
+                End While
             End If
             Return Table
         End Function

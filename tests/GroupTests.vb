@@ -71,6 +71,9 @@ Public Class GroupTests
         Assert.Contains("Report02-1", Handled.Content.Headers.GetValues("Content-Disposition").First)
         Dim D01 = Site.Rows(Handled).Where(Function(r) r.Length > 4 AndAlso r(1) = "D01")
         Assert.Equal({"王小明 D01 01 5000", "王小明 D01 0101 5000"}, D01.Select(Function(r) String.Join(" ", r(0), r(1), r(2), r(4))))
+        ' 筆數 counts the handlers' rows, each with its budget.
+        Dim First = Site.Rows(Browser.PostBack(Path, Browser.Html(Path), "", "TBEDate", "113/12/31", "DDLBgtDep", "D01", "TBMaxRec", "1", "CBDownLoad", "on", "BtnPrint", "列印"))
+        Assert.Equal({"王小明 D01 01 5000"}, First.Where(Function(r) r.Length > 4 AndAlso r(1) = "D01").Select(Function(r) String.Join(" ", r(0), r(1), r(2), r(4))))
         ' The audit filter leaves out 甲's payment until it is audited; the payment filter keeps only payments.
         Store.Run("Update actPay Set acpIsAudit = '0' Where acmNo = 1")
         Path = "FrmPrint05.aspx?MenuID=R0502"

@@ -35,9 +35,12 @@ Public Class PayDetailTests
 
     <Fact>
     Public Sub Report9ListsWhatTheNextYearCarriesOn()
+        ' 1140004 carries 1130002 on, which had no award: 乙's 200 still committed is kept too.
+        Store.Run("Insert Into actMain (acmYear, acmNo, acmWordNum, acmPayName, acmMemo, acmMarkDate, acmBgtUnitNo, acmWorkUnitNo, acmPassMod, acmBgtKind, acmbgtYear, acmbgtacmNo) " &
+                  "Values (114, 4, '1140004', N'乙協會', N'保留乙', '2025/1/5', 'D02', 'D02', 1, '1', 113, 2)")
         Dim Rows = Site.Rows(Site.Print("R0109", True))
         Assert.Equal({"1", "1140003", "113", "保留甲", "甲公司"}, Row(Rows, "1").Take(5))
-        Assert.Equal("500", Row(Rows, "1")(11))
+        Assert.Equal({"500", "200"}, {Row(Rows, "1")(11), Row(Rows, "2")(11)})
     End Sub
 
     <Fact>
@@ -75,13 +78,17 @@ Public Class PayDetailTests
         Dim Sql As String = "Select acmNo, acvMoney_Kind, acvMoney_ResFlag, IsNull(acvPrePayFlag, '') As PrePay, acvMoney, IsNull(acvAdjustMoney, 0) As Back From ("
         Dim Whole = Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/12/31", Nothing, 3, 113) & ") EV")
         ' 乙's prepayment of 400 is closed by the 300 settled and the 100 returned.
-        Assert.Equal({"1 1 3  200 0", "1 3 1  300 0", "1 11 1 0 500 0", "2 1 2  200 0", "2 11 1 1 0 0", "2 12 1 0 300 100"}, Whole)
+        Assert.Equal({"1 1 3  200 0", "1 3 1  300 0", "1 11 1 0 500 0", "2 1 1  200 0", "2 11 1 1 0 0", "2 12 1 0 300 100"}, Whole)
         ' Up to 4/15 the settlement of 4/20 has not happened: the whole prepayment is open.
         Assert.Equal({"2 11 1 1 400 0"}, Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/04/15", "113/04/02", 3, 113) & ") EV Where acmNo = 2 And acvMoney_Kind > 1"))
         ' From 4/2 on, what happened before is left out.
         Assert.Empty(Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/12/31", "113/04/02", 3, 113) & ") EV Where acmNo = 1"))
         ' Only the payments and settlements have passed states 6 and 7.
         Assert.Equal({"1 11", "2 11", "2 12"}, Lines("Select acmNo, acvMoney_Kind From (" & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/12/31", Nothing, 3, 113, , , , , , "6,7") & ") EV"))
+        ' A level-1 line of 100 takes from 乙's line, whose own row (2) then holds the 100 left.
+        Store.Run("Insert Into actMain1 (acmYear, acmNo, acmNo1, acmMarkDate, acmPassMod) Values (113, 2, 1, '2024/4/6', 2)",
+                  "Insert Into actVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acvMoney) Values (113, 2, 1, 1, 1, 100)")
+        Assert.Equal({"2 1 2  100 0", "2 2 1  100 0"}, Lines(Sql & DB.LSBAct.DAT.ReportFun.GetPayDetailSQL("113/12/31", Nothing, 3, 113) & ") EV Where acmNo = 2 And acvMoney_Kind < 10"))
     End Sub
 
     <Fact>
