@@ -114,7 +114,7 @@ Public Class RptPayBook
     End Sub
     Public Sub Dispose()
         MsDbFun.CloseConn(objCn)
-        objDT.Dispose()
+        If objDT IsNot Nothing Then objDT.Dispose()
         objNewDT.Dispose()
     End Sub
     WriteOnly Property SetDataTable() As DataTable
@@ -177,6 +177,7 @@ Public Class RptPayBook
             strAllList = ReportFun.CreatePayDetailTmpDT(strEDate, , 2, StrFun.atoi(intAcmYear), , , , , , "##TA01", objCn)
             strBudgetList = ReportFun.CreatePayDetailTmpDT(strEDate, strBDate, 2, StrFun.atoi(intAcmYear), , , , , , "##TB01", objCn)
             objMasterDT = ReportFun.GetPayGroupDT(GroupOrder & "群", strEDate, , StrFun.atoi(intAcmYear), , StrFun.atoi(intAcvOutlayYear), strAcvBgtSourCode, strAcvAccKind, strAcmBgtUnitNo, strAcmWorkUnitNo, strAcvBizCode, strplnPlanCode, stroulOutlayCode, stracmWorkUserNo, strAcmMemo, strAcmPayName, strAcmWordNum, strAcmProdCaseNum, , , , , , strPlnLevel, StrOulLevel, 2, , , -1, -1, , True, True, True, True, True, ShowLevelFlag, , 3, intTopCnt, False, strAccNoFlag, strBgtKind, strBudgetList, objCn)
+            If GetPayBook Is Nothing Then GetPayBook = objMasterDT Else GetPayBook.Merge(objMasterDT)
         Next
     End Function
     Private Function GetDateWithFormat(ByVal parDate As String, Optional ByVal parGetFirstDate As Boolean = False) As String

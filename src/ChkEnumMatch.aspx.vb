@@ -15,7 +15,7 @@ Partial Public Class ReportsClass
         ' Returns three sums in one string joined by ';'. First come budgets without source code
         ' 20/30/40/50, then budgets with one of those codes, both leaving out kinds 1, 2 and 4.
         ' Last comes kind 4 alone. Readers of this column must split it.
-        pSQL += " CONVERT(VARCHAR(20),SUM(CASE WHEN bgtBgtSourceCode NOT IN ('20','30','40','50') AND ISNULL(bgtKind,'0') NOT IN ('1','2','4') THEN bgtMoney ELSE 0 END))+';'+CONVERT(VARCHAR(20),SUM(CASE WHEN bgtBgtSourceCode     IN ('20','30','40','50') AND ISNULL(bgtKind,'0') NOT IN ('1','2','4') THEN bgtMoney ELSE 0 END))+';'+CONVERT(VARCHAR(20),SUM(CASE WHEN bgtKind='4' THEN bgtMoney ELSE 0 END)) FROM   bgtBudget B"
+        pSQL += " CONVERT(VARCHAR(20),SUM(CASE WHEN ISNULL(bgtBgtSourceCode,'') NOT IN ('20','30','40','50') AND ISNULL(bgtKind,'0') NOT IN ('1','2','4') THEN bgtMoney ELSE 0 END))+';'+CONVERT(VARCHAR(20),SUM(CASE WHEN bgtBgtSourceCode     IN ('20','30','40','50') AND ISNULL(bgtKind,'0') NOT IN ('1','2','4') THEN bgtMoney ELSE 0 END))+';'+CONVERT(VARCHAR(20),SUM(CASE WHEN bgtKind='4' THEN bgtMoney ELSE 0 END)) FROM   bgtBudget B"
         pSQL += " WHERE "
         ' This cutoff date and year 96 recur in every budget subquery and in the voucher filter;
         ' they must change together.
@@ -158,9 +158,9 @@ Partial Public Class ReportsClass
         pSQL += " )))"
         pSQL += " ),0) AS 累計分配數"
         pSQL += " ,* FROM ( SELECT "
-        ' TOP is what lets this derived table carry its own ORDER BY in SQL Server. It keeps only
-        ' the first 90 groups in that order, and the outer ORDER BY then sets the order returned.
-        pSQL += "  TOP 90"
+        ' TOP is what lets this derived table carry its own ORDER BY in SQL Server. 100 PERCENT
+        ' keeps every group, and the outer ORDER BY then sets the order returned.
+        pSQL += "  TOP 100 PERCENT"
         ' Actual and advance payments differ only by the prepay flag. Both need kind 11 or above
         ' and a voucher year equal to the pay year, where acpPayYear1 is taken before acpPayYear.
         pSQL += " acmBgtUnitNo,acvOutlayYear,CP.plnPlanCode AS plnPlanCode,acvAccKind,acvBizCode,oulOutlayCode,SUM((CASE WHEN ISNULL(acvPrePayFlag,'0')<>'1' AND acvMoney_Kind>=11 AND acmYear=IsNull(acpPayYear1, acpPayYear)  THEN EV.acvMoney ELSE 0 END)) AS 實支數"

@@ -716,7 +716,7 @@ Public Class FrmPrint01
                 ' No rows shows a message and returns before the shared output below.
                 If ShowRpt.Rows.Count > 0 Then FileName = "DataNo" Else WebMsgFun.Show("無資料可列印。") : Return
             Catch ex As Exception
-                WebMsgFun.Show(ex.Message)
+                WebMsgFun.Show(ex.Message) : Return
             End Try
             ShowName = "Report06.xls"
             TempFileName = ""
@@ -775,8 +775,11 @@ Public Class FrmPrint01
             ' Report 9 gets its own open connection, which is closed right after the call.
             CurDBConn = NewConn(Nothing, Nothing)
             CurDBConn.Open()
-            ShowRpt = ReportsClass.ShowRpt09(intDefYear, Nothing, Me.TBBDate.Text, Me.TBEDate.Text, Nothing, 0, Nothing, CurDBConn)
-            CloseConn(CurDBConn)
+            Try
+                ShowRpt = ReportsClass.ShowRpt09(intDefYear, Nothing, Me.TBBDate.Text, Me.TBEDate.Text, Nothing, 0, Nothing, CurDBConn)
+            Finally
+                CloseConn(CurDBConn)
+            End Try
             ShowName = "Report09.xls"
             FileName = "DataNo"
             TempFileName = ""
@@ -1022,7 +1025,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("plnPlanCode") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acvPlanCode Like '" & PayBook.Rows(k)("plnPlanCode") & "%'"
-                                Dim dtH As DataTable = DB.BasicData.DAT.BasicDataDT.GetPlanDT("", PayBook.Rows(k)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and " & PayBook.Rows(k)("plnPlanCode") & " Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
+                                Dim dtH As DataTable = DB.BasicData.DAT.BasicDataDT.GetPlanDT("", PayBook.Rows(k)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and '" & Replace(PayBook.Rows(k)("plnPlanCode") & "", "'", "''") & "' Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
                                 strMyPlanName = ""
                                 If PayBook.Rows(k)("acvOutlayYear") < intDefYear Then strMyPlanName += "(" & PayBook.Rows(k)("acvOutlayYear") & ")"
                                 ' dtH rows map in order to the plan name and to names 1–3. Row 0
@@ -1243,14 +1246,14 @@ Public Class FrmPrint01
                                 ' period. The cumulative query further down passes -1 as the begin
                                 ' month instead.
                                 PayKeep = DB.LSBAct.DAT.ReportFun.GetPayGroupDT(Nothing, ShowRealEd, ShowRealBg, atoi(intDefYear), Nothing, _
-                                                                                atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
-                                                                                strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
+                                                                                atoi(strMyOulYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
+                                                                                strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
                                                                                 False, False, False, False, Nothing, Nothing, Nothing, 1, Nothing, Nothing, _
                                                                                 DateAndTime.Month(ShowRealEd), DateAndTime.Month(ShowRealBg), Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", _
                                                                                 Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
                                 PayKeepReal = DB.LSBAct.DAT.ReportFun.GetPayGroupDT(Nothing, ShowRealEd, ShowRealBg, atoi(intDefYear), Nothing, _
-                                                                                atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
-                                                                                strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
+                                                                                atoi(strMyOulYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
+                                                                                strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
                                                                                 False, False, False, False, Nothing, Nothing, Nothing, 1, Nothing, Nothing, _
                                                                                 DateAndTime.Month(ShowRealEd), DateAndTime.Month(ShowRealBg), Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", _
                                                                                 Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -1292,7 +1295,7 @@ Public Class FrmPrint01
                                 rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                                 rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")
                                 rowPayKeep("動支金額") = Format(Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
-                                rowPayKeep("暫付日期") = Format(Val(rowPayKeep("動支編號") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
+                                rowPayKeep("暫付日期") = Format(Val(PayKeep.Rows(0)("累計分配數") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
                                 rowPayKeep("暫付金額") = Format(Val(PayKeep.Rows(0)("暫付數") & ""), "#,#")
                                 rowPayKeep("實支日期") = Format(Val(PayKeep.Rows(0)("繳回款") & ""), "#,#")
                                 rowPayKeep("實支金額") = Format(Val(PayKeepReal.Rows(0)("實支數") & ""), "#,#")
@@ -1301,8 +1304,8 @@ Public Class FrmPrint01
                                 rowPayKeep("動支餘額") = Format(Val(PayKeep.Rows(0)("會簽數") & "") - Val(PayKeep.Rows(0)("實支數") & "") - Val(PayKeep.Rows(0)("暫付數") & ""), "#,#")
                                 ReturnDT.Rows.Add(rowPayKeep)
                                 PayKeep = DB.LSBAct.DAT.ReportFun.GetPayGroupDT(Nothing, ShowRealEd, Nothing, atoi(intDefYear), DDLTeamName.SelectedValue, _
-                                            atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
-                                            strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
+                                            atoi(strMyOulYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
+                                            strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
                                             False, False, False, False, Nothing, Nothing, Nothing, 1, Nothing, Nothing, _
                                             DateAndTime.Month(ShowRealEd), -1, Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", _
                                             Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -1338,7 +1341,7 @@ Public Class FrmPrint01
                                 rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                                 rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")
                                 rowPayKeep("動支金額") = Format(Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
-                                rowPayKeep("暫付日期") = Format(Val(rowPayKeep("動支編號") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
+                                rowPayKeep("暫付日期") = Format(Val(PayKeep.Rows(0)("累計分配數") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
                                 rowPayKeep("暫付金額") = Format(Val(PayKeep.Rows(0)("暫付數") & ""), "#,#")
                                 rowPayKeep("實支日期") = Format(Val(PayKeep.Rows(0)("繳回款") & ""), "#,#")
                                 rowPayKeep("實支金額") = Format(Val(PayKeep.Rows(0)("實支數") & ""), "#,#") & " "
@@ -1354,8 +1357,8 @@ Public Class FrmPrint01
                         rowPayKeep = ReturnDT.NewRow
                         intStartMonth = intStartMonth + 1
                         PayKeep = DB.LSBAct.DAT.ReportFun.GetPayGroupDT(Nothing, ShowRealEd, ShowRealBg, atoi(intDefYear), Nothing, _
-                                                atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
-                                                strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
+                                                atoi(strMyOulYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
+                                                strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
                                                 False, False, False, False, Nothing, Nothing, Nothing, 1, Nothing, Nothing, _
                                                 DateAndTime.Month(ShowRealEd), DateAndTime.Month(ShowRealBg), Nothing, True, True, True, True, True, 1, Nothing, 3, 0, True, "0", "-1", _
                                                 Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -1392,7 +1395,7 @@ Public Class FrmPrint01
                         rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                         rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")
                         rowPayKeep("動支金額") = Format(Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
-                        rowPayKeep("暫付日期") = Format(Val(rowPayKeep("動支編號") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
+                        rowPayKeep("暫付日期") = Format(Val(PayKeep.Rows(0)("累計分配數") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
                         rowPayKeep("暫付金額") = Format(Val(PayKeep.Rows(0)("暫付數") & ""), "#,#")
                         rowPayKeep("實支日期") = Format(Val(PayKeep.Rows(0)("繳回款") & ""), "#,#")
                         rowPayKeep("實支金額") = Format(Val(PayKeep.Rows(0)("實支數") & ""), "#,#") & " "
@@ -1401,8 +1404,8 @@ Public Class FrmPrint01
                         ReturnDT.Rows.Add(rowPayKeep)
 
                         PayKeep = DB.LSBAct.DAT.ReportFun.GetPayGroupDT(Nothing, ShowRealEd, Nothing, atoi(intDefYear), Nothing, _
-                                                                atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
-                                                                strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
+                                                                atoi(strMyOulYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, _
+                                                                strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Nothing, Nothing, Nothing, Nothing, _
                                                                 False, False, False, False, Nothing, Nothing, Nothing, 1, Nothing, Nothing, _
                                                                 DateAndTime.Month(ShowRealEd), -1, Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", _
                                                                 Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -1440,7 +1443,7 @@ Public Class FrmPrint01
                         rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                         rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")
                         rowPayKeep("動支金額") = Format(Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
-                        rowPayKeep("暫付日期") = Format(Val(rowPayKeep("動支編號") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
+                        rowPayKeep("暫付日期") = Format(Val(PayKeep.Rows(0)("累計分配數") & "") - Val(PayKeep.Rows(0)("標餘款") & "") - Val(PayKeep.Rows(0)("會簽數") & ""), "#,#")
                         rowPayKeep("暫付金額") = Format(Val(PayKeep.Rows(0)("暫付數") & ""), "#,#")
                         rowPayKeep("實支日期") = Format(Val(PayKeep.Rows(0)("繳回款") & ""), "#,#")
                         rowPayKeep("實支金額") = Format(Val(PayKeep.Rows(0)("實支數") & ""), "#,#") & " "

@@ -444,6 +444,7 @@ Public Class FrmPrint02
             ' One connection serves every GetAllPlanName call in the loop and is closed after it.
             Dim tmpCn As SqlConnection = NewConn(Nothing, Nothing)
             tmpCn.Open()
+            Try
             ' Only these display columns are added; PlanName_I, PlanName_O and the _I/_O source
             ' columns must already be in the table GetReport11DT returns, or the assignments below
             ' throw.
@@ -472,7 +473,9 @@ Public Class FrmPrint02
                 dblTotalIn += Val(dtbRpt.Rows(i)("bgtMoney_I") & "")
                 dblTotalOut += Val(dtbRpt.Rows(i)("bgtMoney_O") & "")
             Next
+            Finally
             Call CloseConn(tmpCn)
+            End Try
             ' RptFlag becomes two digits in the template name: "2" gives "Report02.xls".
             Call ShowExcelObj.ShowExcel(dtbRpt, "Report" & Format(Val(strRptFlag), "0#") & ".xls", Nothing, True, Nothing, True, Nothing, 1, 0, "1", Nothing, Nothing, Nothing)
         End If
@@ -620,9 +623,9 @@ Public Class FrmPrint02
             ' with end 0 spans 3 to 99 and gets them, level 2 with end 3 does not.
             If tmpDBDT.Rows(idx).Item("plnLevel") > 1 Then
                 ' rtnStr starts as Nothing, which VB compares equal to "", so the first name gets
-                ' no leading line break.
+                ' no leading join flag.
                 If rtnStr <> "" Then
-                    rtnStr = rtnStr & vbLf
+                    rtnStr = rtnStr & parJoinFlag
                 End If
 
                 '判斷計畫是否為支出或是收入計畫

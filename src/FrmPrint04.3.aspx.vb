@@ -24,7 +24,7 @@ Partial Public Class FrmPrint04
     Private Sub LoadPlanData()
 
         ' The month and day are not zero-padded. For example, year 112 in March gives "2023/3/…".
-        Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
+        Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Math.Min(Date.Today.Day, Date.DaysInMonth(intDefYear + 1911, Date.Today.Month))
 
         If strModFlag = "2" Then
             SetItems(DDLPlan, GetDepPlanDT(Nothing, intDefYear, Nothing, Nothing, dtApplDate, 1, ":", False, 2, Nothing, Nothing, False, False), "......", Nothing, False, True)
@@ -63,7 +63,7 @@ Partial Public Class FrmPrint04
                     End If
                 End If
 
-                Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
+                Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Math.Min(Date.Today.Day, Date.DaysInMonth(intDefYear + 1911, Date.Today.Month))
 
                 SetItems(DDLOul, GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, " & _
                                      "A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", _
@@ -91,7 +91,7 @@ Partial Public Class FrmPrint04
                     End If
                 End If
 
-                Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
+                Dim dtApplDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Math.Min(Date.Today.Day, Date.DaysInMonth(intDefYear + 1911, Date.Today.Month))
 
                 SetItems(DDLOul, GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, " & _
                                      "A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", _

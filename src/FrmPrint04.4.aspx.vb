@@ -26,6 +26,7 @@ Partial Class FrmPrint04
         ' earlier years.
         Dim tmpPlanKind As Integer = -1         'A:全部 B:以前年度
 
+        Try
         '查詢起迄日期
         TBBDate.Text = WebDateFun.StrToDate(TBBDate.Text, 1)
         ' The begin date is reformatted only when a date was entered. The end date always goes
@@ -351,8 +352,6 @@ Partial Class FrmPrint04
             End If
         End If
 
-        Try
-
         Catch Sqlerr As SqlClient.SqlException
             ' 208 is SQL Server's invalid object name error. When the missing name contains '_T,
             ' the message tells the user the period data changed and asks for a reprint.
@@ -361,7 +360,7 @@ Partial Class FrmPrint04
             Else
                 WebMsgFun.Show(Sqlerr.Message)
             End If
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             WebMsgFun.Show(ex.Message)
         End Try
 

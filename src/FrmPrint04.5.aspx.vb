@@ -109,6 +109,7 @@ Partial Public Class FrmPrint04
         Dim MyConn As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
 
         MyConn.Open()
+        Try
         For mTmpMonth = bMon To cMon
             If CBMonthly.Checked = True Then
                 If mTmpMonth = bMon Then
@@ -235,7 +236,7 @@ Partial Public Class FrmPrint04
                                 ' A.plnPlanCode + '%', keeping plans whose code is a prefix of
                                 ' it. The first row returned goes to 計畫名稱 and the next three
                                 ' to 計畫名稱1..3; any further rows are ignored.
-                                tmpdt = BasicDataDT.GetPlanDT("", mydt.Rows(k)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and " & mydt.Rows(k)("plnPlanCode") & " Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
+                                tmpdt = BasicDataDT.GetPlanDT("", mydt.Rows(k)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and '" & Replace(mydt.Rows(k)("plnPlanCode") & "", "'", "''") & "' Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
                                 strMyPlanName = "" : strMyPlanName1 = "" : strMyPlanName2 = "" : strMyPlanName3 = ""
                                 ' Groups whose outlay year is earlier than intDefYear get
                                 ' "(year)" in front of the plan name.
@@ -280,9 +281,9 @@ Partial Public Class FrmPrint04
                 tmpCaleSQL = tmpCaleSQL & "  acmMonth <= " & CStr(Month(CDate(tmpEDate)))
 
                 mydt10.DefaultView.RowFilter = tmpCaleSQL
-                ' Per-group reset. c1Value, tmpEndKey and myrow1 are not reset here, so they
-                ' carry over from the previous group and month.
-                myValue = 0 : tmpAllID = "" : myLeftNum = -1
+                ' Per-group reset. tmpEndKey and myrow1 are not reset here, so they carry over
+                ' from the previous group and month.
+                myValue = 0 : tmpAllID = "" : myLeftNum = -1 : c1Value = ""
                 newdr = mydt10.DefaultView
                 If mydt10.DefaultView.Count > 0 Then
                     ' One group number per group per month. "00#" gives 1 as "001" and 12 as
@@ -502,11 +503,10 @@ Partial Public Class FrmPrint04
                                 Else
                                     '在第一筆資料時改用此方式判斷1/1 and 01/01 則為第一筆又為0才不丟回
                                     '01/01/1 or  > 0 and 第一筆至少前一筆為01/01
-                                    If tmpCDate.IndexOf("01/01") > 0 OrElse tmpCDate.IndexOf("1/1") > 0 OrElse tmpCDate.IndexOf("1/01") > 0 OrElse tmpCDate.IndexOf("01/1") > 0 Then
+                                    If tmpCDate.EndsWith("/01/01") OrElse tmpCDate.EndsWith("/1/1") OrElse tmpCDate.EndsWith("/1/01") OrElse tmpCDate.EndsWith("/01/1") Then
                                         ' This is a text match on tmpCDate, not a date
-                                        ' comparison. Any start text containing one of these
-                                        ' pieces after its first character passes, e.g.
-                                        ' "105/1/15" contains "1/1".
+                                        ' comparison. A start text ending in one of these
+                                        ' pieces passes, e.g. "105/1/1", but not "105/1/15".
                                         newdt.Rows.Add(myrow)
                                     Else
                                         ' Otherwise the first row of such a commitment is kept
@@ -525,12 +525,12 @@ Partial Public Class FrmPrint04
                         If i = mydt10.DefaultView.Count - 1 Then
                             ' Runs only after the last detail row of a group. It queries the
                             ' period from tmpCDate to tmpEDate with both months.
-                            mydt2 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
+                            mydt2 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
                                         Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked,
                                         Nothing, Nothing, Nothing, 1, Nothing, Nothing, Month(CDate(tmpEDate)), Month(CDate(tmpCDate)), Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
 
 
-                            mydt11 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
+                            mydt11 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
                                         Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, Nothing, Nothing,
                                         Nothing, 1, Nothing, Nothing, Month(CDate(tmpEDate)), Month(CDate(tmpCDate)), Nothing, True, True, True, True, True, 1, Nothing, 3, 0, True, "0", "-1", Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
 
@@ -586,7 +586,7 @@ Partial Public Class FrmPrint04
                             newdt.Rows.Add(myrow)
 
                             '截至合計的資料
-                            mydt2 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, Nothing, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
+                            mydt2 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, Nothing, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
                                         Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked,
                                         Nothing, Nothing, Nothing, 1, Nothing, Nothing, Month(CDate(tmpEDate)), -1, Nothing, True, True, True, True, True, 1, Nothing, 3, 0, False, "0", "-1", Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
                             ' Cumulative total: no start date and start month -1, so the
@@ -638,7 +638,7 @@ Partial Public Class FrmPrint04
                     ' summary rows, so every row of mydt appears in the report.
                     tmpGroupNo = tmpGroupNo + 1
 
-                    mydt1 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
+                    mydt1 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, tmpCDate, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
                                         Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked,
                                         Nothing, Nothing, Nothing, 1, Nothing, Nothing, Month(CDate(tmpEDate)), Month(CDate(tmpCDate)), Nothing, True, True, True, True, True, 1,
                                         Nothing, 3, 0, True, "0", "-1", Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -684,7 +684,7 @@ Partial Public Class FrmPrint04
 
                     newdt.Rows.Add(myrow)
 
-                    mydt1 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, Nothing, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
+                    mydt1 = ReportFun.GetPayGroupDT(Nothing, tmpEDate, Nothing, atoi(intDefYear), Nothing, atoi(strMyYear), strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text),
                                         Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked,
                                         Nothing, Nothing, Nothing, 1, Nothing, Nothing, Month(CDate(tmpEDate)), -1, Nothing, True, True, True, True, True, 1,
                                         Nothing, 3, 0, False, "0", "-1", Nothing, Nothing, Nothing, False, Nothing, Nothing, "1")
@@ -737,7 +737,6 @@ Partial Public Class FrmPrint04
         '***********************************************************
         '****************將資料集返回控件給報表打印******************
         '***********************************************************
-        Try
             ' tmpGroupField tells the report which column groups the rows.
             tmpGroupField = "DataGroupNo"
             mydt10 = newdt
@@ -745,6 +744,7 @@ Partial Public Class FrmPrint04
             Return mydt10
 
         Catch ex As Exception
+            Throw
         Finally
             ToolsFun.MsDbFun.CloseConn(MyConn)
         End Try

@@ -356,7 +356,7 @@ Partial Public Class FrmPrint05
 
         ' This uses the working year with today's month and day, for example year 113 on 7 May
         ' gives "2024/5/7".
-        strNowDate = CStr(intDefYear + 1911) + "/" + CStr(Date.Today.Month) + "/" + CStr(Date.Today.Day)
+        strNowDate = CStr(intDefYear + 1911) + "/" + CStr(Date.Today.Month) + "/" + CStr(Math.Min(Date.Today.Day, Date.DaysInMonth(intDefYear + 1911, Date.Today.Month)))
 
         If strModFlag = "2" Then
             '編製查詢全部對象:計畫

@@ -37,7 +37,7 @@ Partial Public Class FrmPrint05
                 End If
                 ' intDefYear is offset by 1911 and joined with today's month and day. For example,
                 ' 112 gives "2023/M/D". Items are filtered as of that date.
-                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(DateTime.Today.Day)
+                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month)))
                 WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", CodeVer, Nothing, AcmName, Nothing, strAsOfDate, Nothing, ":", True, Nothing, Nothing, Nothing, True), "......", Nothing, False, False)
                 If parOulCode <> Nothing Then
                     ' List codes have the form "version:outlayCode". With version 0 the default
@@ -59,7 +59,7 @@ Partial Public Class FrmPrint05
                         AcmName = ""
                     End If
                 End If
-                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(DateTime.Today.Day)
+                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month)))
                 ' Unlike case "A", the plan name is a LIKE prefix here, so every plan starting
                 ' with AcmName matches. Earlier-year items are then appended.
                 WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", CodeVer, Nothing, AcmName & "%", Nothing, strAsOfDate, Nothing, ":", True, Nothing, Nothing, Nothing, True), "......", Nothing, False, False)

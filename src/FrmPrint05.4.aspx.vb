@@ -25,6 +25,7 @@ Partial Public Class FrmPrint05
             Exit Sub
         End If
 
+        Try
         '決算檢核
         Dim AuditKind As Integer = -1
         TBBDate.Text = StrToDate(TBBDate.Text, 1)
@@ -256,15 +257,13 @@ Partial Public Class FrmPrint05
             End If
         End If
 
-        Try
-
         Catch ex As SqlException
             If ex.Number = 208 AndAlso ex.Message.IndexOf("'_T") > 0 Then
                 Show(ex.Message & vbCrLf & "統計期間資料以被更動，請重新列印。")
             Else
                 Show(ex.Message)
             End If
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             Show(ex.Message)
         End Try
 

@@ -66,6 +66,7 @@ Partial Public Class FrmPrint05
         End If
         If WorkYear = Nothing Then WorkYear = GetWorkCYear(DateStr, 0)
         FilterSQL = " W.acmYear=" + CStr(WorkYear)
+        If oulYear <> 0 Then FilterSQL = FilterSQL & " AND A.codCodeVer=" & oulYear
 
         If DateStr <> Nothing Then
             Dim BgnDate, MaxDate As String
@@ -171,6 +172,7 @@ Partial Public Class FrmPrint05
 
         If WorkYear = Nothing Then WorkYear = GetWorkCYear(DateStr, 0)
         FilterSQL = " W.acmYear=" + CStr(WorkYear)
+        If oulYear <> 0 Then FilterSQL = FilterSQL & " AND A.codCodeVer=" & oulYear
 
         If DateStr <> Nothing Then
             Dim BgnDate, MaxDate As String

@@ -84,6 +84,7 @@ Partial Public Class FrmPrint04
         If WorkYear = 0 Then WorkYear = WebDateFun.GetWorkCYear(DateStr, 0)
 
         strCommSQL = " W.acmYear=" & WorkYear
+        If oulYear <> 0 Then strCommSQL &= " AND A.codCodeVer=" & oulYear
 
         If DateStr <> Nothing Then
             Dim StartDate As String
@@ -230,6 +231,7 @@ Partial Public Class FrmPrint04
         End If
         If WorkYear = 0 Then WorkYear = WebDateFun.GetWorkCYear(DateStr, 0)
         strCommSQL = " W.acmYear=" & WorkYear
+        If oulYear <> 0 Then strCommSQL &= " AND A.codCodeVer=" & oulYear
 
         If DateStr <> Nothing Then
             Dim StartDate As String

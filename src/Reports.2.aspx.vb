@@ -9,13 +9,13 @@ Imports MyLibrary.DropDown
 Partial Public Class ReportsClass
 
     ''' <summary>
-    ''' These totals are Shared, so every request in the process adds to the same values; they
+    ''' These totals are kept per thread, so requests running at once do not mix them; they
     ''' only grow here, and only when parTotalFlag is True.
     ''' </summary>
-    Private Shared dblMyTotalPay As Double
-    Private Shared dblMyTotalKeep As Double
-    Private Shared dblMyTotalAll As Double
-    Private Shared dblMyTotalReturn As Double
+    <ThreadStatic> Private Shared dblMyTotalPay As Double
+    <ThreadStatic> Private Shared dblMyTotalKeep As Double
+    <ThreadStatic> Private Shared dblMyTotalAll As Double
+    <ThreadStatic> Private Shared dblMyTotalReturn As Double
 
     '明細帳-經額外函數
     Shared Function SaveData1(parDT As DataTable, ByRef parAimDT As DataTable, parCatalogNo As String, parCatalogName As String, Optional ByVal parTotalFlag As Boolean = False) As DataTable

@@ -102,6 +102,7 @@ Partial Public Class FrmPrint05
         ' Closed in the Finally block at the end of the function.
         Dim oDbConn As SqlClient.SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
         oDbConn.Open()
+        Try
 
         ' The first month starts at the typed begin date and later months start on day 1. The last
         ' month ends at the typed end date and earlier months end on their last day. Example:
@@ -265,7 +266,7 @@ Partial Public Class FrmPrint05
                                 ' The extra condition selects plans whose code is a prefix of the
                                 ' group code. The first row returned goes to 計畫名稱 and the next
                                 ' three to 計畫名稱1–3; further rows are not shown.
-                                Dim myResult As DataTable = BasicDataDT.GetPlanDT("", myCheckDT.Rows(RowCnt)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and " & myCheckDT.Rows(RowCnt)("plnPlanCode") & " Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
+                                Dim myResult As DataTable = BasicDataDT.GetPlanDT("", myCheckDT.Rows(RowCnt)("acvOutlayYear"), Nothing, Nothing, "2", Nothing, Nothing, False, " and '" & Replace(myCheckDT.Rows(RowCnt)("plnPlanCode") & "", "'", "''") & "' Like A.plnPlanCode + '%' ", Nothing, Nothing, "codPlanCode")
 
                                 strMyPlanName = ""
                                 strMyPlanName1 = ""
@@ -330,6 +331,7 @@ Partial Public Class FrmPrint05
                 ' -1. A fully spent carried-over commitment uses it to remove the rows added after
                 ' that one.
                 Dim tmpIdx As Integer = -1
+                strMasterKey = ""
 
                 Dim mView As DataView = myDT.DefaultView
                 ' A group with no detail rows still gets a group number and its two total rows in
@@ -586,12 +588,11 @@ Partial Public Class FrmPrint05
                                     Next delCnt
 
                                 Else
-                                    ' The start date is tested by substring. If "01/01", "1/1",
-                                    ' "1/01" or "01/1" appears after the first character, the row
-                                    ' is added. "112/1/1" matches, and so do "112/1/15" and
-                                    ' "112/11/1". Otherwise the row is kept only when the source
-                                    ' 動支餘額 is above 0.
-                                    If Not (strBDate.IndexOf("01/01") <= 0 AndAlso strBDate.IndexOf("1/1") <= 0 AndAlso strBDate.IndexOf("1/01") <= 0) OrElse strBDate.IndexOf("01/1") > 0 Then
+                                    ' The start date is tested by its text. If it ends in "/01/01",
+                                    ' "/1/1", "/1/01" or "/01/1", the row is added. "112/1/1"
+                                    ' matches, but "112/1/15" and "112/11/1" do not. Otherwise the
+                                    ' row is kept only when the source 動支餘額 is above 0.
+                                    If strBDate.EndsWith("/01/01") OrElse strBDate.EndsWith("/1/1") OrElse strBDate.EndsWith("/1/01") OrElse strBDate.EndsWith("/01/1") Then
                                         myDesigneDT.Rows.Add(myDesigneDR)
                                     Else
                                         If Val(mView(DataNo)("動支餘額") & "") > 0 Then
@@ -612,9 +613,9 @@ Partial Public Class FrmPrint05
                         If DataNo = myDT.DefaultView.Count - 1 Then
                             ' The two period queries differ only in one boolean argument, and the
                             ' second is used only for 實支數. Both pass DDLOul.SelectedValue as the
-                            ' expense item, not the group's strMyOulCode.
+                            ' expense item, or the group's strMyOulCode when none is selected.
                             Dim tmpMonthYearMoneyDT As DataTable = ReportFun.GetPayGroupDT(Nothing, strEDate, strBDate, StrFun.atoi(intDefYear), Nothing, StrFun.atoi(strMyYear), _
-                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, _
+                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), _
                                                      Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), _
                                                      Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                      CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, _
@@ -624,7 +625,7 @@ Partial Public Class FrmPrint05
                                                      Nothing, False, Nothing, Nothing, "1")
 
                             Dim tmpMonthYearPayMoneyDT As DataTable = ReportFun.GetPayGroupDT(Nothing, strEDate, strBDate, StrFun.atoi(intDefYear), Nothing, StrFun.atoi(strMyYear), _
-                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, _
+                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), _
                                                      Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), _
                                                      Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                      CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, _
@@ -663,13 +664,13 @@ Partial Public Class FrmPrint05
                             End If
                             ' In total rows the detail columns carry totals. 動支編號 holds 累計分配數,
                             ' 簽證金額 holds 會簽數 plus 標餘款, 決標日期 holds 標餘款, and 動支金額 holds 會簽數. 暫付日期
-                            ' holds 動支編號 less 標餘款 and 會簽數, and 實支日期 holds 繳回款.
+                            ' holds 累計分配數 less 標餘款 and 會簽數, and 實支日期 holds 繳回款.
                             myDesigneDR("動支編號") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("簽證金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & "") + Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("動支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
-                            myDesigneDR("暫付日期") = Format(Val(myDesigneDR("動支編號") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                            myDesigneDR("暫付日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("暫付金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("實支日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("實支金額") = Format(Val(tmpMonthYearPayMoneyDT.Rows(0)("實支數") & ""), "#,##0;(#,##0);""")
@@ -682,7 +683,7 @@ Partial Public Class FrmPrint05
                             ' This call passes no begin date and -1 as the begin month, so the
                             ' totals run up to strEDate instead of covering only the period.
                             tmpMonthYearMoneyDT = ReportFun.GetPayGroupDT(Nothing, strEDate, Nothing, StrFun.atoi(intDefYear), Nothing, StrFun.atoi(strMyYear), _
-                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, _
+                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), _
                                                      Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), _
                                                      Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                      CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, _
@@ -720,7 +721,7 @@ Partial Public Class FrmPrint05
                             myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("動支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
-                            myDesigneDR("暫付日期") = Format(Val(myDesigneDR("動支編號") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                            myDesigneDR("暫付日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("暫付金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("實支日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("實支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
@@ -738,7 +739,7 @@ Partial Public Class FrmPrint05
                     myDesigneDR = myDesigneDT.NewRow
                     DataID = DataID + 1
                     Dim tmpMonthYearMoneyDT As DataTable = ReportFun.GetPayGroupDT(Nothing, strEDate, strBDate, StrFun.atoi(intDefYear), Nothing, StrFun.atoi(strMyYear), _
-                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, _
+                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), _
                                                      Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), _
                                                      Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                      CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, _
@@ -776,7 +777,7 @@ Partial Public Class FrmPrint05
                     myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("動支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
-                    myDesigneDR("暫付日期") = Format(Val(myDesigneDR("動支編號") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myDesigneDR("暫付日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("暫付金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("實支日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("實支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
@@ -785,7 +786,7 @@ Partial Public Class FrmPrint05
                     myDesigneDT.Rows.Add(myDesigneDR)
 
                     tmpMonthYearMoneyDT = ReportFun.GetPayGroupDT(Nothing, strEDate, Nothing, StrFun.atoi(intDefYear), Nothing, StrFun.atoi(strMyYear), _
-                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, DDLOul.SelectedValue, _
+                                                     strMyBgtSource, strMyAccKind, strMyBgtUnitNo, strMyWorkUnitNo, strMyBizCode, strMyPlanCode, If(DDLOul.SelectedValue <> "", DDLOul.SelectedValue, strMyOulCode), _
                                                      Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), _
                                                      Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                      CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, _
@@ -823,7 +824,7 @@ Partial Public Class FrmPrint05
                     myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("動支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
-                    myDesigneDR("暫付日期") = Format(Val(myDesigneDR("動支編號") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myDesigneDR("暫付日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & "") - Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("暫付金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("實支日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("實支金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
@@ -836,13 +837,13 @@ Partial Public Class FrmPrint05
             Next
         Next
 
-        Try
             ' Tells the caller that rows are grouped by DataGroupNo.
             tmpGroupField = "DataGroupNo"
             returnDT = myDesigneDT
             returnDT.Dispose()
             Return returnDT
         Catch ex As Exception
+            Throw
 
         Finally
             MsDbFun.CloseConn(oDbConn)

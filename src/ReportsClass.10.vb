@@ -85,21 +85,20 @@ Partial Public Class ReportsClass
 
             .CommandText &= " And acvMoney_resFlag<>2 "
 
-            ' Rows where both amounts are zero are dropped before grouping, so a category made
-            ' only of zero rows gets no subtotal line.
-            .CommandText &= " And ( (CASE WHEN ISNULL(acvPrePayFlag,'0') ='1' Or acvMoney_Kind >11  THEN MyDS.acvMoney Else 0 END) <> 0 " _
-                                   & " Or (CASE WHEN acvMoney_Kind < 10   THEN MyDS.acvMoney Else 0 END) <>0 ) " _
-            & " Group by Myds.acmYear , Myds.acvOutlayYear, Myds.acvAccKind, Myds.acmNo, IsNull(myds.AcmNo1,0), Myds.acvNo , Myds.acvNo1 " _
-            & " With ROLLUP Having (Grouping( myds. acmno)=1 or grouping(Myds.acvNo1)=0) and grouping(Myds.acmyear)=0  "
-
-            ' This is appended after the Having text, so it extends the Having condition with And.
-            ' It and the filters after it must stay ahead of Order By.
-            If parBgtDepCode <> Nothing Then .CommandText &= " And IsNull(IsNull(M2.acmBgtUnitNo, M2.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, acmWorkUnitNo))=@parBgtDepCode "
+            ' These filters go into the Where text, ahead of Group by, since they test row columns.
+            If parBgtDepCode <> Nothing Then .CommandText &= " And IsNull(IsNull(M2.acmBgtUnitNo, M2.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo))=@parBgtDepCode "
 
             If parWorkDepCode <> Nothing Then .CommandText &= " And IsNull(M2.acmWorkUnitNo, M.acmWorkUnitNo)=@parWorkDepCode "
 
             If parOulCode <> Nothing Then .CommandText &= " And MyDS.acvOutlayCode like @parOulCode +'%' "
             If parOulYear > 0 Then .CommandText &= " And MyDS.acvOutlayYear =@parOulYear "
+
+            ' Rows where both amounts are zero are dropped before grouping, so a category made
+            ' only of zero rows gets no subtotal line.
+            .CommandText &= " And ( (CASE WHEN ISNULL(acvPrePayFlag,'0') ='1' And acvMoney_Kind >=11  THEN MyDS.acvMoney Else 0 END) <> 0 " _
+                                   & " Or (CASE WHEN acvMoney_Kind < 10   THEN MyDS.acvMoney Else 0 END) <>0 ) " _
+            & " Group by Myds.acmYear , Myds.acvOutlayYear, Myds.acvAccKind, Myds.acmNo, IsNull(myds.AcmNo1,0), Myds.acvNo , Myds.acvNo1 " _
+            & " With ROLLUP Having (Grouping( myds. acmno)=1 or grouping(Myds.acvNo1)=0) and grouping(Myds.acmyear)=0  "
 
             ' Outlay years sort descending, and the acmYear total row, which shows 0 there, comes
             ' last. Within a category, AutoCnt puts the details (0) before the subtotal (1). Total

@@ -19,10 +19,11 @@ Partial Public Class ReportsClass
         strSql += "     PV.acmYear = PV1.acmYear AND PV.acmNo = PV1.acmNo AND PV.acvNo = PV1.acvNo " & vbCrLf
         strSql += " AND PV.acmNo1 = PV1.acmNo1 AND PV.acvNo1 = PV1.acvNo1  " & vbCrLf
         strSql += " AND PV.acmNo2 = PV1.acmNo2 AND PV.acvNo2 = PV1.acvNo2 " & vbCrLf
-        strSql += " AND PV.acpPayYear = PV1.acpPayYear AND PV.acpPayNo = PV1.acpPayNo " & vbCrLf
+        strSql += " AND PV.acpPayYear = PV1.acpPayYear AND PV.acpPayNo = PV1.acpPayNo AND PV.acvSubNo = PV1.acvSubNo " & vbCrLf
         strSql += " AND ISNULL(PV1.acvPlanCode, PV.acvPlanCode) <> ISNULL(PV.acvPlanCode, '') " & vbCrLf
         strSql += " WHERE PV1.acmYear =" & parAcmYear & " And PV1.acmNo =" & parAcmNo & " And PV1.acvNo =" & parAcvNo
         strSql += vbCrLf & " AND PV1.acmNo1 =" & parAcmNo1 & " AND PV1.acvNo1 =" & parAcvNo1
+        strSql += vbCrLf & " AND PV1.acmNo2 =" & parAcmNo2 & " AND PV1.acvNo2 =" & parAcvNo2 & " AND PV1.acpPayYear =" & parAcpPayYear & " AND PV1.acpPayNo =" & parAcpPayNo & " AND PV1.acvSubNo =" & parAcvSubNo
         strSql += vbCrLf & " AND PV1.acmNo2 =" & parAcmNo2 & " AND PV1.acvNo2 =" & parAcvNo2
         strSql += vbCrLf & " AND PV1.acpPayYear =" & parAcpPayYear & " AND PV1.acpPayNo =" & parAcpPayNo & " AND PV1.acvSubNo =" & parAcvSubNo
         strSql += vbCrLf & " AND PV1.acpPayNo1 =" & parAcpPayNo1 & " AND PV1.acvSubNo1 =" & parAcvSubNo1
@@ -47,10 +48,11 @@ Partial Public Class ReportsClass
         strSql += "     PV.acmYear = PV1.acmYear AND PV.acmNo = PV1.acmNo AND PV.acvNo = PV1.acvNo " & vbCrLf
         strSql += " AND PV.acmNo1 = PV1.acmNo1 AND PV.acvNo1 = PV1.acvNo1  " & vbCrLf
         strSql += " AND PV.acmNo2 = PV1.acmNo2 AND PV.acvNo2 = PV1.acvNo2 " & vbCrLf
-        strSql += " AND PV.acpPayYear = PV1.acpPayYear AND PV.acpPayNo = PV1.acpPayNo " & vbCrLf
+        strSql += " AND PV.acpPayYear = PV1.acpPayYear AND PV.acpPayNo = PV1.acpPayNo AND PV.acvSubNo = PV1.acvSubNo " & vbCrLf
         strSql += " AND ISNULL(PV1.acvPlanCode, PV.acvPlanCode) <> ISNULL(PV.acvPlanCode, '') " & vbCrLf
         strSql += " WHERE PV1.acmYear =" & parAcmYear & " And PV1.acmNo =" & parAcmNo & " And PV1.acvNo =" & parAcvNo
         strSql += vbCrLf & " AND PV1.acmNo1 =" & parAcmNo1 & " AND PV1.acvNo1 =" & parAcvNo1
+        strSql += vbCrLf & " AND PV1.acmNo2 =" & parAcmNo2 & " AND PV1.acvNo2 =" & parAcvNo2 & " AND PV1.acpPayYear =" & parAcpPayYear & " AND PV1.acpPayNo =" & parAcpPayNo & " AND PV1.acvSubNo =" & parAcvSubNo
         strSql += vbCrLf
         dblM = Val(ToolsFun.MsDbFun.GetDbVal(strSql, Nothing, parCn) & "")
         Return dblM
@@ -248,6 +250,8 @@ Partial Public Class ReportsClass
             xBDateD = strS(2)
             xBDateS = xBDateY & "年" & xBDateM & "月" & xBDateD & "日"
             strSelect += " , '" & xBDateS & "' As BegDate " & vbCrLf
+        Else
+            strSelect += " , '' As BegDate " & vbCrLf
         End If
 
         If parEDate <> Nothing Then
@@ -258,6 +262,8 @@ Partial Public Class ReportsClass
             xEDateD = strS(2)
             xEDateS = xEDateY & "年" & xEdateM & "月" & xEDateD & "日"
             strSelect += " , '" & xEDateS & "' As EndDate " & vbCrLf
+        Else
+            strSelect += " , '' As EndDate " & vbCrLf
         End If
         strSelect += " , '中華民國" & xBDateS & "至" & xEDateS & "' As ChtDate " & vbCrLf
         strSelect += " , D.dptName As BgtDepName  " & vbCrLf

@@ -132,14 +132,14 @@ Partial Public Class ReportsClass
                 eMonth = Month(CDate(EDateStr))
             End If
         Else
-            ' In period mode, sMonth and eMonth both come from the end date for a three-part date,
+            ' In period mode, sMonth and eMonth both come from the end date,
             ' so the loop below runs once.
             Dim EDateStr_Array() As String = (EDateStr.Split("/"))
             If UBound(EDateStr_Array) > 1 Then '時間為數字格式
                 sMonth = CType(EDateStr.Split("/")(1), Integer)
                 eMonth = CType(EDateStr.Split("/")(1), Integer)
             Else
-                eMonth = Month(CDate(EDateStr))
+                sMonth = Month(CDate(EDateStr))
                 eMonth = Month(CDate(EDateStr))
             End If
         End If
@@ -148,6 +148,7 @@ Partial Public Class ReportsClass
         ' month slices. It is closed only in the Finally at the end.
         mConn = NewConn()
         mConn.Open()
+        Try
         ' Rows from every month slice are appended to the same TmpRptDT.
         For bMonth = sMonth To eMonth
             If parMonthFlag = True Then
@@ -645,7 +646,7 @@ Partial Public Class ReportsClass
                                     TmpRptDT.Rows.Add(rowA)
                                 End If
                             End If
-                            NowRcNo = RptDT.DefaultView(jj)("acmWordNum")
+                            NowRcNo = RptDT.DefaultView(jj)("動支編號") & ""
                         End If
 
                         ' This write goes into RptDT itself, so the 簽證金額 read further down for the
@@ -725,6 +726,7 @@ Partial Public Class ReportsClass
 
                         rowKK("暫付日期") = dCDate '暫付日期
                         rowKK("報支日期") = BaseBiz.WDateToCDate(rs(jj)("acpMarkDateP") & "") '報支日期
+                        rowKK("實支日期") = BaseBiz.WDateToCDate(rs(jj)("實支日期") & "")
                         rowKK("實支金額1") = rs(jj)("實支金額") & "" '實支金額1
                         rowKK("暫付金額1") = rs(jj)("暫付金額") & "" '暫付金額1
                         rowKK("繳回金額") = Format(Val(rs(jj)("繳回款") & ""), "" & "#,##0;(#,##0);""") '繳回金額
@@ -790,7 +792,7 @@ Partial Public Class ReportsClass
                                     ' If the row at NowMNo still shows no commitment amount, the
                                     ' amount is back-filled there instead of on this row, so each
                                     ' commitment amount appears once.
-                                    If NowMNo <= TmpRptDT.Rows.Count - 1 Then
+                                    If NowMNo >= 0 AndAlso NowMNo <= TmpRptDT.Rows.Count - 1 Then
                                         ' Val stops at the first character it cannot read, so a
                                         ' formatted amount like "1,234" would give 1. The
                                         ' thousands separators are removed before the zero test.
@@ -1018,10 +1020,10 @@ Partial Public Class ReportsClass
                                             End If
                                         End If
                                     Else
-                                        ' IndexOf above 0 looks for one of these month/day
-                                        ' patterns after the year part of msDate. A match keeps
-                                        ' the row.
-                                        If msDate.IndexOf("01/01") > 0 OrElse msDate.IndexOf("1/1") > 0 OrElse msDate.IndexOf("1/01") > 0 OrElse msDate.IndexOf("01/1") > 0 Then
+                                        ' EndsWith looks for one of these month/day patterns
+                                        ' after the year part of msDate, a January 1 start. A
+                                        ' match keeps the row.
+                                        If msDate.EndsWith("/01/01") OrElse msDate.EndsWith("/1/1") OrElse msDate.EndsWith("/1/01") OrElse msDate.EndsWith("/01/1") Then
                                             TmpRptDT.Rows.Add(rowKK)
                                         Else
                                             ' Otherwise the row is kept when the source balance is
@@ -1174,11 +1176,11 @@ Partial Public Class ReportsClass
                 rs = Nothing
             Next
         Next
-        Try
             ReportDataTable = TmpRptDT
             TmpRptDT.Dispose()
             Return ReportDataTable
         Catch ex As Exception
+            Throw
         Finally
             ' Finally closes the shared connection and makes the closing OnlyRunCheck call
             ' whenever this block exits.

@@ -183,6 +183,7 @@ Partial Public Class ReportsClass
         Dim myConn As SqlConnection
         myConn = NewConn(Nothing, Nothing)
         myConn.Open()
+        Try
         Dim DetailAry() As String
         ' One pass per reporting period. With parMonthFlag each pass covers one calendar month,
         ' clipped to the start and end dates. For example, 112/3/15 to 112/5/10 gives
@@ -636,7 +637,7 @@ Partial Public Class ReportsClass
 
                                 If TmpDate(0).Split("/")(0) > 1911 Then
                                     SDateStr_ = TmpDate(0)
-                                    SDateStr_ = TmpDate(1)
+                                    EDateStr_ = TmpDate(1)
                                 Else
                                     ' The ROC dates are converted to Gregorian for comparison with
                                     ' 實支日期. For example, 112/3/1 becomes 2023/3/1.
@@ -701,7 +702,7 @@ Partial Public Class ReportsClass
                                         totFenBeiNum = Val(PayBookDT.DefaultView(j)("動支金額") & "") - totFenBeiNum
 
                                         '將前次所增加暫付金額欄位中有*則將其數字加入前一筆記錄的動支金額欄位
-                                        If layer <= DataDT.Rows.Count - 1 Then
+                                        If layer >= 0 AndAlso layer <= DataDT.Rows.Count - 1 Then
 
                                             ' If the head row has no 動支金額 yet, it gets this row's
                                             ' amount. Otherwise the paid amount goes on this row.
@@ -970,10 +971,10 @@ Partial Public Class ReportsClass
                                             End If
                                         Else
                                             'New Year
-                                            If TmpDate(0).IndexOf("01/01") > 0 _
-                                                OrElse TmpDate(0).IndexOf("1/1") > 0 _
-                                                OrElse TmpDate(0).IndexOf("1/01") > 0 _
-                                                OrElse TmpDate(0).IndexOf("01/1") > 0 Then
+                                            If TmpDate(0).EndsWith("/01/01") _
+                                                OrElse TmpDate(0).EndsWith("/1/1") _
+                                                OrElse TmpDate(0).EndsWith("/1/01") _
+                                                OrElse TmpDate(0).EndsWith("/01/1") Then
 
                                                 ' These patterns match a January 1 start in its
                                                 ' padded forms, such as 112/1/1 or 112/01/01. Such a
@@ -1179,11 +1180,11 @@ Partial Public Class ReportsClass
         Next
 
         ' The connection opened before the month loop is closed here.
-        Try
             PayBookDT = DataDT
             DataDT.Dispose()
             Return PayBookDT
         Catch ex As Exception
+            Throw
         Finally
             CloseConn(myConn)
             OnlyRunCheck(, , True)

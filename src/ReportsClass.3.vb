@@ -169,8 +169,7 @@ Partial Public Class ReportsClass
         Else
             PlanstrYear = "全部"
         End If
-        ' With parDownLoadFlag False, part 1 is not copied into 預備金或追加減預算金額, 凍結節約刪減數 is not split,
-        ' and 應付費用 is never filled. Those columns stay as loaded.
+        ' With parDownLoadFlag False, 應付費用 is never filled and stays as loaded.
         If parDownLoadFlag Then
             For i = 0 To MyTable.Rows.Count - 1
                 MyTable.Rows(i).Item("PlanName") = PlanstrYear
@@ -278,8 +277,12 @@ Partial Public Class ReportsClass
                 ' The same order applies here: parts 1 and 2 are read before 241 replaces 預算金額
                 ' with part 0.
                 MyTable.Rows(i).Item("AdjustBudget") = Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(1)), "#,##0;(#,##0);-") & vbLf & Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(2)), "#,##0;(#,##0);-")
+                MyTable.Rows(i).Item("預備金或追加減預算金額") = MyTable.Rows(i).Item("預算金額").split(";")(1)
                 MyTable.Rows(i).Item("流入流出金額") = MyTable.Rows(i).Item("預算金額").split(";")(2)
                 MyTable.Rows(i).Item("預算金額") = MyTable.Rows(i).Item("預算金額").split(";")(0)
+                MyTable.Rows(i).Item("凍結數") = MyTable.Rows(i).Item("凍結節約刪減數").split(";")(0)
+                MyTable.Rows(i).Item("節約數") = MyTable.Rows(i).Item("凍結節約刪減數").split(";")(1)
+                MyTable.Rows(i).Item("刪減數") = MyTable.Rows(i).Item("凍結節約刪減數").split(";")(2)
                 MyTable.Rows(i).Item("調整後預算數") = MyTable.Rows(i).Item("預算金額") + MyTable.Rows(i).Item("流入流出金額") + MyTable.Rows(i).Item("預備金或追加減預算金額")
                 MyTable.Rows(i).Item("MyPayMoney") = Format(Val(MyTable.Rows(i).Item("實支數") & ""), "#,##0;(#,##0);-") _
                                                      & vbLf & Format(Val(MyTable.Rows(i).Item("暫付數") & ""), "#,##0;(#,##0);-")

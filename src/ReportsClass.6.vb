@@ -35,6 +35,7 @@ Partial Public Class ReportsClass
         Dim MyTmp As String
         Dim TmpName As String
         Dim MyDB As SqlClient.SqlConnection = Nothing
+        Try
         ' The extra columns are appended to the select list, and acmNo1 must be among them because
         ' the grouping below uses it. Filter falls back to " 1=1 " when it is Nothing or an empty
         ' string, since VB compares Nothing to a string as "".
@@ -44,7 +45,6 @@ Partial Public Class ReportsClass
         , ",acvOutlayYear,acvOutlaycode , acvPlanCode, EV.acmYear, acmProdCaseVDate, acmProdCaseEDate, EV.acmWorkUnitNo, acvMoney, acmNo1  " _
         , SQL, Params, EMonth, SMonth, IIf(Filter <> Nothing, Filter, " 1=1 ") _
         , "0", -1, Nothing, MyDB, True, "1,2,3,6,7")
-        Try
             ' A ## table is a global SQL Server temp table that other sessions can see. The name
             ' is built from the current time, with the fraction of a second first, so concurrent
             ' calls are unlikely to pick the same name.

@@ -199,11 +199,10 @@ Partial Public Class ReportsClass
                     strNowPlanName = dtTmp3.Rows(0)("plnPlanName")
 
                 Else
-                    strNowPlanName = ""
+                    strNowPlanCode = ""
                     strNowPlanName = ""
                 End If
 
-                stroutlayCode = dtTmp.DefaultView(i)("acvOutlayYear")
                 ' The previous group's subtotal goes out before the first row of a new plan. i
                 ' > 0 stops an empty subtotal ahead of the first row, while strPlanCode is
                 ' still "".
@@ -246,6 +245,7 @@ Partial Public Class ReportsClass
                     TotalMoney = 0
                 End If
 
+                stroutlayCode = dtTmp.DefaultView(i)("acvOutlayYear")
 
                 '小科目標題
                 Row = DefDT.NewRow

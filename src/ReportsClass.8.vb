@@ -109,7 +109,7 @@ Partial Public Class ReportsClass
         strSQL &= ReportFun.GetPayDetailSQL(parEDate, parSDate, 3, 0, True, True, True, True, True, Nothing, 5, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         strSQL &= " ) EV " & vbCrLf & _
-                  " Left JOIN ActMain M ON M.acmYear=EV.acmYear AND M.acmNo=EV.acmNo and isNull(EV.acmNo1,0)=0 " & vbCrLf & _
+                  " Left JOIN ActMain M ON M.acmYear=EV.acmYear AND M.acmNo=EV.acmNo " & vbCrLf & _
                   " Left JOIN ActMain1 M1 ON M1.acmYear=EV.acmYear AND M1.acmNo=EV.acmNo and EV.acmNo1=M1.acmNo1  " & vbCrLf & _
                   " Where  1=1  "
         If parOulCode <> Nothing Then
@@ -363,7 +363,7 @@ Partial Public Class ReportsClass
         Dim dtSysOrg As String = GetSysOrgName()
 
         '申請補助 廠商補助
-        Dim dtAct As DataTable = GetPayDetailRpt08DT(parAcmYear, parBgtDepCode, parBDate, parEDate, parWorkDepCode, parOulYear, "04")
+        Dim dtAct As DataTable = GetPayDetailRpt08DT(parAcmYear, parBgtDepCode, parBDate, parEDate, parWorkDepCode, parOulYear, If(parOulCode <> Nothing, parOulCode, "04"))
 
         Dim dt As DataTable = New DataTable()
         dt.Columns.Add("DataTitle")

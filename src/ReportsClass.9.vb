@@ -127,6 +127,7 @@ Partial Public Class ReportsClass
 
         End With
         MyDT = GetDbTable(cm, Nothing, Nothing, -1)
+        CloseConn(cn)
         Return MyDT
 
     End Function
@@ -137,7 +138,7 @@ Partial Public Class ReportsClass
         Conn.Open()
         Dim RptCond As String = ""
 
-        Dim dt As DataTable = GetPayDetailRpt09DT(parAcmYear, Nothing, parBDate, parEDate, Nothing, 0, Nothing, Conn)
+        Dim dt As DataTable = GetPayDetailRpt09DT(parAcmYear, parBgtDepCode, parBDate, parEDate, parWorkDepCode, parOulYear, parOulCode, Conn)
 
         Dim datatb As New DataTable
         Dim dtrow As DataRow
@@ -242,6 +243,7 @@ Partial Public Class ReportsClass
             datatb.Rows.Add(dtrow)
         End If
 
+        CloseConn(Conn)
         Return datatb
     End Function
 

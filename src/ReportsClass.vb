@@ -179,6 +179,7 @@ Partial Public Class ReportsClass
         ' by later calls, so it must stay open until every month is done.
         tmpConn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         tmpConn.Open()
+        Try
         ' With parMonthFlag each pass covers one month. The first month starts at SDateStr, middle
         ' months run from day 1 to their last day, and the last month ends at EDateStr. For
         ' 113/2/15 to 113/4/10 the passes are 113/2/15–113/2/29, 113/3/1–113/3/31 and
@@ -544,6 +545,7 @@ Partial Public Class ReportsClass
                 End Select
 
                 Sum0 = 0
+                PaySumMoney = 0
                 OldtmpNo1 = ""
                 idx = -1
                 ChkAddFlag = False
@@ -556,7 +558,6 @@ Partial Public Class ReportsClass
                         ' GroupNum is never reset, so each group in each month gets the next
                         ' number. DataGroupNo is zero-padded, so 7 becomes "007".
                         GroupNum += 1
-                        PaySumMoney = 0
                         For jj = 0 To DT2.DefaultView.Count - 1
 
                             Dim sumFZero As Double = 0 '原
@@ -769,7 +770,7 @@ Partial Public Class ReportsClass
                                         SumRes = CDbl(Val(Replace(tmpstr, ",", "")))
                                         NoPassFlag = True
                                         SumRes = CDbl(Val(.Item(jj)("動支金額") & "")) - SumRes
-                                        If idx <= DataDT1.Rows.Count - 1 Then
+                                        If idx >= 0 AndAlso idx <= DataDT1.Rows.Count - 1 Then
                                             ' If the voucher's first row still shows a zero draw,
                                             ' the amount is written back onto that row. Otherwise
                                             ' it goes on the current row, so each amount appears
@@ -1069,10 +1070,10 @@ Partial Public Class ReportsClass
 
                                             ' The first row of a fully used carried voucher is
                                             ' handled specially only when the start date text
-                                            ' contains 1/1 in any zero-padded form. For any other
+                                            ' ends in 1/1 in any zero-padded form. For any other
                                             ' start the row is kept.
-                                            If svYearMonthB.IndexOf("01/01") > 0 OrElse svYearMonthB.IndexOf("1/1") > 0 OrElse _
-                                                svYearMonthB.IndexOf("1/01") > 0 OrElse svYearMonthB.IndexOf("01/1") > 0 Then
+                                            If svYearMonthB.EndsWith("/01/01") OrElse svYearMonthB.EndsWith("/1/1") OrElse _
+                                                svYearMonthB.EndsWith("/1/01") OrElse svYearMonthB.EndsWith("/01/1") Then
                                                 ' A positive balance in the source row keeps it,
                                                 ' which covers allocations from the earlier year.
                                                 If Val(.Item(jj)("動支餘額") & "") > 0 Then   '前一年度之分配數要秀
@@ -1172,6 +1173,9 @@ Partial Public Class ReportsClass
                                 dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                                     CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                                 dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
+                                dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
+                                dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
+                                dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
                                 dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
                                 dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                                 dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
@@ -1260,6 +1264,9 @@ Partial Public Class ReportsClass
                                 dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                                     CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                                 dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
+                                dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
+                                dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
+                                dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
                                 dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
                                 dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                                 dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
@@ -1360,6 +1367,9 @@ Partial Public Class ReportsClass
                         dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                             CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                         dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
+                        dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
+                        dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
+                        dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
                         dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
                         dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                         dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
@@ -1438,6 +1448,9 @@ Partial Public Class ReportsClass
                         dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
                                             CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                         dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
+                        dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
+                        dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
+                        dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
                         dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
                         dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
                         dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
@@ -1495,13 +1508,13 @@ Partial Public Class ReportsClass
         Next
 
         ' The table built above is what the function returns.
-        Try
             tbOrder = DataDT1
             DataDT1.Dispose()
 
             Return tbOrder
 
         Catch ex As System.Exception
+            Throw
         Finally
             ' Closing tmpConn ends the SQL Server session that created ##TA01 and ##TB01.
             ToolsFun.MsDbFun.CloseConn(tmpConn)

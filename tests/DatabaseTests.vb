@@ -47,10 +47,11 @@ Public Class DatabaseTests
     Public Sub OffSetTotalSumsThePaymentsMovedToAnotherPlan()
         Store.Clear("actPayVisa", "actPayVisa1")
         Store.Run("Insert Into actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvPlanCode, acvMoney) " &
-               "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 'P1', 2000)",
+               "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 'P1', 2000), (113, 7, 1, 0, 0, 0, 0, 113, 5, 2, 'P2', 100), (113, 7, 1, 0, 0, 0, 0, 113, 6, 1, 'P1', 500)",
                "Insert Into actPayVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acvPlanCode, acvMoney) " &
-               "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 1, 1, 'P2', 1234.5), (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 2, 1, 'P1', 99)")
+               "Values (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 1, 1, 'P2', 1234.5), (113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 2, 1, 'P1', 99), (113, 7, 1, 0, 0, 0, 0, 113, 6, 1, 1, 1, 'P2', 300)")
 
+        ' Only this payment line's own moves count: not its second line's, nor another payment's.
         Assert.Equal(1234.5, ReportsClass.GetOffSetTotal(113, 7, 1, 0, 0, 0, 0, 113, 5, 1, 1, 1))
     End Sub
 

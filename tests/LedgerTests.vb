@@ -26,6 +26,8 @@ Public Class LedgerTests
 
     <Fact>
     Public Sub TheLedgerListsEachCommitmentAwardAndPayment()
+        ' 50 of source 20's budget is frozen.
+        Store.Run("Insert Into bgtBudget (bgtYear, bgtNo, bgtDate, bgtDepCode, bgtOutlayYear, bgtPlanCode, bgtOutlayCode, bgtAccKind, bgtBgtSourceCode, bgtMoney, bgtKind) Values (113, 8, '2024/1/1', 'D01', 113, '0101', '0251', '1', '20', 50, '1')")
         Dim Rows = Site.Rows(Site.Print("R0101", True))
         Assert.Equal({"1,000", "0"}, Line(Rows, "1130001-0-0-0-0")(4).Split(ChrW(10)))
         Assert.Equal({"800", "甲公司"}, Line(Rows, "1130001-0-1-0-0")(6).Split(ChrW(10)))
@@ -33,6 +35,8 @@ Public Class LedgerTests
         Assert.Equal({"500", "300"}, Line(Rows, "1130001-0-1-1-0").Skip(11).Take(2).Select(Function(c) c.Trim))
         Assert.Equal("結轉(王小明)結轉丁", Line(Rows, "1130021-0-0-0-0")(3))
         Assert.Equal("500", Total(Rows, "本期間合計")(11).Trim)
+        ' Source 20's group has no lines; its heading still shows what is frozen.
+        Assert.Contains(Rows, Function(r) r.Length > 7 AndAlso r(0) = "全年預算數" AndAlso r(5) = "200" AndAlso r(7) = "50")
         ' Every group, lines or not, comes under its own heading: the title first, the plan's levels named.
         Assert.Equal(Rows.Where(Function(r) r.Length > 3 AndAlso r(3).Trim = "截至本期間止累計數").Count, Rows.Where(Function(r) r.Length = 1 AndAlso r(0) = "預算控制備查簿").Count)
         Assert.Contains(Rows, Function(r) r.Length = 1 AndAlso r(0).StartsWith("計畫：一般行政 行政管理"))

@@ -41,6 +41,9 @@ Public Class PayDetailTests
         Dim Rows = Site.Rows(Site.Print("R0109", True))
         Assert.Equal({"1", "1140003", "113", "保留甲", "甲公司"}, Row(Rows, "1").Take(5))
         Assert.Equal({"500", "200"}, {Row(Rows, "1")(11), Row(Rows, "2")(11)})
+        ' A unit given keeps that unit's carry-on alone, with no line of nothing for 乙's return.
+        Dim D02 = ReportsClass.ShowRpt09(113, "D02", Nothing, "113/12/31")
+        Assert.Equal({"1140004 200"}, D02.Select("DataNo <> ''").Select(Function(r) r("acmWordNum") & " " & r("TotalKeep")))
     End Sub
 
     <Fact>

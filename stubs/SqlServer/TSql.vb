@@ -247,7 +247,10 @@ Public Module TSql
         Next
     End Sub
 
-    ''' <summary>SELECT [DISTINCT] TOP n ... becomes SELECT ... LIMIT n at the end of that query's brackets.</summary>
+    ''' <summary>
+    ''' SELECT [DISTINCT] TOP n ... becomes SELECT ... LIMIT n at the end of that query's brackets;
+    ''' TOP 100 PERCENT keeps every row, so it is only dropped.
+    ''' </summary>
     Private Sub RewriteTop(ByVal Tokens As List(Of Token))
         For i As Integer = Tokens.Count - 1 To 0 Step -1
             If Not Tokens(i).Is_("TOP") Then Continue For
@@ -259,6 +262,11 @@ Public Module TSql
             If IsSym(Tokens, NumAt, "(") Then LastAt = Closing(Tokens, NumAt) : NumAt = NextIndex(Tokens, NumAt)
             If NumAt >= Tokens.Count Then Continue For
             Dim Count As String = Tokens(NumAt).Text
+            Dim PercentAt As Integer = NextIndex(Tokens, NumAt)
+            If Count = "100" AndAlso PercentAt < Tokens.Count AndAlso Tokens(PercentAt).Is_("PERCENT") Then
+                For j As Integer = i To PercentAt : Tokens(j).Text = "" : Next
+                Continue For
+            End If
             Dim Depth As Integer = 0, EndAt As Integer = Tokens.Count
             For j As Integer = LastAt + 1 To Tokens.Count - 1
                 If IsSym(Tokens, j, "(") Then Depth += 1
