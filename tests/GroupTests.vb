@@ -91,6 +91,9 @@ Public Class GroupTests
         ' still to be paid.
         Dim Summary = ReportsClass.ShowRpt02("預計用群", "113/12/31", Nothing, 113, Nothing, 113, acmBgtUnitNo:="D01", plnLevel:="3")
         Assert.Equal("500", Summary.Rows(0)("應付費用"))
+        ' Viewed rather than downloaded, the summary counts the same reserve and frozen amounts.
+        Dim Viewed = ReportsClass.ShowRpt02("預計用群", "113/12/31", Nothing, 113, Nothing, 113, acmBgtUnitNo:="D01", plnLevel:="3", parDownLoadFlag:=False)
+        Assert.Equal(Summary.Rows(0)("可動支餘額"), Viewed.Rows(0)("可動支餘額"))
     End Sub
 
 End Class
