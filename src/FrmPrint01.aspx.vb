@@ -75,7 +75,6 @@ Public Class FrmPrint01
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '在此加入使用者程式碼以初始化網頁
         Dim MnuNo As String
-        Dim SystemNo As String
         Dim i As Integer
         Dim intMaxIdx As Integer
         Dim strOulCode As String = Nothing
@@ -532,7 +531,6 @@ Public Class FrmPrint01
     ''' unit in codCtrlDepBiz.
     ''' </summary>
     Private Function CheckAllInputData() As String
-        Dim MsgStr As String
         If strModFlag <> "2" Then
             If Not Trim(Me.DDLBgtDep.SelectedValue) = Trim(strDefDepNo) AndAlso Not Trim(Me.DDLWorkDep.SelectedValue) = Trim(strDefDepNo) Then
                 If Me.DDLBiz.SelectedValue <> "" Then
@@ -574,20 +572,12 @@ Public Class FrmPrint01
         Dim FileName As String
         Dim ShowName As String
         Dim tmpStr As String
-        Dim dt As DataTable
-        Dim ObjColumn As DataColumn
-        Dim tmpVal As String
-        Dim tmpWHERE1 As String
-        Dim ShowMinYear As Integer = -1
         Dim ShowRptYear As Integer = -1
         Dim ShowWHERE As String
         Dim YMReportFlag As Boolean
         Dim YMGroupFlag As Boolean
-        Dim ReportCanShowNullYears As String = "0"
         Dim TempShowDetail As Boolean
         Dim TempFileName As String
-        Dim ShowGroupValue As String
-        Dim ObjDataSeting As New DataTable
         StrRetuen = Me.CheckAllInputData
         If StrRetuen <> "OK" Then
             WebMsgFun.Show(StrRetuen)
@@ -830,21 +820,16 @@ Public Class FrmPrint01
     Private Function ShowRpt01() As DataTable
         Dim i As Integer
         Dim intMonth As Integer
-        Dim ibgt As Integer = 0
         Dim PayBook As DataTable
         Dim rowPayBook As DataRow
         Dim PayKeep As DataTable
         Dim PayKeepReal As DataTable
         Dim rowPayKeep As DataRow
         Dim ReturnDT As New DataTable
-        Dim SelectStr As String
-        Dim temStrName As String
         Dim strAcmName As String
-        Dim strDataGroupNo As String
         Dim rowRpt01 As DataRow
         Dim PayAcm As DataTable
         Dim intStartMonth As Integer
-        Dim intEndMonth As Integer
         Dim k As Integer
         Dim GetValue As Double
         Dim strTemp As String
@@ -853,8 +838,6 @@ Public Class FrmPrint01
         Dim tmpMonRptDate As String
         Dim dblReturn As Double
         Dim tStrRealWhere As String
-        ' Val reads only the leading number, so a blank or non-numeric box gives 0.
-        Dim MaxCount As Integer = CDbl(Val(Me.TBMaxRec.Text))
         Dim j As Integer = 0
         ReturnDT.Columns.Add("AllID")
         ReturnDT.Columns.Add("DataDate")
@@ -895,7 +878,6 @@ Public Class FrmPrint01
         ReturnDT.Columns.Add("計畫名稱1")
         ReturnDT.Columns.Add("計畫名稱2")
         ReturnDT.Columns.Add("計畫名稱3")
-        Dim rowAdd As DataRow
         Dim tmpstr As String
         Dim ShowMonthBegin As Integer
         Dim ShowMonthEnd As Integer

@@ -30,21 +30,14 @@ Partial Public Class FrmPrint04
         Dim i As Integer, j As Integer, k As Integer, k1 As Integer
         Dim C1 As String, c1Value As String
         Dim myrow As DataRow
-        Dim tmpBBDate As String, tmpEEDate As String '記錄開始年月日 結束年月日
         Dim tmpEndKey As String, tmpEndNum As Double
         Dim tmpAllID As String, tmpCale As String, tmpCaleSQL As String
-        Dim tmpOulName As String
-        Dim tmpBgtSourceCode As String, tmpBgtSourceName As String
-        Dim tmpAccKind As String, tmpAccKindName As String
-        Dim tmpBgtUnitNo As String, tmpBgtDepName As String
-        Dim tmpWorkUnitNo As String, tmpWorkDepName As String
         Dim tmpGroupNo As Integer = 0, tmpMaxRecord As Integer = Val(TBMaxRec.Text)
         Dim mydt10 As DataTable, mydt11 As DataTable, newdr As DataView
         Dim myLeftNum As Integer = 0, myValue As Double = 0
         Dim newdt As New DataTable
-        Dim cTxt As String, cNum As Integer, cTmpTxt As String
+        Dim cTxt As String
         Dim myEndVal As Double
-        Dim myga As DataTable
         Dim cMon As Integer, bMon As Integer 'BDate為起始月 EDate為結束月
 
         newdt.Columns.Add("AllID")

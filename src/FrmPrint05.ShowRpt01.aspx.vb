@@ -28,8 +28,6 @@ Partial Public Class FrmPrint05
         Dim SumBgtMoney As Double
         Dim strSumAdjustMemo As String
 
-        Dim tmpMaxRec As Integer = CInt(Val(TBMaxRec.Text))
-
         Dim returnDT As DataTable
 
         ' Columns are added without a type, so they are String columns and every amount is stored

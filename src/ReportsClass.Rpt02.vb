@@ -61,7 +61,6 @@ Partial Public Class ReportsClass
                                      ) As DataTable
         Dim conn As SqlConnection = NewConn(Nothing, Nothing)
         Dim PlanstrYear As String
-        Dim PlanstrCode As String
         Dim PlanstrCode1 As String
         Dim PlanstrCode2 As String
         Dim PlanstrCode3 As String

@@ -136,7 +136,6 @@ Partial Public Class ReportsClass
 
         Dim Conn = NewConn(Nothing, Nothing)
         Conn.Open()
-        Dim RptCond As String = ""
 
         Dim dt As DataTable = GetPayDetailRpt09DT(parAcmYear, parBgtDepCode, parBDate, parEDate, parWorkDepCode, parOulYear, parOulCode, Conn)
 

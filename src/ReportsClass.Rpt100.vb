@@ -40,8 +40,6 @@ Partial Public Class ReportsClass
         Dim mPlanName, mAcvOutlayName As String
         Dim rsdrA00 As DataRow
         Dim ReportDataTable As DataTable
-        Dim test As Integer = 0
-        Dim TopCnt_ As Integer = Val(TopCnt)
         Dim RptDT1, RptDT As DataTable
         Dim GroupNo As Integer = 0
         ' Columns.Add with only a name creates String columns, so every amount here is stored as

@@ -67,17 +67,14 @@ Partial Public Class ReportsClass
                                         , Optional ByVal parReloadFlag As Boolean = False _
                                         ) As DataTable
         OnlyRunCheck()
-        Dim S, PlanStr, strMMonth2, P1, P2, P3 As String
         Dim i, j, pcnt, SMonth, EMonth, DataGroupNo As Integer
-        Dim msDAT As DataTable
         Dim PayBookDT As DataTable
-        Dim FilterSQL, ApdMemo, AccountNo, V2Str, V2LastStr As String
+        Dim V2Str As String
         Dim DataRow As DataRow
-        Dim DataClass As DataTable
         Dim acvBgtSourceName, acvAccKindName, acmWorkUnitName, acmBgtUnitName, acvBizName, plnPlanName, oulOutlayName As String
         Dim acvBgtSourceNo, acvAccKindNo, acmWorkUnitNo1, acmBgtUnitNo1, acvBizCode1, plnPlanCode1, oulOutlayCode1 As String
         Dim acvOutlayYear1 As String
-        Dim plnPlanName1, plnPlanName2, plnPlanName3, plnPlanName4 As String
+        Dim plnPlanName1, plnPlanName2, plnPlanName3 As String
         ' Columns added by name only are strings, so the amounts below are stored as formatted
         ' text.
         Dim DataDT As New DataTable
@@ -139,19 +136,14 @@ Partial Public Class ReportsClass
         DataDT.Columns.Add("簽證金額1")
         Dim DataNewRow As DataRow
 
-        Dim lastacmNo As String
-        Dim lastDate As String
-        Dim lastRemain As Double
 
         Dim SelectFieldArr As Array
-        Dim SelectFieldName As String
         Dim layer As Integer
         Dim lastLayer As Integer
 
         Dim totFenBeiNum As Double
         Dim TotMoney As Double = 0
         ''分別取得每月 DataList
-        Dim EDate, SDate As Integer
 
         If parMonthFlag = True Then
             SelectFieldArr = SDateStr.Split("/")
@@ -395,7 +387,6 @@ Partial Public Class ReportsClass
 
                 Dim PKey As Integer
                 Dim tmpPKey As Double
-                Dim tmpSubStr, tmpDeductStr As String
 
                 For PKey = 0 To S10.Count - 1
 
@@ -520,12 +511,9 @@ Partial Public Class ReportsClass
                 PayBookDT.DefaultView.Sort = " 動支編號, 簽證日期, acmNo, acmNo1, 決標日期, acmNo2, 報支日期, acpPayNo, 轉正日期, acpPayNo1 "
 
                 Dim LastMoney = 0.0
-                Dim lastPKey As String = ""
                 Dim DataLastRow As DataRow = Nothing
                 Dim bgtScar_ As String = ""
-                Dim payScar_ As String = ""
 
-                Dim tmpStr1_ As String
                 layer = -1
                 Dim PayDataFlag As Boolean = False
                 Dim V1Flag As Boolean = False
@@ -609,7 +597,6 @@ Partial Public Class ReportsClass
                             DataNewRow("acmDay") = PayBookDT.DefaultView(j)("acmDay")
                             DataNewRow("摘要") = PayBookDT.DefaultView(j)("結轉") & "(" & PayBookDT.DefaultView(j)("承辦人") & ")" & GetMasterMemo(PayBookDT.DefaultView(j)("acmYear"), PayBookDT.DefaultView(j)("acmNoPrv"), Val(PayBookDT.DefaultView(j)("acmNo1") & ""), Val(PayBookDT.DefaultView(j)("acmNo2") & ""), Val(PayBookDT.DefaultView(j)("acpPayYear") & ""), Val(PayBookDT.DefaultView(j)("acpPayNo") & ""), Val(PayBookDT.DefaultView(j)("acpPayNo1") & ""))
 
-                            Dim tmpACV1_ As String = PayBookDT.DefaultView(j)("動支編號") & ""
 
                             ' Joins the five-part reference with hyphens. Empty parts show as 0,
                             ' for example "12-1-0-3-0".
@@ -1071,9 +1058,6 @@ Partial Public Class ReportsClass
                                 DataNewRow("決標金額") = Format(Val(AccPayGroupDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
                                 DataNewRow("動支金額") = Format(Val(AccPayGroupDT.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
 
-                                Dim tmpACV1No As Double = Val(DataNewRow("動支編號") & "")
-                                Dim tmpV1No As Double = Val(AccPayGroupDT.Rows(0)("標餘款") & "")
-                                Dim tmpV2No As Double = Val(AccPayGroupDT.Rows(0)("會簽數") & "")
 
                                 ' The summary row reuses the detail columns for totals. Example:
                                 ' 累計分配數 1,000,000, 標餘款 50,000 and 會簽數 600,000 give 350,000 of

@@ -62,7 +62,7 @@ Partial Public Class ReportsClass
     Private Function GetPlanOulInLevel(ByVal parCodeVer As Integer, _
                 Optional ByVal parOulLevel As Integer = 1) As String
 
-        Dim xSelPlan, xSelOul As String, strSql As String
+        Dim xSelOul As String
 
         xSelOul = " Select  Distinct " & _
               "   LTrim(P.codCodeVer) + ':' + P.plnPlanCode + (CASE WHEN C.oulOutlayCode IS NULL THEN '' ELSE '.' + C.oulOutlayCode END) AS SubCode" & _
@@ -118,7 +118,7 @@ Partial Public Class ReportsClass
                    Optional ByVal parWhereTxt As String = Nothing, _
                    Optional ByVal parOrderTxt As String = Nothing) As String
 
-        Dim strSelect, strJoin, strWhere As String, dt As DataTable
+        Dim strSelect, strJoin, strWhere As String
         Dim xBDateY, xBDateM, xBDateD, xEDateY, xEdateM, xEDateD, xBDateS, xEDateS As String
         parBDate = Replace(parBDate, "'", "''")
         parEDate = Replace(parEDate, "'", "''")
@@ -228,7 +228,7 @@ Partial Public Class ReportsClass
                    Optional ByVal parMemo As String = Nothing, _
                    Optional ByVal parWhereTxt As String = Nothing, _
                    Optional ByVal parOrderTxt As String = Nothing) As String
-        Dim strSelect, strJoin, strWhere, strSql As String, dt As DataTable, strUnion As String
+        Dim strSelect, strJoin, strWhere, strSql As String, strUnion As String
         Dim xBDateY, xBDateM, xBDateD, xEDateY, xEdateM, xEDateD, xBDateS, xEDateS As String
         parBDate = Replace(parBDate, "'", "''")
         parEDate = Replace(parEDate, "'", "''")
@@ -423,7 +423,6 @@ Partial Public Class ReportsClass
                   Optional ByVal parEDate As String = Nothing, _
                   Optional ByVal parOulCode As String = Nothing, _
                   Optional ByVal parOulYear As Integer = 0) As DataTable
-        Dim strSql As String
         Dim cmn As SqlClient.SqlCommand = New SqlClient.SqlCommand
         Dim CnDb As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn()
         With cmn

@@ -107,7 +107,6 @@ Partial Public Class Tab_08_S
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
 
         Dim strCodeVer As Integer = 0
-        Dim strSyncDate As String = ""
 
         ' The list value is "codeVer:outlayCode" and the text is the code followed by the name.
         ' DISTINCT keeps each pair once. The value format is what LoadDataSet splits on.
