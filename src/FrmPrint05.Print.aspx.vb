@@ -45,7 +45,7 @@ Partial Public Class FrmPrint05
             strWhere = " IsNull(M.acmBgtKind ,'0') ='1' "
             AuditKind = 1
         ElseIf DDLPlan.SelectedValue <> "" Then
-            tmpYear = CType(DDLPlan.SelectedValue.Split(CChar(":"))(0), Integer)
+            tmpYear = DDLPlan.SelectedValue.Split(":")(0)
             tmpPlanCode = DDLPlan.SelectedValue.Split(CChar(":"))(1)
         End If
 
@@ -55,7 +55,7 @@ Partial Public Class FrmPrint05
                 If DDLPlan.SelectedValue = "" Then
                 End If
                 If AuditKind = 0 Then
-                    tmpYear = CType(DDLOul.SelectedValue.Split(CChar(":"))(0), Integer)
+                    tmpYear = DDLOul.SelectedValue.Split(":")(0)
                 Else
                     If DDLPlan.SelectedValue = "" Then
                         tmpYear = 0
@@ -76,7 +76,7 @@ Partial Public Class FrmPrint05
         If DDLBiz.SelectedValue <> "" Then
 
             If AuditKind = 0 Then
-                tmpYear = CType(DDLBiz.SelectedValue.Split(CChar(":"))(0), Integer)
+                tmpYear = DDLBiz.SelectedValue.Split(":")(0)
             End If
             tmpBizCode = DDLBiz.SelectedValue.Split(CChar(":"))(1)
         End If
@@ -183,7 +183,7 @@ Partial Public Class FrmPrint05
                                                    Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                    CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, Nothing, strPlanLevel, strOulLevel, 1, _
                                                    Nothing, Nothing, -1, -1, strWhere, True, True, True, True, True, _
-                                                   CType(IIf(CBShowLevel.Checked, 1, 0), Integer), Nothing, 3, Val(TBMaxRec.Text), False, _
+                                                   IIf(CBShowLevel.Checked, 1, 0), Nothing, 3, Val(TBMaxRec.Text), False, _
                                                    Me.CBMonthly.Checked, CBDownLoad.Checked, IIf(Me.CBAccNo.Checked, "1", "0"), AuditKind, False, IIf(Me.CBOrderFlag.Checked, "1", "0"), IIf(Me.CBOrderFlag.Checked, "動支資料明細表", "預算控制備查簿"), strPayment, IIf(Me.CBMemoType.Checked, "1", "0"), ShowWhere)
 
             tmpGroupField = "DataGroupNo"
@@ -199,7 +199,7 @@ Partial Public Class FrmPrint05
                                                        Trim(TBStaffName.Text), Trim(TBMemo.Text), Trim(TBPayName.Text), Trim(TBacmWordNum.Text), Trim(TBCaseNo.Text), _
                                                        CBBidMoney.Checked, CBBidLeft.Checked, CBOffSetLeft.Checked, CBCloseLeft.Checked, Nothing, strPlanLevel, strOulLevel, 2, _
                                                        tmpAcmYear, Nothing, -1, -1, strWhere, True, True, True, True, True, _
-                                                       CType(IIf(CBShowLevel.Checked, 1, 0), Integer), Nothing, 3, Val(TBMaxRec.Text), True, _
+                                                       IIf(CBShowLevel.Checked, 1, 0), Nothing, 3, Val(TBMaxRec.Text), True, _
                                                        IIf(CBAccNo.Checked, "1", "0"), AuditKind, False, strPayment, ShowWhere, Me.ddltsbIsAudit.SelectedValue)
 
 

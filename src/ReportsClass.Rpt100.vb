@@ -38,7 +38,7 @@ Partial Public Class ReportsClass
         Dim mAcvPlanName1, mAcvPlanName2, mAcvPlanName3 As String
         Dim mAcvPlanCode As String
         Dim mPlanName, mAcvOutlayName As String
-        Dim rsdrA00 As DataRow
+        Dim GroupRow As DataRow
         Dim ReportDataTable As DataTable
         Dim RptDT1, RptDT As DataTable
         Dim GroupNo As Integer = 0
@@ -119,13 +119,13 @@ Partial Public Class ReportsClass
         If parMonthFlag = True Then
             Dim SDateStr_Array() As String = (SDateStr.Split("/"))
             If UBound(SDateStr_Array) > 1 Then '時間為數字格式
-                sMonth = CType(SDateStr.Split("/")(1), Integer)
+                sMonth = SDateStr.Split("/")(1)
             Else
                 sMonth = Month(CDate(SDateStr))
             End If
             Dim EDateStr_Array() As String = (EDateStr.Split("/"))
             If UBound(EDateStr_Array) > 1 Then '時間為數字格式
-                eMonth = CType(EDateStr.Split("/")(1), Integer)
+                eMonth = EDateStr.Split("/")(1)
             Else
                 eMonth = Month(CDate(EDateStr))
             End If
@@ -134,8 +134,8 @@ Partial Public Class ReportsClass
             ' so the loop below runs once.
             Dim EDateStr_Array() As String = (EDateStr.Split("/"))
             If UBound(EDateStr_Array) > 1 Then '時間為數字格式
-                sMonth = CType(EDateStr.Split("/")(1), Integer)
-                eMonth = CType(EDateStr.Split("/")(1), Integer)
+                sMonth = EDateStr.Split("/")(1)
+                eMonth = EDateStr.Split("/")(1)
             Else
                 sMonth = Month(CDate(EDateStr))
                 eMonth = Month(CDate(EDateStr))
@@ -206,83 +206,83 @@ Partial Public Class ReportsClass
 
             Dim ii1 As Integer
             mAcvOutlayYear = ""
-            ' TmpBgtSealMoney maps a fixed slot number (1 to 8) to a column index in RptDT1. Slots
+            ' LevelColumns maps a fixed slot number (1 to 8) to a column index in RptDT1. Slots
             ' 2 to 6 are added only when the caller left that filter empty; a fixed filter keeps
             ' the name resolved once below and adds no clause per group. SortedList returns keys
             ' in order, so filter clauses are appended in slot order 1 to 8.
-            Dim TmpBgtSealMoney As New SortedList
-            ' TmpMoneyKindName maps each grouping column name found in RptDT1 to its index. It is
+            Dim LevelColumns As New SortedList
+            ' KeyColumns maps each grouping column name found in RptDT1 to its index. It is
             ' used to copy the group's key values into every detail row.
-            Dim TmpMoneyKindName As New SortedList
+            Dim KeyColumns As New SortedList
             Dim RowA As DataRow
             '80 分配金額(類別1;類別2) 取代分配數與調整數
             For ii1 = 0 To RptDT1.Columns.Count - 1 '取卡位索引
                 Select Case RptDT1.Columns(ii1).ColumnName
                     Case "acvOutlayYear"
-                        TmpBgtSealMoney.Add(1, ii1)
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        LevelColumns.Add(1, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "acvBgtSourceCode"
                         ' Comparing a String with Nothing in VB is also true for "", so a blank
                         ' filter value counts as not supplied.
                         If acvBgtSourceCode = Nothing Then
-                            TmpBgtSealMoney.Add(2, ii1)
+                            LevelColumns.Add(2, ii1)
                         End If
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "acvAccKind"
                         If acvAccKind = Nothing Then
-                            TmpBgtSealMoney.Add(3, ii1)
+                            LevelColumns.Add(3, ii1)
                         End If
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "acmWorkUnitNo"
                         If acmWorkUnitNo = Nothing Then ' 承辦單位代碼 acmWorkUnitNo
-                            TmpBgtSealMoney.Add(4, ii1)
+                            LevelColumns.Add(4, ii1)
                         End If
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "acmBgtUnitNo"
                         If acmBgtUnitNo = Nothing Then ' 業管單位代碼 acmBgtUnitNo
-                            TmpBgtSealMoney.Add(5, ii1)
+                            LevelColumns.Add(5, ii1)
                         End If
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "acvBizCode"
                         If acvBizCode = Nothing Then ' 作業類別 acvBizCode
-                            TmpBgtSealMoney.Add(6, ii1)
+                            LevelColumns.Add(6, ii1)
                         End If
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "plnPlanCode"
-                        TmpBgtSealMoney.Add(7, ii1)
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        LevelColumns.Add(7, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                     Case "oulOutlayCode"
-                        TmpBgtSealMoney.Add(8, ii1)
-                        TmpMoneyKindName.Add(RptDT1.Columns(ii1).ColumnName, ii1)
+                        LevelColumns.Add(8, ii1)
+                        KeyColumns.Add(RptDT1.Columns(ii1).ColumnName, ii1)
                 End Select
             Next
             ' These lookups run only for filters the caller fixed. Those slots are absent from
-            ' TmpBgtSealMoney, so the names set here hold for every group.
+            ' LevelColumns, so the names set here hold for every group.
             If acvBgtSourceCode <> Nothing Then
                 mBgtSourceName = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCode, Nothing, 1)
-                mBgtSourceName = CType(MsDbFun.GetDbVal(mBgtSourceName, Nothing, mConn), String)
+                mBgtSourceName = MsDbFun.GetDbVal(mBgtSourceName, Nothing, mConn)
                 mBgtSourceCode = acvBgtSourceCode
             End If
             If acvAccKind <> Nothing Then
                 mAccKindName = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKind)
-                mAccKindName = CType(MsDbFun.GetDbVal(mAccKindName, Nothing, mConn), String)
+                mAccKindName = MsDbFun.GetDbVal(mAccKindName, Nothing, mConn)
                 mAccKind = acvAccKind
             End If
             If acmWorkUnitNo <> Nothing Then '執行單位
                 mExecUnitName = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNo)
-                mExecUnitName = CType(MsDbFun.GetDbVal(mExecUnitName, Nothing, mConn), String)
+                mExecUnitName = MsDbFun.GetDbVal(mExecUnitName, Nothing, mConn)
                 mExecUnitNo = acmWorkUnitNo
             End If
             If acmBgtUnitNo <> Nothing Then '業管單位
                 mBgtUnitName = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmBgtUnitNo)
-                mBgtUnitName = CType(MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn), String)
+                mBgtUnitName = MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn)
                 mBgtUnitNo = acmBgtUnitNo
             End If
             If acvBizCode <> Nothing Then '承辦業務
                 mAcvBizName = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", acvOutlayYear, acvBizCode, Nothing, Nothing, Nothing, Nothing)
-                mAcvBizName = CType(MsDbFun.GetDbVal(mAcvBizName, Nothing, mConn), String)
+                mAcvBizName = MsDbFun.GetDbVal(mAcvBizName, Nothing, mConn)
                 mAcvBizCode = acvBizCode
-                mAcvOutlayYear = CType(acvOutlayYear, String)
+                mAcvOutlayYear = acvOutlayYear
             End If
 
             If plnPlanCode <> Nothing Then '計畫
@@ -319,7 +319,7 @@ Partial Public Class ReportsClass
 
             If oulOutlayCode <> Nothing Then '科目
                 mAcvOutlayName = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", acvOutlayYear, oulOutlayCode, Nothing, 1)
-                mAcvOutlayName = CType(MsDbFun.GetDbVal(mAcvOutlayName, Nothing, mConn), String)
+                mAcvOutlayName = MsDbFun.GetDbVal(mAcvOutlayName, Nothing, mConn)
                 mAcvOutlayCode = oulOutlayCode
                 If mAcvOutlayYear = "" Then
                     mAcvOutlayYear = acvOutlayYear
@@ -332,79 +332,79 @@ Partial Public Class ReportsClass
                 Dim wFilter As String = ""
                 Dim IsACT_Visa As Boolean = False
 
-                rsdrA00 = RptDT1.Rows(i)
+                GroupRow = RptDT1.Rows(i)
                 ' wFilter becomes a DataView RowFilter of the form " acvOutlayYear = 112 And
                 ' acvBgtSourceCode = 1 And   acmMonth <= 3". Each slot appends its own trailing
                 ' "And", and the month clause below closes the expression. Slots 2 to 6 insert the
                 ' code unquoted, while slots 7 and 8 use Like with a trailing % so lower-level
                 ' plan and outlay codes also match.
-                For ii = 0 To TmpBgtSealMoney.Count - 1
-                    Dim it As Double = Val(TmpBgtSealMoney.GetKey(ii))
+                For ii = 0 To LevelColumns.Count - 1
+                    Dim it As Double = Val(LevelColumns.GetKey(ii))
                     Select Case it
                         Case 1 '年別
                             ' Val turns an empty or non-numeric year into 0, and a 0 year adds no
                             ' clause.
-                            mAcvOutlayYear = CType((Val(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "")), String)
+                            mAcvOutlayYear = Val(GroupRow.Item(LevelColumns.GetByIndex(ii)) & "")
                             If mAcvOutlayYear <> 0 Then
                                 wFilter &= " acvOutlayYear = " & mAcvOutlayYear & " And "
                             End If
                         Case 2 '預算來源
-                            mBgtSourceCode = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mBgtSourceCode = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mBgtSourceCode <> "" Then
                                 wFilter &= " acvBgtSourceCode = " & mBgtSourceCode & " And "
                                 Dim mySql As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, mBgtSourceCode, Nothing, 1)
-                                mBgtSourceName = CType(MsDbFun.GetDbVal(mySql, Nothing, mConn), String)
+                                mBgtSourceName = MsDbFun.GetDbVal(mySql, Nothing, mConn)
                             Else
                                 mBgtSourceName = "全部"
                             End If
                         Case 3 '支出性質
-                            mAccKind = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mAccKind = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mAccKind <> "" Then
                                 wFilter &= " acvAccKind = " & mAccKind & " And "
                                 mAccKindName = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", mAccKind)
-                                mAccKindName = CType(MsDbFun.GetDbVal(mAccKindName, Nothing, mConn), String)
+                                mAccKindName = MsDbFun.GetDbVal(mAccKindName, Nothing, mConn)
                             Else
                                 mAccKindName = "全部"
                             End If
                         Case 4 '執行單位
-                            mExecUnitNo = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mExecUnitNo = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mExecUnitNo <> "" Then
                                 wFilter &= " acmWorkUnitNo = " & mExecUnitNo & " And "
                                 mExecUnitName = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", mExecUnitNo)
-                                mExecUnitName = CType(MsDbFun.GetDbVal(mExecUnitName, Nothing, mConn), String)
+                                mExecUnitName = MsDbFun.GetDbVal(mExecUnitName, Nothing, mConn)
                             Else
                                 mExecUnitName = "全部"
                             End If
                         Case 5 '業管單位
-                            mBgtUnitNo = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mBgtUnitNo = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mBgtUnitNo <> "" Then
                                 ' IsNull in the filter expression makes a row with no budget unit
                                 ' match on its work unit instead.
                                 wFilter &= " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & mBgtUnitNo & " And "
                                 mBgtUnitName = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", mBgtUnitNo)
-                                mBgtUnitName = CType(MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn), String)
+                                mBgtUnitName = MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn)
                             ElseIf RptDT1.Columns.Contains("acmWorkUnitNo") Then
                                 mBgtUnitName = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", RptDT1.Rows(i)("acmWorkUnitNo"))
-                                mBgtUnitName = CType(MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn), String)
+                                mBgtUnitName = MsDbFun.GetDbVal(mBgtUnitName, Nothing, mConn)
                             Else
                                 mBgtUnitName = "全部"
                             End If
                         Case 6 '承辦業務
                             ' Business, plan and outlay names are looked up per year, so the group
                             ' row's own outlay year is re-read before each of these lookups.
-                            mAcvOutlayYear = CType(Val(rsdrA00("acvOutlayYear") & ""), String)
-                            mAcvBizCode = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mAcvOutlayYear = Val(GroupRow("acvOutlayYear") & "")
+                            mAcvBizCode = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mAcvBizCode <> "" Then
                                 wFilter &= " acvBizCode = " & mAcvBizCode & " And "
                                 mAcvBizName = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", mAcvOutlayYear, mAcvBizCode, Nothing, Nothing, Nothing, Nothing)
-                                mAcvBizName = CType(MsDbFun.GetDbVal(mAcvBizName, Nothing, mConn), String)
+                                mAcvBizName = MsDbFun.GetDbVal(mAcvBizName, Nothing, mConn)
                             Else
                                 mAcvBizName = "全部"
                             End If
 
                         Case 7 '計畫
-                            mAcvOutlayYear = CType(Val(rsdrA00("acvOutlayYear") & ""), String)
-                            mAcvPlanCode = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mAcvOutlayYear = Val(GroupRow("acvOutlayYear") & "")
+                            mAcvPlanCode = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mAcvPlanCode <> "" Then
                                 wFilter &= " acvPlanCode Like '" & RptDT1.Rows(i)("plnPlanCode") & "%' And "
 
@@ -433,12 +433,12 @@ Partial Public Class ReportsClass
                             End If
 
                         Case 8 '用途別科目
-                            mAcvOutlayYear = CType(Val(rsdrA00("acvOutlayYear") & ""), String)
-                            mAcvOutlayCode = CType(rsdrA00.Item(TmpBgtSealMoney.GetByIndex(ii)) & "", String)
+                            mAcvOutlayYear = Val(GroupRow("acvOutlayYear") & "")
+                            mAcvOutlayCode = GroupRow.Item(LevelColumns.GetByIndex(ii)) & ""
                             If mAcvOutlayCode <> "" Then
                                 wFilter &= " acvOutlayCode Like '" & mAcvOutlayCode & "%' And "
                                 mAcvOutlayName = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", mAcvOutlayYear, mAcvOutlayCode, Nothing, 1)
-                                mAcvOutlayName = CType(MsDbFun.GetDbVal(mAcvOutlayName, Nothing, mConn), String)
+                                mAcvOutlayName = MsDbFun.GetDbVal(mAcvOutlayName, Nothing, mConn)
                             Else
                                 mAcvOutlayName = "全部"
                             End If
@@ -448,8 +448,8 @@ Partial Public Class ReportsClass
                 ' Only the end month bounds the detail rows, so each group lists everything up to
                 ' meDate's month. This clause also ends the filter string, which otherwise closes
                 ' with "And".
-                Dim theA As String() = meDate.Split("/")
-                If UBound(theA) > 1 Then '時間為數字格式
+                Dim meDate_Array As String() = meDate.Split("/")
+                If UBound(meDate_Array) > 1 Then '時間為數字格式
                     wFilter &= "  acmMonth <= " & meDate.Split("/")(1)
                 Else
                     wFilter &= "  acmMonth <= " & Month(CDate(meDate))
@@ -481,18 +481,18 @@ Partial Public Class ReportsClass
                     For jj = 0 To RptDT.DefaultView.Count - 1
                         Dim NowAccumSubMoney As Double = 0
                         rowKK = TmpRptDT.NewRow
-                        Dim AA As Integer
-                        ' Each name in TmpMoneyKindName is assigned by name, so it must also be a
+                        Dim ActMain1No As Integer
+                        ' Each name in KeyColumns is assigned by name, so it must also be a
                         ' TmpRptDT column.
-                        For ii = 0 To TmpMoneyKindName.Count - 1
-                            rowKK(TmpMoneyKindName.GetKey(ii)) = rsdrA00.Item(TmpMoneyKindName.GetByIndex(ii))
+                        For ii = 0 To KeyColumns.Count - 1
+                            rowKK(KeyColumns.GetKey(ii)) = GroupRow.Item(KeyColumns.GetByIndex(ii))
                         Next
-                        AA = 0
-                        ' AA is the acmNo1 of the actMain1 record whose commitment has this 動支編號
+                        ActMain1No = 0
+                        ' ActMain1No is the acmNo1 of the actMain1 record whose commitment has this 動支編號
                         ' as its effective word number (top, else source, else own) in the same
                         ' year. Quotes are doubled for the literal, and no match reads as 0. It is
                         ' used only for the kind 1, ResFlag 2 adjustment line below.
-                        AA = Val(MsDbFun.GetDbVal(" Select acmNo1 From actMain1 M1 " & _
+                        ActMain1No = Val(MsDbFun.GetDbVal(" Select acmNo1 From actMain1 M1 " & _
                                                      " Where M1.acmYear =" & RptDT.DefaultView(jj)("acmYear") & _
                                                      " And M1.acmNo In ( Select acmNo From actMain Where actMain.acmYear=M1.acmYear And IsNull(IsNull(acmTopWordNum, acmSourWordNum), acmWordNum)='" & _
                                                         Replace(RptDT.DefaultView(jj)("動支編號") & "", "'", "''") & "')") & "")
@@ -547,8 +547,8 @@ Partial Public Class ReportsClass
                                         rowA("預算單位") = mBgtUnitName
                                         rowA("執行單位") = mExecUnitName
                                         If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
-                                            rowA("acmMonth") = CType(Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd"), String).Split("/")(1)
-                                            rowA("acmDay") = CType(Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd"), String).Split("/")(2)
+                                            rowA("acmMonth") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(1)
+                                            rowA("acmDay") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                         Else
                                             rowA("acmMonth") = RptDT.DefaultView(jj)("acmMonth")
                                             rowA("acmDay") = RptDT.DefaultView(jj)("acmDay")
@@ -613,8 +613,8 @@ Partial Public Class ReportsClass
                                     rowA("預算單位") = mBgtUnitName
                                     rowA("執行單位") = mExecUnitName
                                     If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
-                                        rowA("acmMonth") = CType(Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd"), String).Split("/")(1)
-                                        rowA("acmDay") = CType(Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd"), String).Split("/")(2)
+                                        rowA("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
+                                        rowA("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                     Else
                                         rowA("acmMonth") = RptDT.DefaultView(jj)("acmMonth")
                                         rowA("acmDay") = RptDT.DefaultView(jj)("acmDay")
@@ -694,8 +694,8 @@ Partial Public Class ReportsClass
                                 rowKK("acmMonth") = RptDT.DefaultView(jj)("acmMonth")
                                 rowKK("acmDay") = RptDT.DefaultView(jj)("acmDay")
                                 If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
-                                    rowKK("acmMonth") = CType(Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd"), String).Split("/")(1)
-                                    rowKK("acmDay") = CType(Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd"), String).Split("/")(2)
+                                    rowKK("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
+                                    rowKK("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                 End If
                             Case Else
                                 rowKK("acmMonth") = rs(jj)("acmMonth") ' 月 acmMonth
@@ -739,8 +739,8 @@ Partial Public Class ReportsClass
                                 sx1 = msDate
                                 sx2 = meDate
                             Else
-                                sx1 = CType((Val(msDate.Split("/")(0)) + 1911), String) & "/" & msDate.Split("/")(1) & "/" & msDate.Split("/")(2)
-                                sx2 = CType((Val(meDate.Split("/")(0)) + 1911), String) & "/" & meDate.Split("/")(1) & "/" & meDate.Split("/")(2)
+                                sx1 = (Val(msDate.Split("/")(0)) + 1911) & "/" & msDate.Split("/")(1) & "/" & msDate.Split("/")(2)
+                                sx2 = (Val(meDate.Split("/")(0)) + 1911) & "/" & meDate.Split("/")(1) & "/" & meDate.Split("/")(2)
                             End If
                             If rs(jj)("實支日期") >= sx1 And rs(jj)("實支日期") <= sx2 Then
                                 PayedMoney = PayedMoney + Val(rs(jj).Item("實支金額") & "")
@@ -892,7 +892,7 @@ Partial Public Class ReportsClass
                                 rowKK("簽證金額") = Trim(Format((Val(rs(jj).Item("簽證金額") & "") - Val(ReportReMoney) - NowAccumSubMoney), "" & "#,##0;(#,##0);"""))
                                 ' In this case the second line uses the adjustments summed at the
                                 ' commitment level only, shown negated.
-                                If AA > 0 AndAlso rs(jj)("acvMoney_Kind") = "1" AndAlso rs(jj)("acvMoney_ResFlag") = "2" Then
+                                If ActMain1No > 0 AndAlso rs(jj)("acvMoney_Kind") = "1" AndAlso rs(jj)("acvMoney_ResFlag") = "2" Then
                                     rowKK("簽證金額1") = Format(Val(rs(jj).Item("簽證金額") & ""), "" & "#,##0;(#,##0);""") + vbLf + Format(ReportFun.GetSumAdjustMoney(EDateStr, Nothing, rs(jj)("acmYear"), rs(jj)("acmNo"), rs(jj)("acvNo"), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, True, mConn) * (-1), "" & "#,##0;(#,##0);""")
                                 Else
                                     rowKK("簽證金額1") = Format(Val(rs(jj).Item("簽證金額") & ""), "" & "#,##0;(#,##0);""") + vbLf + Format(Val(ReportReMoney & "") * (-1), "" & "#,##0;(#,##0);""")
@@ -1003,12 +1003,12 @@ Partial Public Class ReportsClass
                                         Else
                                             Dim sD1 As String = ToolsFun.WebDateFun.StrToDate(msDate, 1)
                                             If CDate(sD1) > CDate(dCxDate) Then
-                                                Dim AC2 As String
+                                                Dim PayDate As String
                                                 For ii = TmpRptDT.Rows.Count - 1 To NowMNo Step -1
-                                                    AC2 = TmpRptDT.Rows(ii)("實支日期").ToString.Split(vbLf)(0)
-                                                    If AC2 <> "" Then
-                                                        AC2 = ToolsFun.WebDateFun.StrToDate(AC2)
-                                                        If CDate(sD1) > CDate(AC2) Then
+                                                    PayDate = TmpRptDT.Rows(ii)("實支日期").ToString.Split(vbLf)(0)
+                                                    If PayDate <> "" Then
+                                                        PayDate = ToolsFun.WebDateFun.StrToDate(PayDate)
+                                                        If CDate(sD1) > CDate(PayDate) Then
                                                             TmpRptDT.Rows(ii).Delete()
                                                         End If
                                                     End If

@@ -137,7 +137,7 @@ Partial Public Class ReportsClass
         Dim DataNewRow As DataRow
 
 
-        Dim SelectFieldArr As Array
+        Dim DateParts As Array
         Dim layer As Integer
         Dim lastLayer As Integer
 
@@ -146,15 +146,15 @@ Partial Public Class ReportsClass
         ''分別取得每月 DataList
 
         If parMonthFlag = True Then
-            SelectFieldArr = SDateStr.Split("/")
-            If UBound(SelectFieldArr, 1) > 1 Then
+            DateParts = SDateStr.Split("/")
+            If UBound(DateParts, 1) > 1 Then
                 SMonth = SDateStr.Split("/")(1)
             Else
                 SMonth = Month(SDateStr)
             End If
 
-            SelectFieldArr = EDateStr.Split("/")
-            If UBound(SelectFieldArr, 1) > 1 Then
+            DateParts = EDateStr.Split("/")
+            If UBound(DateParts, 1) > 1 Then
                 EMonth = EDateStr.Split("/")(1)
             Else
                 EMonth = Month(EDateStr)
@@ -162,8 +162,8 @@ Partial Public Class ReportsClass
         Else
             ' A "y/m/d" end date sets start and end to the same month, so the loop below runs
             ' once, over SDateStr to EDateStr.
-            SelectFieldArr = EDateStr.Split("/")
-            If UBound(SelectFieldArr, 1) > 1 Then
+            DateParts = EDateStr.Split("/")
+            If UBound(DateParts, 1) > 1 Then
                 SMonth = EDateStr.Split("/")(1)
                 EMonth = EDateStr.Split("/")(1)
             Else
@@ -254,12 +254,12 @@ Partial Public Class ReportsClass
                                           , , TmpTable1, myConn, False, Nothing)
             End If
 
-            ' S10 maps level numbers 1–8 to the column index of each grouping dimension the caller
-            ' left open. S11 maps every dimension column name to its index, so the group keys can
-            ' be copied onto each detail row. SortedList keeps S10 in level order, so the outlay
+            ' LevelColumns maps level numbers 1–8 to the column index of each grouping dimension the caller
+            ' left open. KeyColumns maps every dimension column name to its index, so the group keys can
+            ' be copied onto each detail row. SortedList keeps LevelColumns in level order, so the outlay
             ' year (level 1) is read before levels 6–8.
-            Dim S10 As New SortedList
-            Dim S11 As New SortedList
+            Dim LevelColumns As New SortedList
+            Dim KeyColumns As New SortedList
 
             '取回針對 plnLevel 欄位的選項
             For varI As Integer = 0 To PayGroupDT.Columns.Count - 1
@@ -267,50 +267,50 @@ Partial Public Class ReportsClass
                     Case "acvOutlayYear"
                         ' The outlay year is always a grouping level, because it has no caller
                         ' filter to test.
-                        S10.Add(1, varI)
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        LevelColumns.Add(1, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "acvBgtSourceCode"
                         If acvBgtSourceCode = Nothing Then
-                            S10.Add(2, varI)
+                            LevelColumns.Add(2, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "acvAccKind"
                         If acvAccKind = Nothing Then
-                            S10.Add(3, varI)
+                            LevelColumns.Add(3, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "acmWorkUnitNo"
                         If acmWorkUnitNo = Nothing Then
-                            S10.Add(4, varI)
+                            LevelColumns.Add(4, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "acmBgtUnitNo"
                         If acmBgtUnitNo = Nothing Then
-                            S10.Add(5, varI)
+                            LevelColumns.Add(5, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "acvBizCode"
                         If acvBizCode = Nothing Then
-                            S10.Add(6, varI)
+                            LevelColumns.Add(6, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "plnPlanCode"
                         If plnPlanCode = Nothing Then
-                            S10.Add(7, varI)
+                            LevelColumns.Add(7, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                     Case "oulOutlayCode"
                         If oulOutlayCode = Nothing Then
-                            S10.Add(8, varI)
+                            LevelColumns.Add(8, varI)
                         End If
-                        S11.Add(PayGroupDT.Columns(varI).ColumnName, varI)
+                        KeyColumns.Add(PayGroupDT.Columns(varI).ColumnName, varI)
                 End Select
             Next
 
             '已指定之條件先取回名稱
             acvOutlayYear1 = ""
             ' Names for dimensions the caller fixed are looked up once per month here. Those
-            ' dimensions are not in S10, so these names stay the same for every group.
+            ' dimensions are not in LevelColumns, so these names stay the same for every group.
             If acvBgtSourceCode <> Nothing Then
                 acvBgtSourceName = GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", , acvBgtSourceCode, , 1, , , , 1), Nothing, myConn)
                 acvBgtSourceNo = acvBgtSourceCode
@@ -388,18 +388,18 @@ Partial Public Class ReportsClass
                 Dim PKey As Integer
                 Dim tmpPKey As Double
 
-                For PKey = 0 To S10.Count - 1
+                For PKey = 0 To LevelColumns.Count - 1
 
-                    tmpPKey = Val(S10.GetKey(PKey))
+                    tmpPKey = Val(LevelColumns.GetKey(PKey))
                     Select Case tmpPKey
                         Case 1  '預算年度
-                            acvOutlayYear1 = Val(DataRow.Item(S10.GetByIndex(PKey)))
+                            acvOutlayYear1 = Val(DataRow.Item(LevelColumns.GetByIndex(PKey)))
                             ' Year 0 adds no term, so rows of every year pass.
                             If acvOutlayYear1 <> 0 Then
                                 tmpFilter = tmpFilter & " acvOutlayYear = " & acvOutlayYear1 & " And "
                             End If
                         Case 2  '預算來源
-                            acvBgtSourceNo = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            acvBgtSourceNo = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If acvBgtSourceNo <> "" Then
                                 tmpFilter = tmpFilter & " acvBgtSourceCode = " & acvBgtSourceNo & " And "
                                 acvBgtSourceName = GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", , acvBgtSourceNo, , 1, , , , 1), Nothing, myConn)
@@ -409,7 +409,7 @@ Partial Public Class ReportsClass
                                 acvBgtSourceName = "全部"
                             End If
                         Case 3  '支出性質
-                            acvAccKindNo = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            acvAccKindNo = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If acvAccKindNo <> "" Then
                                 tmpFilter = tmpFilter & " acvAccKind = " & acvAccKindNo & " And "
                                 acvAccKindName = GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", acvAccKindNo, , , , 1), Nothing, myConn)
@@ -417,7 +417,7 @@ Partial Public Class ReportsClass
                                 acvAccKindName = "全部"
                             End If
                         Case 4  '執行單位
-                            acmWorkUnitNo1 = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            acmWorkUnitNo1 = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If acmWorkUnitNo1 <> "" Then
                                 tmpFilter = tmpFilter & " acmWorkUnitNo = " & acmWorkUnitNo1 & " And "
                                 acmWorkUnitName = GetDbVal(BasicData.GetDepSql(" Select dptName ", acmWorkUnitNo1, , , 0, False, , 1), Nothing, myConn)
@@ -425,7 +425,7 @@ Partial Public Class ReportsClass
                                 acmWorkUnitName = "全部"
                             End If
                         Case 5  '預算單位
-                            acmBgtUnitNo1 = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            acmBgtUnitNo1 = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If acmBgtUnitNo1 <> "" Then
                                 'Bug#1292 動支明細表-未製動支時選取預算單位未顯示餘額
                                 tmpFilter = tmpFilter & " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & acmBgtUnitNo1 & " And "
@@ -443,7 +443,7 @@ Partial Public Class ReportsClass
                             ' Business, plan and outlay names depend on the outlay year, so the
                             ' group row's year is read again first.
                             acvOutlayYear1 = Val(DataRow.Item("acvOutlayYear"))
-                            acvBizCode1 = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            acvBizCode1 = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If acvBizCode1 <> "" Then
                                 tmpFilter = tmpFilter & " acvBizCode = " & acvBizCode1 & " And "
                                 acvBizName = GetDbVal(BasicData.GetBizNameSql(" Select BizName ", acvOutlayYear1, acvBizCode1, , , , , 1), Nothing, myConn)
@@ -452,7 +452,7 @@ Partial Public Class ReportsClass
                             End If
                         Case 7  '計畫
                             acvOutlayYear1 = Val(DataRow.Item("acvOutlayYear"))
-                            plnPlanCode1 = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            plnPlanCode1 = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If plnPlanCode1 <> "" Then
                                 ' A prefix match, so sub-plans below this plan are included.
                                 tmpFilter = tmpFilter & " acvPlanCode Like '" & PayGroupDT.Rows(i)("plnPlanCode") & "%' And "
@@ -484,7 +484,7 @@ Partial Public Class ReportsClass
                             End If
                         Case 8  '用途別科目
                             acvOutlayYear1 = Val(DataRow.Item("acvOutlayYear"))
-                            oulOutlayCode1 = DataRow.Item(S10.GetByIndex(PKey)) & ""
+                            oulOutlayCode1 = DataRow.Item(LevelColumns.GetByIndex(PKey)) & ""
                             If oulOutlayCode1 <> "" Then
                                 ' A prefix match, so sub-items of the outlay code are included.
                                 tmpFilter = tmpFilter & " acvOutlayCode Like '" & oulOutlayCode1 & "%' And "
@@ -505,14 +505,14 @@ Partial Public Class ReportsClass
 
                 PayBookDT.DefaultView.RowFilter = tmpFilter
                 ' This sort keeps all rows of one commitment, award and payment next to each
-                ' other. The tmpStr, tmpStr1, tmpStr2 and bgtScar_ checks below compare each row
+                ' other. The tmpStr, tmpStr1, tmpStr2 and AwardKey checks below compare each row
                 ' only with the row before it. With any other order, continuation rows would be
                 ' treated as new commitments and the amounts would be counted twice.
                 PayBookDT.DefaultView.Sort = " 動支編號, 簽證日期, acmNo, acmNo1, 決標日期, acmNo2, 報支日期, acpPayNo, 轉正日期, acpPayNo1 "
 
                 Dim LastMoney = 0.0
                 Dim DataLastRow As DataRow = Nothing
-                Dim bgtScar_ As String = ""
+                Dim AwardKey As String = ""
 
                 layer = -1
                 Dim PayDataFlag As Boolean = False
@@ -538,8 +538,8 @@ Partial Public Class ReportsClass
                             DataNewRow = DataDT.NewRow
                             ' Copies the group's key columns, so every detail row can be traced to
                             ' its group.
-                            For varI As Integer = 0 To S11.Count - 1
-                                DataNewRow(S11.GetKey(varI)) = DataRow.Item(S11.GetByIndex(varI))
+                            For varI As Integer = 0 To KeyColumns.Count - 1
+                                DataNewRow(KeyColumns.GetKey(varI)) = DataRow.Item(KeyColumns.GetByIndex(varI))
                             Next
 
                             ' A row counts as paid when it has a pay year, a positive acpPayNo1,
@@ -861,11 +861,11 @@ Partial Public Class ReportsClass
                                 End If
                             End If
 
-                            ' bgtScar_ identifies an award, down to acvNo2. Within one award,
+                            ' AwardKey identifies an award, down to acvNo2. Within one award,
                             ' amounts with acvMoney_Kind of 11 or more are added up in LastMoney.
                             ' The previous row's balance is cleared, so only the award's last row
                             ' shows 動支餘額.
-                            If bgtScar_ = Val(PayBookDT.DefaultView(j)("acmYear") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo2") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo2") & "") Then
+                            If AwardKey = Val(PayBookDT.DefaultView(j)("acmYear") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo2") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo2") & "") Then
                                 If PayBookDT.DefaultView(j)("acvMoney_Kind") >= 11 Then LastMoney = LastMoney + Val(PayBookDT.DefaultView(j)("acvMoney") & "")
 
                                 If Not DataLastRow Is Nothing Then
@@ -888,7 +888,7 @@ Partial Public Class ReportsClass
                                 End If
 
 
-                                bgtScar_ = Val(PayBookDT.DefaultView(j)("acmYear") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo2") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo2") & "")
+                                AwardKey = Val(PayBookDT.DefaultView(j)("acmYear") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo1") & "") & ":" & Val(PayBookDT.DefaultView(j)("acmNo2") & "") & ":" & Val(PayBookDT.DefaultView(j)("acvNo2") & "")
 
                             End If
 

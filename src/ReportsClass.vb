@@ -136,7 +136,7 @@ Partial Public Class ReportsClass
         Dim PaySumMoney As Double = 0
 
         '取分月 or 分每日
-        Dim Month_EndMonth() As String
+        Dim DateParts() As String
 
         Dim tDTtmpnameA, tDTtmpnameB As String
         Dim tmpConn As SqlClient.SqlConnection
@@ -150,14 +150,14 @@ Partial Public Class ReportsClass
         ' With parMonthFlag the range runs from the start month to the end month. The month is the
         ' second "/" part when the date has three parts, and otherwise it is parsed from the date.
         If parMonthFlag Then
-            Month_EndMonth = SDateStr.Split("/")
-            If UBound(Month_EndMonth) > 1 Then
+            DateParts = SDateStr.Split("/")
+            If UBound(DateParts) > 1 Then
                 svMonthB = SDateStr.Split("/")(1)
             Else
                 svMonthB = Month(CDate(SDateStr))
             End If
-            Month_EndMonth = EDateStr.Split("/")
-            If UBound(Month_EndMonth) > 1 Then
+            DateParts = EDateStr.Split("/")
+            If UBound(DateParts) > 1 Then
                 svMonthE = EDateStr.Split("/")(1)
             Else
                 svMonthE = Month(CDate(EDateStr))
@@ -165,8 +165,8 @@ Partial Public Class ReportsClass
         Else
             ' Without parMonthFlag, a three-part end date sets both bounds to its month, so the
             ' loop runs once over the whole start-to-end range.
-            Month_EndMonth = EDateStr.Split("/")
-            If UBound(Month_EndMonth) > 1 Then
+            DateParts = EDateStr.Split("/")
+            If UBound(DateParts) > 1 Then
                 svMonthB = EDateStr.Split("/")(1)
                 svMonthE = EDateStr.Split("/")(1)
             Else
@@ -273,42 +273,42 @@ Partial Public Class ReportsClass
             '建立上面的和下面一樣的欄位名
             Dim y As Integer
 
-            Dim sortedList As New SortedList
-            Dim sortedList2 As New SortedList
+            Dim LevelColumns As New SortedList
+            Dim KeyColumns As New SortedList
             Dim i As Integer = tbOrder.Columns.Count - 1  '欄位數
 
-            ' sortedList maps a fixed step number (1 to 8) to the tbOrder column that drives it.
+            ' LevelColumns maps a fixed step number (1 to 8) to the tbOrder column that drives it.
             ' Because SortedList orders by key, the group filter is always built in the order
             ' year, source, kind, work unit, budget unit, biz, plan, outlay. Source, kind, units
             ' and biz get a step only when the caller left that parameter empty. A fixed parameter
-            ' is therefore not filtered again per group. sortedList2 lists all eight key columns
+            ' is therefore not filtered again per group. KeyColumns lists all eight key columns
             ' by name so each detail row copies them from the group row.
             For y = 0 To i
                 Select Case tbOrder.Columns(y).ColumnName '移除重複欄位
                     Case "acvOutlayYear"
-                        sortedList.Add(1, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        LevelColumns.Add(1, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "acvBgtSourceCode"
-                        If acvBgtSourceCode = Nothing Then sortedList.Add(2, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        If acvBgtSourceCode = Nothing Then LevelColumns.Add(2, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "acvAccKind"
-                        If acvAccKind = Nothing Then sortedList.Add(3, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        If acvAccKind = Nothing Then LevelColumns.Add(3, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "acmWorkUnitNo"
-                        If acmWorkUnitNo = Nothing Then sortedList.Add(4, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        If acmWorkUnitNo = Nothing Then LevelColumns.Add(4, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "acmBgtUnitNo"
-                        If acmBgtUnitNo = Nothing Then sortedList.Add(5, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        If acmBgtUnitNo = Nothing Then LevelColumns.Add(5, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "acvBizCode"
-                        If acvBizCode = Nothing Then sortedList.Add(6, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        If acvBizCode = Nothing Then LevelColumns.Add(6, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "plnPlanCode"
-                        sortedList.Add(7, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        LevelColumns.Add(7, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case "oulOutlayCode"
-                        sortedList.Add(8, y)
-                        sortedList2.Add(tbOrder.Columns(y).ColumnName, y)
+                        LevelColumns.Add(8, y)
+                        KeyColumns.Add(tbOrder.Columns(y).ColumnName, y)
                     Case Else
                 End Select
             Next
@@ -416,15 +416,15 @@ Partial Public Class ReportsClass
                 Dim NoPassFlag1 As Boolean
                 Dim x As Integer
 
-                For x = 0 To sortedList.Count - 1
-                    Select Case Val(sortedList.GetKey(x))
+                For x = 0 To LevelColumns.Count - 1
+                    Select Case Val(LevelColumns.GetKey(x))
                         Case 1
                             ' An outlay year of 0 adds no year condition. sOrder keeps the group's
                             ' year, and the total-row queries use it as their outlay year.
-                            sOrder = CStr(Val(dr1.Item(sortedList.GetByIndex(x)) & ""))
+                            sOrder = CStr(Val(dr1.Item(LevelColumns.GetByIndex(x)) & ""))
                             If CDbl(sOrder) <> 0 Then Filter1 &= " acvOutlayYear = " & sOrder & " And "
                         Case 2
-                            acvBgtSourceCodeStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acvBgtSourceCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvBgtSourceCodeStr <> "" Then
                                 Filter1 &= " acvBgtSourceCode = '" & acvBgtSourceCodeStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCodeStr, Nothing, 1, Nothing, Nothing, Nothing, "1")
@@ -433,7 +433,7 @@ Partial Public Class ReportsClass
                                 strBgtSource = "全部"
                             End If
                         Case 3
-                            acvAccKindStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acvAccKindStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvAccKindStr <> "" Then
                                 Filter1 &= " acvAccKind = '" & acvAccKindStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKindStr, Nothing, Nothing, Nothing, "1")
@@ -442,7 +442,7 @@ Partial Public Class ReportsClass
                                 strAccKind = "全部"
                             End If
                         Case 4
-                            acmWorkUnitNoStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acmWorkUnitNoStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acmWorkUnitNoStr <> "" Then
                                 Filter1 &= " acmWorkUnitNo = '" & acmWorkUnitNoStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNoStr, Nothing, Nothing, 0, False, Nothing, "1")
@@ -451,7 +451,7 @@ Partial Public Class ReportsClass
                                 strWorkUnitNo = "全部"
                             End If
                         Case 5
-                            acmBgtUnitNoStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acmBgtUnitNoStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acmBgtUnitNoStr <> "" Then
                                 ' This matches DT2's acmBgtUnitNo column, which the GetPayBookDT
                                 ' select list aliases from IsNull(acvBgtDepCode, M.acmBgtUnitNo).
@@ -470,7 +470,7 @@ Partial Public Class ReportsClass
                             ' Biz, plan and outlay names depend on the year, so each of these
                             ' steps reads acvOutlayYear from the group row again.
                             sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
-                            acvBizCodeStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acvBizCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvBizCodeStr <> "" Then
                                 Filter1 &= " acvBizCode = '" & acvBizCodeStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", sOrder, acvBizCodeStr, Nothing, Nothing, Nothing, Nothing, "1")
@@ -480,7 +480,7 @@ Partial Public Class ReportsClass
                             End If
                         Case 7
                             sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
-                            acvPlanCodeStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acvPlanCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvPlanCodeStr <> "" Then
                                 ' Plan and outlay codes are matched by prefix, so a parent code
                                 ' pulls in every sub-code under it.
@@ -510,7 +510,7 @@ Partial Public Class ReportsClass
                             End If
                         Case 8
                             sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
-                            acvOutlayCodeStr = dr1.Item(sortedList.GetByIndex(x)) & ""
+                            acvOutlayCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvOutlayCodeStr <> "" Then
                                 Filter1 &= " acvOutlayCode Like '" & acvOutlayCodeStr & "%' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", sOrder, acvOutlayCodeStr, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
@@ -563,8 +563,8 @@ Partial Public Class ReportsClass
                             Dim sumFZero As Double = 0 '原
                             dr4 = DataDT1.NewRow
                             Dim tmpstr, tmpdate As String
-                            For x = 0 To sortedList2.Count - 1
-                                dr4.Item(sortedList2.GetKey(x)) = dr1.Item(sortedList2.GetByIndex(x))
+                            For x = 0 To KeyColumns.Count - 1
+                                dr4.Item(KeyColumns.GetKey(x)) = dr1.Item(KeyColumns.GetByIndex(x))
                             Next
 
                             ' ChkAddFlag marks rows where CheckPlanChanged is true for the full
