@@ -6,16 +6,14 @@ Imports ToolsFun
 Partial Public Class ReportsClass
     Private Shared Function GetActVisaDataByRpt100(parAcmYear As Integer, parAcmWordNum As String, Optional ByVal parAcmNo As Integer = 0) As DataTable
         Dim strSql As String
-        Dim strSqlwhere As String
-        strSqlwhere = " Select V.* From actMain M Join actVisa V On M.acmYear=V.acmYear And M.acmNo=V.acmNo" & _
+        strSql = " Select V.* From actMain M Join actVisa V On M.acmYear=V.acmYear And M.acmNo=V.acmNo" & _
                         " Where M.acmYear=" & parAcmYear & _
                         " And IsNull(IsNull(NULLIF (M.acmTopWordNum, ''), NULLIF (M.acmSourWordNum, '')), M.acmWordNum)='" & Replace(parAcmWordNum, "'", "''") & "'"
         ' A document number of 0 or less adds no acmNo filter, so every visa row under that
         ' year and word number is returned.
         If parAcmNo > 0 Then
-            strSqlwhere &= " And M.acmNo=" & parAcmNo
+            strSql &= " And M.acmNo=" & parAcmNo
         End If
-        strSql = strSqlwhere
         Return MsDbFun.GetDbTable(strSql)
     End Function
 
