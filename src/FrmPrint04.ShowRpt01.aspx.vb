@@ -116,12 +116,12 @@ Partial Public Class FrmPrint04
                     ' their last day. Example: 105/3/15 to 105/5/20 gives 105/3/15–105/3/31,
                     ' 105/4/1–105/4/30 and 105/5/1–105/5/20. The year always comes from the
                     ' start text for starts and from the end text for ends.
-                    tmpCDate = TBBDate.Text.Split("/")(0) & "/" & CStr(mTmpMonth) & "/1"
+                    tmpCDate = TBBDate.Text.Split("/")(0) & "/" & mTmpMonth & "/1"
                 End If
                 If mTmpMonth = cMon Then
                     tmpEDate = TBEDate.Text
                 Else
-                    tmpEDate = TBEDate.Text.Split("/")(0) & "/" & CStr(mTmpMonth) & "/" & CStr(Date.DaysInMonth(TBEDate.Text.Split("/")(0), mTmpMonth))
+                    tmpEDate = TBEDate.Text.Split("/")(0) & "/" & mTmpMonth & "/" & Date.DaysInMonth(TBEDate.Text.Split("/")(0), mTmpMonth)
 
                 End If
 
@@ -155,7 +155,7 @@ Partial Public Class FrmPrint04
                 For k1 = 0 To mydt.Columns.Count - 1
                     Select Case mydt.Columns(k1).ColumnName
                         Case "acvOutlayYear"
-                            If CStr(mydt.Rows(k)("acvOutlayYear") & "") <> "" Then
+                            If mydt.Rows(k)("acvOutlayYear") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 ' Values are joined without quotes, so these columns must hold
                                 ' numbers for the filter to parse.
@@ -165,7 +165,7 @@ Partial Public Class FrmPrint04
                                 strMyOulYear = 0
                             End If
                         Case "acvBgtSourceCode"
-                            If CStr(mydt.Rows(k)("acvBgtSourceCode") & "") <> "" Then
+                            If mydt.Rows(k)("acvBgtSourceCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvBgtSourceCode = " & mydt.Rows(k)("acvBgtSourceCode")
                                 strMyBgtSourceName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", Nothing, mydt.Rows(k)("acvBgtSourceCode"), Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
@@ -176,7 +176,7 @@ Partial Public Class FrmPrint04
                             End If
 
                         Case "acvAccKind" '支出性質
-                            If CStr(mydt.Rows(k)("acvAccKind") & "") <> "" Then
+                            If mydt.Rows(k)("acvAccKind") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvAccKind = " & mydt.Rows(k)("acvAccKind")
                                 strMyAccKindName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", mydt.Rows(k)("acvAccKind"), Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
@@ -185,7 +185,7 @@ Partial Public Class FrmPrint04
                                 strMyAccKindName = "全部" : strMyAccKind = ""
                             End If
                         Case "acmWorkUnitNo"
-                            If CStr(mydt.Rows(k)("acmWorkUnitNo") & "") <> "" Then
+                            If mydt.Rows(k)("acmWorkUnitNo") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acmWorkUnitNo = " & mydt.Rows(k)("acmWorkUnitNo")
                                 strMyWorkDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
@@ -195,12 +195,12 @@ Partial Public Class FrmPrint04
 
                             End If
                         Case "acmBgtUnitNo"
-                            If CStr(mydt.Rows(k)("acmBgtUnitNo") & "") <> "" Then
+                            If mydt.Rows(k)("acmBgtUnitNo") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 ' Detail rows with no budget unit are matched on their work
                                 ' unit instead.
                                 tmpCaleSQL = tmpCaleSQL & " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & mydt.Rows(k)("acmBgtUnitNo")
-                                If CStr(mydt.Rows(k)("acmBgtUnitNo") & "") = "" Then
+                                If mydt.Rows(k)("acmBgtUnitNo") & "" = "" Then
                                     strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
                                 Else
                                     strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmBgtUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
@@ -210,7 +210,7 @@ Partial Public Class FrmPrint04
                                 strMyBgtDepName = "全部" : strMyBgtUnitNo = ""
                             End If
                         Case "acvBizCode"
-                            If CStr(mydt.Rows(k)("acvBizCode") & "") <> "" Then
+                            If mydt.Rows(k)("acvBizCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvBizCode = " & mydt.Rows(k)("acvBizCode")
                                 strMyBizName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBizNameSql(" Select BizName ", mydt.Rows(k)("acvOutlayYear"), mydt.Rows(k)("acvBizCode"), Nothing, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
@@ -220,7 +220,7 @@ Partial Public Class FrmPrint04
                                 strMyBizName = "全部" : strMyBizCode = ""
                             End If
                         Case "plnPlanCode" '計畫代號
-                            If CStr(mydt.Rows(k)("plnPlanCode") & "") <> "" Then
+                            If mydt.Rows(k)("plnPlanCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 ' Prefix match, so a plan code "A1" also takes lines under
                                 ' "A1B" and every other code starting with "A1".
@@ -254,7 +254,7 @@ Partial Public Class FrmPrint04
                             End If
                         Case "oulOutlayCode" '用途別科目代號
 
-                            If CStr(mydt.Rows(k)("oulOutlayCode") & "") <> "" Then
+                            If mydt.Rows(k)("oulOutlayCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvOutlayCode Like '" & mydt.Rows(k)("oulOutlayCode") & "%" & "'"
                                 strMyOulName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetOutlaySql(" select oulOutlayName ", mydt.Rows(k)("acvOutlayYear"),
@@ -271,7 +271,7 @@ Partial Public Class FrmPrint04
                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                 ' The month cap is always added, even when no key clause exists. In that case
                 ' the filter is only "acmMonth <= n".
-                tmpCaleSQL = tmpCaleSQL & "  acmMonth <= " & CStr(Month(CDate(tmpEDate)))
+                tmpCaleSQL = tmpCaleSQL & "  acmMonth <= " & Month(CDate(tmpEDate))
 
                 mydt10.DefaultView.RowFilter = tmpCaleSQL
                 ' Per-group reset. tmpEndKey and myrow1 are not reset here, so they carry over
@@ -358,7 +358,7 @@ Partial Public Class FrmPrint04
                         ' two lines even without a date.
                         myrow("暫付日期") = tmpCale & vbLf & "　"
                         '先把所有數值取到C1的變數中
-                        C1 = CStr(Format(Val(newdr(i)("繳回款") & ""), "#,##0;(#,##0);""" & ""))
+                        C1 = Format(Val(newdr(i)("繳回款") & ""), "#,##0;(#,##0);""" & "")
                         '接著判斷時間是否有值有則呈現反之則不呈現
                         myrow("實支日期") = BaseBiz.WDateToCDate(newdr(i)("實支日期") & "") & vbLf & C1
                         '統一把所有數值取出給C1
@@ -367,7 +367,7 @@ Partial Public Class FrmPrint04
                         myrow("實支金額") = Format(Val(newdr(i)("實支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf & C1
 
                         '開始計算簽證金額 and 動支金額 and 決標金額 
-                        If c1Value = CStr(Val(newdr(i)("acmYear") & "")) & ":" & CStr(Val(newdr(i)("acmNo") & "")) & ":" & CStr(Val(newdr(i)("acvNo") & "")) & ":" & CStr(Val(newdr(i)("acmNo1") & "")) & ":" & CStr(Val(newdr(i)("acvNo1") & "")) Then
+                        If c1Value = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "") Then
                             ' c1Value holds the commitment key
                             ' (acmYear:acmNo:acvNo:acmNo1:acvNo1) of the last row that opened
                             ' a commitment, so a match means this row continues it. Only a row
@@ -381,7 +381,7 @@ Partial Public Class FrmPrint04
                             myrow("簽證金額") = DBNull.Value
                             myrow("暫付金額") = ""
                             '簽證金額為0
-                            If tmpEndKey = CStr(Val(newdr(i)("acmNo2") & "")) & ":" & CStr(Val(newdr(i)("acvNo2") & "")) Then
+                            If tmpEndKey = Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "") Then
                                 '動支金額為0
                                 myrow("動支金額") = DBNull.Value : myrow("決標金額") = ""
                             Else
@@ -389,7 +389,7 @@ Partial Public Class FrmPrint04
                                 ' repeat of the same pair leaves 動支金額 empty and keeps myEndVal
                                 ' from the earlier row, so the balance keeps counting down
                                 ' from that figure.
-                                myrow("動支金額") = CStr(Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "")) & vbLf
+                                myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf
                                 C1 = ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing,
                                                                      newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"),
                                                                      Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
@@ -407,24 +407,24 @@ Partial Public Class FrmPrint04
                                 End If
                                 ' 決標金額 is filled only when acmNo2 is above zero. Its second
                                 ' line carries "廠商".
-                                If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = CStr(Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "")) & vbLf & newdr(i)("廠商")
-                                tmpEndKey = CStr(Val(newdr(i)("acmNo2") & "")) & ":" & CStr(Val(newdr(i)("acvNo2") & ""))
+                                If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "") & vbLf & newdr(i)("廠商")
+                                tmpEndKey = Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
                             End If
                         Else
                             myLeftNum = -1
                             '此處為當C1<>C1Value 把以下訊息轉入
-                            tmpEndKey = CStr(Val(newdr(i)("acmNo2") & "")) & ":" & CStr(Val(newdr(i)("acvNo2") & ""))
+                            tmpEndKey = Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
                             ' The 簽證金額 line uses the adjustment sum with the acmNo2/acvNo2
                             ' level zeroed. The 動支金額 figures use the sum including that level.
                             C1 = Format(ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""), 0, 0, 0, 0, 0, 0, 0, False, Nothing, Nothing), "#,##0;(#,##0);""" & "")
 
-                            myrow("簽證金額") = Trim(CStr(Format(Val(newdr(i)("簽證金額") & ""), "#,##0;(#,##0);""" & ""))) & vbLf & C1
+                            myrow("簽證金額") = Trim(Format(Val(newdr(i)("簽證金額") & ""), "#,##0;(#,##0);""" & "")) & vbLf & C1
 
                             C1 = Format(ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
                                                              Val(newdr(i)("acmNo2") & ""), Val(newdr(i)("acvNo2") & ""),
                                                              0, 0, 0, 0, 0, True, Nothing, Nothing), "#,##0;(#,##0);""" & "")
 
-                            myrow("動支金額") = CStr(Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "")) & vbLf
+                            myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf
 
                             C1 = ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
                                                              Val(newdr(i)("acmNo2") & ""), Val(newdr(i)("acvNo2") & ""),
@@ -437,21 +437,21 @@ Partial Public Class FrmPrint04
                             If C1 <> "" Then
                                 C1 = C1
                             End If
-                            If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = CStr(Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "")) & vbLf & newdr(i)("廠商")
+                            If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "") & vbLf & newdr(i)("廠商")
                             '判斷的關鍵是在於 標餘款
-                            C1 = CStr(Format(Val(newdr(i)("標餘款") & ""), "#,##0;(#,##0);""" & ""))
+                            C1 = Format(Val(newdr(i)("標餘款") & ""), "#,##0;(#,##0);""" & "")
                             '動支金額 = 簽證金額 取動支 and 決標 = 簽證金額 標餘款 
                             myrow("決標日期") = myrow("決標日期") & vbLf & C1
-                            c1Value = CStr(Val(newdr(i)("acmYear") & "")) & ":" & CStr(Val(newdr(i)("acmNo") & "")) & ":" & CStr(Val(newdr(i)("acvNo") & "")) & ":" & CStr(Val(newdr(i)("acmNo1") & "")) & ":" & CStr(Val(newdr(i)("acvNo1") & ""))
+                            c1Value = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "")
                         End If
-                        C1 = CStr(Format(Val(newdr(i)("轉正數") & "") * -1, "#,##0;(#,##0);""" & ""))
-                        myrow("暫付金額") = CStr(Format(Val(newdr(i)("暫付金額") & ""), "#,##0;(#,##0);""" & ""))
+                        C1 = Format(Val(newdr(i)("轉正數") & "") * -1, "#,##0;(#,##0);""" & "")
+                        myrow("暫付金額") = Format(Val(newdr(i)("暫付金額") & ""), "#,##0;(#,##0);""" & "")
                         myrow("暫付金額") &= vbLf & C1
                         ' tmpAllID is the full seven-part key including acmNo2:acvNo2. Rows
                         ' with the same key add their acvMoney to myValue when acvMoney_Kind
                         ' is 11 or more, and other rows add nothing. A new key restarts the
                         ' sum from this row.
-                        If tmpAllID = CStr(Val(newdr(i)("acmYear") & "")) & ":" & CStr(Val(newdr(i)("acmNo") & "")) & ":" & CStr(Val(newdr(i)("acvNo") & "")) & ":" & CStr(Val(newdr(i)("acmNo1") & "")) & ":" & CStr(Val(newdr(i)("acvNo1") & "")) & ":" & CStr(Val(newdr(i)("acmNo2") & "")) & ":" & CStr(Val(newdr(i)("acvNo2") & "")) Then
+                        If tmpAllID = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "") & ":" & Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "") Then
                             ' acvMoney_Kind is compared directly, without Val, so every detail
                             ' row needs a value in it.
                             If newdr(i)("acvMoney_Kind") >= 11 Then
@@ -470,7 +470,7 @@ Partial Public Class FrmPrint04
                             Else
                                 myValue = 0
                             End If
-                            tmpAllID = CStr(Val(newdr(i)("acmYear") & "")) & ":" & CStr(Val(newdr(i)("acmNo") & "")) & ":" & CStr(Val(newdr(i)("acvNo") & "")) & ":" & CStr(Val(newdr(i)("acmNo1") & "")) & ":" & CStr(Val(newdr(i)("acvNo1") & "")) & ":" & CStr(Val(newdr(i)("acmNo2") & "")) & ":" & CStr(Val(newdr(i)("acvNo2") & ""))
+                            tmpAllID = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "") & ":" & Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
 
                         End If
                         myrow("動支餘額") = Format(Val(myEndVal) - myValue, "#,##0;(#,##0);""" & "")
@@ -554,7 +554,7 @@ Partial Public Class FrmPrint04
                             ' calendar month. Example: 3/1–3/31 gives "本月( 3月 )合計", while
                             ' 3/15–3/31 gives "本期間合計". In non-monthly mode n is the end month.
                             If Year(CDate(tmpCDate)) = Year(CDate(tmpEDate)) And Month(CDate(tmpCDate)) = Month(CDate(tmpEDate)) And Day(CDate(tmpCDate)) = 1 And Day(CDate(tmpEDate)) = Date.DaysInMonth(Year(CDate(tmpEDate)), Month(CDate(tmpEDate))) Then
-                                myrow("摘要") = "        本月( " & CStr(mTmpMonth) & "月 )合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
+                                myrow("摘要") = "        本月( " & mTmpMonth & "月 )合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                             Else
                                 myrow("摘要") = "        本期間合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                             End If
@@ -659,7 +659,7 @@ Partial Public Class FrmPrint04
                     myrow("預算單位") = strMyBgtDepName
 
                     If Year(CDate(tmpCDate)) = Year(CDate(tmpEDate)) And Month(CDate(tmpCDate)) = Month(CDate(tmpEDate)) And Day(CDate(tmpCDate)) = 1 And Day(CDate(tmpEDate)) = Date.DaysInMonth(Year(CDate(tmpEDate)), Month(CDate(tmpEDate))) Then
-                        myrow("摘要") = "        本月( " & CStr(mTmpMonth) & "月 )合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
+                        myrow("摘要") = "        本月( " & mTmpMonth & "月 )合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                     Else
                         myrow("摘要") = "        本期間合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                     End If

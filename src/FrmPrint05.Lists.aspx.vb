@@ -37,12 +37,12 @@ Partial Public Class FrmPrint05
                 End If
                 ' intDefYear is offset by 1911 and joined with today's month and day. For example,
                 ' 112 gives "2023/M/D". Items are filtered as of that date.
-                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month)))
+                strAsOfDate = (intDefYear + 1911) & "/" & DateTime.Today.Month & "/" & Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month))
                 WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", CodeVer, Nothing, AcmName, Nothing, strAsOfDate, Nothing, ":", True, Nothing, Nothing, Nothing, True), "......", Nothing, False, False)
                 If parOulCode <> Nothing Then
                     ' List codes have the form "version:outlayCode". With version 0 the default
                     ' year is used as the version part so the key can still match.
-                    DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(CodeVer = 0, CStr(intDefYear) & ":" & parOulCode, CStr(CodeVer) & ":" & parOulCode), False)
+                    DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(CodeVer = 0, intDefYear & ":" & parOulCode, CodeVer & ":" & parOulCode), False)
                 End If
             Case Else
                 Dim CodeVer As Integer = 0
@@ -59,12 +59,12 @@ Partial Public Class FrmPrint05
                         AcmName = ""
                     End If
                 End If
-                strAsOfDate = CStr(intDefYear + 1911) & "/" & CStr(DateTime.Today.Month) & "/" & CStr(Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month)))
+                strAsOfDate = (intDefYear + 1911) & "/" & DateTime.Today.Month & "/" & Math.Min(DateTime.Today.Day, DateTime.DaysInMonth(intDefYear + 1911, DateTime.Today.Month))
                 ' Unlike case "A", the plan name is a LIKE prefix here, so every plan starting
                 ' with AcmName matches. Earlier-year items are then appended.
                 WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", CodeVer, Nothing, AcmName & "%", Nothing, strAsOfDate, Nothing, ":", True, Nothing, Nothing, Nothing, True), "......", Nothing, False, False)
                 If parOulCode <> Nothing Then
-                    DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(CodeVer = 0, CStr(intDefYear) & ":" & parOulCode, CStr(CodeVer) & ":" & parOulCode), False)
+                    DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(CodeVer = 0, intDefYear & ":" & parOulCode, CodeVer & ":" & parOulCode), False)
                 End If
                 LoadPreviousOul()
         End Select
@@ -124,7 +124,7 @@ Partial Public Class FrmPrint05
                 ' doubled inside the literals.
                 StrSql = " Select Distinct dpzDepCode" & _
                          " From codCtrlDepBiz" & _
-                         " Where codCodeVer =" & CStr(Val(DDLBiz.SelectedValue.Split(":"c)(0))) & _
+                         " Where codCodeVer =" & Val(DDLBiz.SelectedValue.Split(":"c)(0)) & _
                          " And dpzBizCode ='" & Replace(DDLBiz.SelectedValue.Split(":"c)(1), "'", "''") & "'" & _
                          " And dpzDepCode ='" & Replace(strDefDepNo & "", "'", "''") & "' "
                 strDepNos = CStr(MsDbFun.GetDbVal(StrSql, Nothing, Nothing, Nothing, -1))

@@ -118,14 +118,14 @@ Partial Public Class FrmPrint05
                     ' Dates are handled as "year/month/day" text, and the year is the first
                     ' slash-separated part. Month starts take the year from the begin date; month
                     ' ends below take it from the end date.
-                    strBDate = TBBDate.Text.Split("/")(0) & "/" & CStr(ym) & "/1"
+                    strBDate = TBBDate.Text.Split("/")(0) & "/" & ym & "/1"
                 End If
                 If ym = intEMand Then
                     strEDate = TBEDate.Text
                 Else
                     ' DaysInMonth gets the year part exactly as typed, so the length of February
                     ' follows that number.
-                    strEDate = TBEDate.Text.Split("/")(0) & "/" & CStr(ym) & "/" & CStr(System.DateTime.DaysInMonth(CInt(TBEDate.Text.Split("/")(0)), ym))
+                    strEDate = TBEDate.Text.Split("/")(0) & "/" & ym & "/" & System.DateTime.DaysInMonth(CInt(TBEDate.Text.Split("/")(0)), ym)
                 End If
             Else
                 strBDate = TBBDate.Text

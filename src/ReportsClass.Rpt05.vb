@@ -94,7 +94,7 @@ Partial Public Class ReportsClass
                         End If
                         ' SDateStr and EDateStr must each have three "/"-separated parts. A null
                         ' or shorter value throws here, and the catch below reports it.
-                        aRow("DataDate") = "中華民國 " & CStr(SDateStr.Split("/")(0) & "年" & SDateStr.Split("/")(1) & "月" & SDateStr.Split("/")(2) & "日 至 " & EDateStr.Split("/")(0) & "年" & EDateStr.Split("/")(1) & "月" & EDateStr.Split("/")(2) & "日 ")
+                        aRow("DataDate") = "中華民國 " & SDateStr.Split("/")(0) & "年" & SDateStr.Split("/")(1) & "月" & SDateStr.Split("/")(2) & "日 至 " & EDateStr.Split("/")(0) & "年" & EDateStr.Split("/")(1) & "月" & EDateStr.Split("/")(2) & "日 "
                         dtTmp.Rows.Add(aRow)
                     End If
                 Next
@@ -103,7 +103,7 @@ Partial Public Class ReportsClass
             ' still prints its date range.
             If dtTmp.Rows.Count = 0 Then
                 aRow = dtTmp.NewRow
-                aRow("DataDate") = "中華民國 " & CStr(SDateStr.Split("/")(0) & "年" & SDateStr.Split("/")(1) & "月" & SDateStr.Split("/")(2) & "日 至 " & EDateStr.Split("/")(0) & "年" & EDateStr.Split("/")(1) & "月" & EDateStr.Split("/")(2) & "日 ")
+                aRow("DataDate") = "中華民國 " & SDateStr.Split("/")(0) & "年" & SDateStr.Split("/")(1) & "月" & SDateStr.Split("/")(2) & "日 至 " & EDateStr.Split("/")(0) & "年" & EDateStr.Split("/")(1) & "月" & EDateStr.Split("/")(2) & "日 "
                 dtTmp.Rows.Add(aRow)
             End If
         Catch ex As Exception

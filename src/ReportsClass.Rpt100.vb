@@ -546,7 +546,7 @@ Partial Public Class ReportsClass
                                         rowA("用途別科目") = mAcvOutlayName
                                         rowA("預算單位") = mBgtUnitName
                                         rowA("執行單位") = mExecUnitName
-                                        If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
+                                        If (rs(jj).Item("簽證日期") & "" <> "") Then
                                             rowA("acmMonth") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                             rowA("acmDay") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                         Else
@@ -612,7 +612,7 @@ Partial Public Class ReportsClass
                                     rowA("用途別科目") = mAcvOutlayName
                                     rowA("預算單位") = mBgtUnitName
                                     rowA("執行單位") = mExecUnitName
-                                    If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
+                                    If (rs(jj).Item("簽證日期") & "" <> "") Then
                                         rowA("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                         rowA("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                     Else
@@ -693,7 +693,7 @@ Partial Public Class ReportsClass
                             Case "1"
                                 rowKK("acmMonth") = RptDT.DefaultView(jj)("acmMonth")
                                 rowKK("acmDay") = RptDT.DefaultView(jj)("acmDay")
-                                If (CStr(rs(jj).Item("簽證日期") & "") <> "") Then
+                                If (rs(jj).Item("簽證日期") & "" <> "") Then
                                     rowKK("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                     rowKK("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                 End If

@@ -371,7 +371,7 @@ Partial Public Class ReportsClass
                 acc3name = ""
                 ' An earlier outlay year is shown in front of the name. For outlay year 112 in
                 ' acmYear 113, the name becomes "(112)" followed by the plan name.
-                If acvOutlayYear < acmYear Then strPlanCode &= "(" & CStr(acvOutlayYear) & ")"
+                If acvOutlayYear < acmYear Then strPlanCode &= "(" & acvOutlayYear & ")"
                 ' The first row gives the plan name and rows 1 to 3 fill 計畫名稱1 to 計畫名稱3. Any
                 ' further rows are ignored, and with fewer rows the remaining names stay empty.
                 For i = 0 To tmpDT2.Rows.Count - 1
@@ -608,23 +608,23 @@ Partial Public Class ReportsClass
                             ' 預算金額 holds "budget;adjust1;adjust2" and 凍結節約刪減數 holds
                             ' "frozen;saved;cut". Each needs three ";" parts or the index throws.
                             ' For "1000;200;-50", 增減調整數 is 150 and 全年可用數 is 1150.
-                            dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
-                                     CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
-                            dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
-                            dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
-                            dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
-                            dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
+                            dr4("增減調整數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + _
+                                     Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
+                            dr4("全年預算數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(0))
+                            dr4("凍結數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0))
+                            dr4("節約數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1))
+                            dr4("刪減數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2))
                             dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
-                            dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
+                            dr4("全年可用數") = Val(dr4("全年預算數") & "") + Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
                             dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
                             ' With 全年可用數 1150, 會簽數 600, 標餘款 30, frozen 100, saved 0 and cut 20,
                             ' the remaining amount is 400.
-                            dr4("剩餘可用數") = CDbl(Val(dr4("全年可用數") & "")) - _
-                                                          CDbl(Val(dr4("全年簽證數") & "")) - _
-                                                          CDbl(Val(dr4("保留標餘款") & "")) - _
-                                                          CDbl(Val(dr4("凍結數") & "")) - _
-                                                          CDbl(Val(dr4("節約數") & "")) - _
-                                                          CDbl(Val(dr4("刪減數") & "")) '這裡要扣除 保留標餘款
+                            dr4("剩餘可用數") = Val(dr4("全年可用數") & "") - _
+                                                          Val(dr4("全年簽證數") & "") - _
+                                                          Val(dr4("保留標餘款") & "") - _
+                                                          Val(dr4("凍結數") & "") - _
+                                                          Val(dr4("節約數") & "") - _
+                                                          Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
                             dr4("預算來源") = strBgtSource
                             dr4("承辦業務") = strBizCode
                             dr4("支出性質") = strAccKind
@@ -704,7 +704,7 @@ Partial Public Class ReportsClass
                                 End If
                             End If
 
-                            tmpstr = CStr(.Item(jj)("繳回號") & "")
+                            tmpstr = .Item(jj)("繳回號") & ""
                             dr4("實支金額") = Format(Val(.Item(jj)("實支金額") & ""), "#,##0;(#,##0);""") & Chr(10) & tmpstr
                             ' Paid plus advanced. For example, 800 and 200 show as 1,000.
                             dr4("支付金額") = Format(Val(.Item(jj)("實支金額") & "") + _
@@ -712,21 +712,21 @@ Partial Public Class ReportsClass
 
                             ' The payment date is used when there is one, otherwise the advance
                             ' date.
-                            If CStr(.Item(jj)("實支日期") & "") = "" Then
-                                dr4("支付日期") = DB.Base.BIZ.BaseBiz.WDateToCDate(CStr(.Item(jj)("暫付日期") & ""))
+                            If .Item(jj)("實支日期") & "" = "" Then
+                                dr4("支付日期") = DB.Base.BIZ.BaseBiz.WDateToCDate(.Item(jj)("暫付日期") & "")
                             Else
-                                dr4("支付日期") = DB.Base.BIZ.BaseBiz.WDateToCDate(CStr(.Item(jj)("實支日期") & ""))
+                                dr4("支付日期") = DB.Base.BIZ.BaseBiz.WDateToCDate(.Item(jj)("實支日期") & "")
                             End If
 
                             ' tmpChk1 is the previous row's voucher key (year, acmNo, acvNo,
                             ' acmNo1, acvNo1). A matching row continues the same voucher, so its
                             ' voucher amount and advance cells are left blank and the amount is
                             ' not shown twice.
-                            If tmpChk1 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                        CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                        CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                        CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                        CStr(Val(.Item(jj)("acvNo1") & "")) Then
+                            If tmpChk1 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                        Val(.Item(jj)("acmNo") & "") & ":" & _
+                                        Val(.Item(jj)("acvNo") & "") & ":" & _
+                                        Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                        Val(.Item(jj)("acvNo1") & "") Then
                                 ' idx is set only on the first continuation row of a voucher. It
                                 ' points to the last row already added, which is the row the later
                                 ' write-back and deletes start from.
@@ -735,8 +735,8 @@ Partial Public Class ReportsClass
                                 dr4("暫付金額") = ""
                                 ' tmpChk2 is the award key (acmNo2, acvNo2) inside the voucher. A
                                 ' repeated award leaves the draw and award cells blank.
-                                If tmpChk2 = CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo2") & "")) Then
+                                If tmpChk2 = Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo2") & "") Then
                                     dr4("動支金額") = DBNull.Value
                                     dr4("決標金額") = ""
                                 Else
@@ -767,24 +767,24 @@ Partial Public Class ReportsClass
                                         ' stops at the first comma: Val("1,200") is 1. SumRes is
                                         ' the draw amount minus adjustments, so a draw of 1000
                                         ' with adjustments "200" gives 800.
-                                        SumRes = CDbl(Val(Replace(tmpstr, ",", "")))
+                                        SumRes = Val(Replace(tmpstr, ",", ""))
                                         NoPassFlag = True
-                                        SumRes = CDbl(Val(.Item(jj)("動支金額") & "")) - SumRes
+                                        SumRes = Val(.Item(jj)("動支金額") & "") - SumRes
                                         If idx >= 0 AndAlso idx <= DataDT1.Rows.Count - 1 Then
                                             ' If the voucher's first row still shows a zero draw,
                                             ' the amount is written back onto that row. Otherwise
                                             ' it goes on the current row, so each amount appears
                                             ' only once.
-                                            If CDbl(Val(Replace(DataDT1.Rows(idx)("動支金額") & "", ",", ""))) = 0 Then
-                                                DataDT1.Rows(idx)("動支金額") = Format(CDbl(Val(.Item(jj)("動支金額") & "")), "#,##0;(#,##0);""")
+                                            If Val(Replace(DataDT1.Rows(idx)("動支金額") & "", ",", "")) = 0 Then
+                                                DataDT1.Rows(idx)("動支金額") = Format(Val(.Item(jj)("動支金額") & ""), "#,##0;(#,##0);""")
                                             Else
-                                                dr4("動支金額") = Format(CDbl(Val(.Item(jj)("動支金額") & "")), "#,##0;(#,##0);""")
+                                                dr4("動支金額") = Format(Val(.Item(jj)("動支金額") & ""), "#,##0;(#,##0);""")
                                             End If
                                         End If
                                     End If
-                                    If CDbl(Val(.Item(jj)("acmNo2") & "")) > 0 Then dr4("決標金額") = Format(CDbl(Val(.Item(jj)("決標金額") & "")), "#,##0;(#,##0);""") & Chr(10) & .Item(jj)("廠商")
-                                    tmpChk2 = CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                              CStr(Val(.Item(jj)("acvNo2") & ""))
+                                    If Val(.Item(jj)("acmNo2") & "") > 0 Then dr4("決標金額") = Format(Val(.Item(jj)("決標金額") & ""), "#,##0;(#,##0);""") & Chr(10) & .Item(jj)("廠商")
+                                    tmpChk2 = Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                              Val(.Item(jj)("acvNo2") & "")
                                 End If
                                 '簽證金額如果會有鍵入
                                 '動支金額就會有分配數
@@ -793,29 +793,29 @@ Partial Public Class ReportsClass
                                     ' their 實支金額 to SumRes. tmpRowIdx keeps the index of the first
                                     ' such row, which is the row count taken just before that row
                                     ' is added.
-                                    If tmpChk3 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvSubNo") & "")) Then
+                                    If tmpChk3 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayYear") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvSubNo") & "") Then
                                         SumRes += Val(.Item(jj)("實支金額") & "")
                                         NoPassFlag1 = True
                                     Else
-                                        tmpChk3 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvSubNo") & ""))
+                                        tmpChk3 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayYear") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvSubNo") & "")
                                         tmpRowIdx = DataDT1.Rows.Count
                                     End If
                                 End If
@@ -866,21 +866,21 @@ Partial Public Class ReportsClass
                                     DataDT1.Rows(tmpRowIdx)("動支金額") = SumRes
                                 End If
                                 NoPassFlag1 = False
-                                tmpChk3 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo1") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvNo2") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayYear") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acpPayNo") & "")) & ":" & _
-                                            CStr(Val(.Item(jj)("acvSubNo") & ""))
+                                tmpChk3 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo1") & "") & ":" & _
+                                            Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acvNo2") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayYear") & "") & ":" & _
+                                            Val(.Item(jj)("acpPayNo") & "") & ":" & _
+                                            Val(.Item(jj)("acvSubNo") & "")
                                 ' This is the index dr4 will take if it is added below.
                                 tmpRowIdx = DataDT1.Rows.Count
                                 idx = -1
-                                tmpChk2 = CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo2") & ""))
+                                tmpChk2 = Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo2") & "")
                                 If ChkAddFlag = True Then
                                     dr4("簽證金額") = Trim(Format(Val(.Item(jj)("實支金額") & ""), "#,##0;(#,##0);"""))
                                     dr4("動支金額") = Format(Val(.Item(jj)("實支金額") & ""), "#,##0;(#,##0);""")
@@ -926,14 +926,14 @@ Partial Public Class ReportsClass
                                     SumRes = tmpDbl1 - SumRes - sumFZero
                                     dr4("動支金額") = Format(SumRes, "#,##0;(#,##0);""")
                                 End If
-                                If CDbl(Val(.Item(jj)("acmNo2") & "")) > 0 Then dr4("決標金額") = Format(CDbl(Val(.Item(jj)("決標金額") & "")), "#,##0;(#,##0);""") & Chr(10) & .Item(jj)("廠商")
-                                tmpstr = Format(CDbl(Val(.Item(jj)("標餘款") & "")), "#,##0;(#,##0);""")
+                                If Val(.Item(jj)("acmNo2") & "") > 0 Then dr4("決標金額") = Format(Val(.Item(jj)("決標金額") & ""), "#,##0;(#,##0);""") & Chr(10) & .Item(jj)("廠商")
+                                tmpstr = Format(Val(.Item(jj)("標餘款") & ""), "#,##0;(#,##0);""")
                                 dr4("決標日期") = dr4("決標日期") & Chr(10) & tmpstr
-                                tmpChk1 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                                CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                                CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                                CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                                CStr(Val(.Item(jj)("acvNo1") & ""))
+                                tmpChk1 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                                Val(.Item(jj)("acmNo") & "") & ":" & _
+                                                Val(.Item(jj)("acvNo") & "") & ":" & _
+                                                Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                                Val(.Item(jj)("acvNo1") & "")
                             End If
                             ' 轉正數 is shown negated on the second line of the advance cell, so 300
                             ' appears as (300).
@@ -959,13 +959,13 @@ Partial Public Class ReportsClass
                             ' OldtmpNo1 is the seven-part award key. Rows of the same award add
                             ' their kind 11 and above acvMoney into Sum0, and the earlier row's
                             ' balance is cleared. Only the latest row of an award shows 動支餘額.
-                            If OldtmpNo1 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo1") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo2") & "")) Then
+                            If OldtmpNo1 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo1") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo2") & "") Then
                                 '計算動支餘額
                                 If .Item(jj)("acvMoney_Kind") >= 11 Then Sum0 += Val(.Item(jj)("acvMoney") & "")
                                 If Not OldDataDG1 Is Nothing Then
@@ -982,13 +982,13 @@ Partial Public Class ReportsClass
                                     Sum0 = 0
                                 End If
 
-                                OldtmpNo1 = CStr(Val(.Item(jj)("acmYear") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo1") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo1") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acmNo2") & "")) & ":" & _
-                                          CStr(Val(.Item(jj)("acvNo2") & ""))
+                                OldtmpNo1 = Val(.Item(jj)("acmYear") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo1") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo1") & "") & ":" & _
+                                          Val(.Item(jj)("acmNo2") & "") & ":" & _
+                                          Val(.Item(jj)("acvNo2") & "")
 
                             End If
 
@@ -1170,21 +1170,21 @@ Partial Public Class ReportsClass
                                                   svYearMonthE.Split("/")(0) & "年" & _
                                                                svYearMonthE.Split("/")(1) & "月" & _
                                                                svYearMonthE.Split("/")(2) & "日"
-                                dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
-                                                    CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
-                                dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
-                                dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
-                                dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
-                                dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
+                                dr4("增減調整數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + _
+                                                    Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
+                                dr4("全年預算數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(0))
+                                dr4("凍結數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0))
+                                dr4("節約數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1))
+                                dr4("刪減數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2))
                                 dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
-                                dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
+                                dr4("全年可用數") = Val(dr4("全年預算數") & "") + Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
                                 dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
-                                dr4("剩餘可用數") = CDbl(Val(dr4("全年可用數") & "")) - _
-                                                    CDbl(Val(dr4("全年簽證數") & "")) - _
-                                                    CDbl(Val(dr4("保留標餘款") & "")) - _
-                                                    CDbl(Val(dr4("凍結數") & "")) - _
-                                                    CDbl(Val(dr4("節約數") & "")) - _
-                                                    CDbl(Val(dr4("刪減數") & "")) '這裡要扣除 保留標餘款
+                                dr4("剩餘可用數") = Val(dr4("全年可用數") & "") - _
+                                                    Val(dr4("全年簽證數") & "") - _
+                                                    Val(dr4("保留標餘款") & "") - _
+                                                    Val(dr4("凍結數") & "") - _
+                                                    Val(dr4("節約數") & "") - _
+                                                    Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
                                 dr4("預算來源") = strBgtSource
                                 dr4("承辦業務") = strBizCode
                                 dr4("支出性質") = strAccKind
@@ -1261,21 +1261,21 @@ Partial Public Class ReportsClass
                                                   svYearMonthE.Split("/")(0) & "年" & _
                                                                svYearMonthE.Split("/")(1) & "月" & _
                                                                svYearMonthE.Split("/")(2) & "日"
-                                dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
-                                                    CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
-                                dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
-                                dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
-                                dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
-                                dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
+                                dr4("增減調整數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + _
+                                                    Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
+                                dr4("全年預算數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(0))
+                                dr4("凍結數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0))
+                                dr4("節約數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1))
+                                dr4("刪減數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2))
                                 dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
-                                dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
+                                dr4("全年可用數") = Val(dr4("全年預算數") & "") + Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
                                 dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
-                                dr4("剩餘可用數") = CDbl(Val(dr4("全年可用數") & "")) - _
-                                                    CDbl(Val(dr4("全年簽證數") & "")) - _
-                                                    CDbl(Val(dr4("保留標餘款") & "")) - _
-                                                    CDbl(Val(dr4("凍結數") & "")) - _
-                                                    CDbl(Val(dr4("節約數") & "")) - _
-                                                    CDbl(Val(dr4("刪減數") & "")) '這裡要扣除 保留標餘款
+                                dr4("剩餘可用數") = Val(dr4("全年可用數") & "") - _
+                                                    Val(dr4("全年簽證數") & "") - _
+                                                    Val(dr4("保留標餘款") & "") - _
+                                                    Val(dr4("凍結數") & "") - _
+                                                    Val(dr4("節約數") & "") - _
+                                                    Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
                                 dr4("預算來源") = strBgtSource
                                 dr4("承辦業務") = strBizCode
                                 dr4("支出性質") = strAccKind
@@ -1364,21 +1364,21 @@ Partial Public Class ReportsClass
                                                        svYearMonthE.Split("/")(1) & "月" & _
                                                        svYearMonthE.Split("/")(2) & "日"
                         dr4("ReportTitle") = parReportTitle
-                        dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
-                                            CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
-                        dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
-                        dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
-                        dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
-                        dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
+                        dr4("增減調整數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + _
+                                            Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
+                        dr4("全年預算數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(0))
+                        dr4("凍結數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0))
+                        dr4("節約數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1))
+                        dr4("刪減數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2))
                         dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
-                        dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
+                        dr4("全年可用數") = Val(dr4("全年預算數") & "") + Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
                         dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
-                        dr4("剩餘可用數") = CDbl(Val(dr4("全年可用數") & "")) - _
-                                                      CDbl(Val(dr4("全年簽證數") & "")) - _
-                                                      CDbl(Val(dr4("保留標餘款") & "")) - _
-                                                      CDbl(Val(dr4("凍結數") & "")) - _
-                                                      CDbl(Val(dr4("節約數") & "")) - _
-                                                      CDbl(Val(dr4("刪減數") & "")) '這裡要扣除 保留標餘款
+                        dr4("剩餘可用數") = Val(dr4("全年可用數") & "") - _
+                                                      Val(dr4("全年簽證數") & "") - _
+                                                      Val(dr4("保留標餘款") & "") - _
+                                                      Val(dr4("凍結數") & "") - _
+                                                      Val(dr4("節約數") & "") - _
+                                                      Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
                         dr4("預算來源") = strBgtSource
                         dr4("承辦業務") = strBizCode
                         dr4("支出性質") = strAccKind
@@ -1445,21 +1445,21 @@ Partial Public Class ReportsClass
                                                              svYearMonthE.Split("/")(2) & "日"
                         dr4("ReportTitle") = parReportTitle
 
-                        dr4("增減調整數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + _
-                                            CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
-                        dr4("全年預算數") = CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(0)))
-                        dr4("凍結數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0)))
-                        dr4("節約數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1)))
-                        dr4("刪減數") = CDbl(Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2)))
+                        dr4("增減調整數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + _
+                                            Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
+                        dr4("全年預算數") = Val(tbOrder.Rows(rr)("預算金額").Split(";")(0))
+                        dr4("凍結數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(0))
+                        dr4("節約數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(1))
+                        dr4("刪減數") = Val(tbOrder.Rows(rr)("凍結節約刪減數").Split(";")(2))
                         dr4("全年簽證數") = tbOrder.Rows(rr)("會簽數")
-                        dr4("全年可用數") = CDbl(Val(dr4("全年預算數") & "")) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(1))) + CDbl(Val(tbOrder.Rows(rr)("預算金額").Split(";")(2)))
+                        dr4("全年可用數") = Val(dr4("全年預算數") & "") + Val(tbOrder.Rows(rr)("預算金額").Split(";")(1)) + Val(tbOrder.Rows(rr)("預算金額").Split(";")(2))
                         dr4("保留標餘款") = tbOrder.Rows(rr)("標餘款")
-                        dr4("剩餘可用數") = CDbl(Val(dr4("全年可用數") & "")) - _
-                                                    CDbl(Val(dr4("全年簽證數") & "")) - _
-                                                    CDbl(Val(dr4("保留標餘款") & "")) - _
-                                                    CDbl(Val(dr4("凍結數") & "")) - _
-                                                    CDbl(Val(dr4("節約數") & "")) - _
-                                                    CDbl(Val(dr4("刪減數") & "")) '這裡要扣除 保留標餘款
+                        dr4("剩餘可用數") = Val(dr4("全年可用數") & "") - _
+                                                    Val(dr4("全年簽證數") & "") - _
+                                                    Val(dr4("保留標餘款") & "") - _
+                                                    Val(dr4("凍結數") & "") - _
+                                                    Val(dr4("節約數") & "") - _
+                                                    Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
                         dr4("預算來源") = strBgtSource
                         dr4("承辦業務") = strBizCode
                         dr4("支出性質") = strAccKind
