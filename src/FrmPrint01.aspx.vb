@@ -1318,7 +1318,7 @@ Public Class FrmPrint01
                                 Else
                                     rowPayKeep("摘要") = "        截至本期間止累計數 "
                                 End If
-                                rowPayKeep("動支編號") = Format(Val(PayKeep.Rows(0)("累計分配數") & ""), "#,#").ToString
+                                rowPayKeep("動支編號") = Format(Val(PayKeep.Rows(0)("累計分配數") & ""), "#,#")
                                 rowPayKeep("簽證金額") = Format(Val(PayKeep.Rows(0)("會簽數") & "") + Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                                 rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                                 rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")
@@ -1372,7 +1372,7 @@ Public Class FrmPrint01
                         Else
                             rowPayKeep("摘要") = "        本期間合計"
                         End If
-                        rowPayKeep("動支編號") = Format(PayKeep.Rows(0)("累計分配數"), "#,#").ToString
+                        rowPayKeep("動支編號") = Format(PayKeep.Rows(0)("累計分配數"), "#,#")
                         rowPayKeep("簽證金額") = Format(Val(PayKeep.Rows(0)("會簽數") & "") + Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                         rowPayKeep("決標日期") = Format(Val(PayKeep.Rows(0)("標餘款") & ""), "#,#")
                         rowPayKeep("決標金額") = Format(Val(PayKeep.Rows(0)("決標數") & ""), "#,#")

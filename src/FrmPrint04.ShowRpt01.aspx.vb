@@ -610,7 +610,7 @@ Partial Public Class FrmPrint04
                             Else
                                 myrow("摘要") = "        截至本期間止累計數 " '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                             End If
-                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""" & "").ToString
+                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""" & "")
                             myrow("簽證金額") = Format(Val(mydt2.Rows(0)("會簽數") & "") + Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
                             myrow("決標日期") = Format(Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
                             myrow("決標金額") = Format(Val(mydt2.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")
@@ -664,7 +664,7 @@ Partial Public Class FrmPrint04
                         myrow("摘要") = "        本期間合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                     End If
 
-                    myrow("動支編號") = Format(mydt1.Rows(0)("累計分配數"), "#,##0;(#,##0);""" & "").ToString
+                    myrow("動支編號") = Format(mydt1.Rows(0)("累計分配數"), "#,##0;(#,##0);""" & "")
                     myrow("簽證金額") = Format(Val(mydt1.Rows(0)("會簽數") & "") + Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
                     myrow("決標日期") = Format(Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
                     myrow("決標金額") = Format(Val(mydt1.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")

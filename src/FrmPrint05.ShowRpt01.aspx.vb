@@ -714,7 +714,7 @@ Partial Public Class FrmPrint05
                                 myDesigneDR("摘要") = "        截至本期間止累計數 "
                             End If
 
-                            myDesigneDR("動支編號") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""").ToString
+                            myDesigneDR("動支編號") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("簽證金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & "") + Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                             myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
@@ -770,7 +770,7 @@ Partial Public Class FrmPrint05
                         myDesigneDR("摘要") = "        本期間合計"
                     End If
 
-                    myDesigneDR("動支編號") = Format(tmpMonthYearMoneyDT.Rows(0)("累計分配數"), "#,##0;(#,##0);""").ToString
+                    myDesigneDR("動支編號") = Format(tmpMonthYearMoneyDT.Rows(0)("累計分配數"), "#,##0;(#,##0);""")
                     myDesigneDR("簽證金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("會簽數") & "") + Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("決標日期") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                     myDesigneDR("決標金額") = Format(Val(tmpMonthYearMoneyDT.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")

@@ -1098,7 +1098,7 @@ Partial Public Class ReportsClass
                             ' Summary rows reuse detail columns with other meanings. 動支編號 holds
                             ' the cumulative allocation, 決標日期 holds 標餘款, 暫付日期 holds the allocation
                             ' left, 實支日期 holds refunds, and 簽證金額 holds 會簽數 plus 標餘款.
-                            rowKK("動支編號") = Format(Val(RptDT2.Rows(0)("累計分配數") & ""), "" & "#,##0;(#,##0);""").ToString
+                            rowKK("動支編號") = Format(Val(RptDT2.Rows(0)("累計分配數") & ""), "" & "#,##0;(#,##0);""")
                             rowKK("簽證金額") = Format(Val(RptDT2.Rows(0)("會簽數") & "") + Val(RptDT2.Rows(0)("標餘款") & ""), "" & "#,##0;(#,##0);""")
                             rowKK("決標日期") = Format(Val(RptDT2.Rows(0)("標餘款") & ""), "" & "#,##0;(#,##0);""")
                             rowKK("決標金額") = Format(Val(RptDT2.Rows(0)("決標數") & ""), "" & "#,##0;(#,##0);""")

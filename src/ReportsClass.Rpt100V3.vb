@@ -1048,7 +1048,7 @@ Partial Public Class ReportsClass
                                 Else
                                     DataNewRow("摘要") = "        截至本期間止累計數 "
                                 End If
-                                DataNewRow("動支編號") = Format(Val(AccPayGroupDT.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""").ToString
+                                DataNewRow("動支編號") = Format(Val(AccPayGroupDT.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
 
                                 DataNewRow("簽證金額") = Format(Val(AccPayGroupDT.Rows(0)("會簽數") & "") + Val(AccPayGroupDT.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
 

@@ -268,7 +268,7 @@ Partial Public Class ReportsClass
 
             '依預算群別 plan科目 outlay科目 bizcode 取DT2 支付金額,暫付金額
 
-            Dim sOrder As String = ""
+            Dim strOutlayYear As String = ""
             '取得viwe所有欄位
             '建立上面的和下面一樣的欄位名
             Dim y As Integer
@@ -313,50 +313,50 @@ Partial Public Class ReportsClass
                 End Select
             Next
 
-            Dim strBgtSource As String
+            Dim strBgtSourceName As String
             Dim acvBgtSourceCodeStr As String
-            Dim strAccKind As String
+            Dim strAccKindName As String
             Dim acvAccKindStr As String
-            Dim strWorkUnitNo As String
+            Dim strWorkUnitName As String
             Dim acmWorkUnitNoStr As String
-            Dim strBgtUnitNo As String
+            Dim strBgtUnitName As String
             Dim acmBgtUnitNoStr As String
-            Dim strBizCode As String
+            Dim strBizName As String
             Dim acvBizCodeStr As String
-            Dim strPlanCode As String
+            Dim strPlanName As String
             Dim acvPlanCodeStr As String
-            Dim strOutlayCode As String
+            Dim strOutlayName As String
             Dim acvOutlayCodeStr As String
-            Dim acc1name, acc2name, acc3name As String
+            Dim strPlanName1, strPlanName2, strPlanName3 As String
             Dim tmpChk1, tmpChk2 As String
 
             ' Names for parameters the caller fixed are looked up once per month. Steps 2 to 8
             ' replace them per group when that parameter is open.
             If acvBgtSourceCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCode, Nothing, 1, Nothing, Nothing, Nothing, "1")
-                strBgtSource = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acvBgtSourceCodeStr = acvBgtSourceCode
             End If
             If acvAccKind <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKind, Nothing, Nothing, Nothing, "1")
-                strAccKind = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acvAccKindStr = acvAccKind
             End If
             If acmWorkUnitNo <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNo, Nothing, Nothing, 0, False, Nothing, "1")
-                strWorkUnitNo = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acmWorkUnitNoStr = acmWorkUnitNo
             End If
             If acmBgtUnitNo <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmBgtUnitNo, Nothing, Nothing, 0, False, Nothing, "1")
-                strBgtUnitNo = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acmBgtUnitNoStr = acmBgtUnitNo
             End If
             If acvBizCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", CStr(acvOutlayYear), acvBizCode, Nothing, Nothing, Nothing, Nothing, "1")
-                strBizCode = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acvBizCodeStr = acvBizCode
-                sOrder = CStr(acvOutlayYear)
+                strOutlayYear = CStr(acvOutlayYear)
             End If
             If plnPlanCode <> Nothing Then
                 ' The LIKE condition is reversed: it returns every plan whose code is a prefix of
@@ -365,35 +365,35 @@ Partial Public Class ReportsClass
                 Dim tmpDT2 As DataTable = DB.BasicData.DAT.BasicDataDT.GetPlanDT("", acvOutlayYear, Nothing, Nothing, "2", Nothing, Nothing, False,
                                                                             " and '" & Replace(plnPlanCode, "'", "''") & "' Like A.plnPlanCode + '%' ",
                                                                             Nothing, Nothing, "codPlanCode")
-                strPlanCode = ""
-                acc1name = ""
-                acc2name = ""
-                acc3name = ""
+                strPlanName = ""
+                strPlanName1 = ""
+                strPlanName2 = ""
+                strPlanName3 = ""
                 ' An earlier outlay year is shown in front of the name. For outlay year 112 in
                 ' acmYear 113, the name becomes "(112)" followed by the plan name.
-                If acvOutlayYear < acmYear Then strPlanCode &= "(" & acvOutlayYear & ")"
+                If acvOutlayYear < acmYear Then strPlanName &= "(" & acvOutlayYear & ")"
                 ' The first row gives the plan name and rows 1 to 3 fill 計畫名稱1 to 計畫名稱3. Any
                 ' further rows are ignored, and with fewer rows the remaining names stay empty.
                 For i = 0 To tmpDT2.Rows.Count - 1
                     Select Case i
                         Case 0
-                            strPlanCode &= tmpDT2.Rows(i).Item("plnPlanName")
+                            strPlanName &= tmpDT2.Rows(i).Item("plnPlanName")
                         Case 1
-                            acc1name = tmpDT2.Rows(i).Item("plnPlanName")
+                            strPlanName1 = tmpDT2.Rows(i).Item("plnPlanName")
                         Case 2
-                            acc2name = tmpDT2.Rows(i).Item("plnPlanName")
+                            strPlanName2 = tmpDT2.Rows(i).Item("plnPlanName")
                         Case 3
-                            acc3name = tmpDT2.Rows(i).Item("plnPlanName")
+                            strPlanName3 = tmpDT2.Rows(i).Item("plnPlanName")
                     End Select
                 Next
-                sOrder = CStr(acvOutlayYear)
+                strOutlayYear = CStr(acvOutlayYear)
                 acvPlanCodeStr = plnPlanCode
             End If
             If oulOutlayCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", CStr(acvOutlayYear), oulOutlayCode, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
-                strOutlayCode = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                 acvOutlayCodeStr = oulOutlayCode
-                If sOrder & "" = "" Then sOrder = CStr(acvOutlayYear)
+                If strOutlayYear & "" = "" Then strOutlayYear = CStr(acvOutlayYear)
             End If
 
             '迴圈每筆DT1
@@ -419,36 +419,36 @@ Partial Public Class ReportsClass
                 For x = 0 To LevelColumns.Count - 1
                     Select Case Val(LevelColumns.GetKey(x))
                         Case 1
-                            ' An outlay year of 0 adds no year condition. sOrder keeps the group's
+                            ' An outlay year of 0 adds no year condition. strOutlayYear keeps the group's
                             ' year, and the total-row queries use it as their outlay year.
-                            sOrder = CStr(Val(dr1.Item(LevelColumns.GetByIndex(x)) & ""))
-                            If CDbl(sOrder) <> 0 Then Filter1 &= " acvOutlayYear = " & sOrder & " And "
+                            strOutlayYear = CStr(Val(dr1.Item(LevelColumns.GetByIndex(x)) & ""))
+                            If CDbl(strOutlayYear) <> 0 Then Filter1 &= " acvOutlayYear = " & strOutlayYear & " And "
                         Case 2
                             acvBgtSourceCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvBgtSourceCodeStr <> "" Then
                                 Filter1 &= " acvBgtSourceCode = '" & acvBgtSourceCodeStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCodeStr, Nothing, 1, Nothing, Nothing, Nothing, "1")
-                                strBgtSource = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strBgtSource = "全部"
+                                strBgtSourceName = "全部"
                             End If
                         Case 3
                             acvAccKindStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvAccKindStr <> "" Then
                                 Filter1 &= " acvAccKind = '" & acvAccKindStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKindStr, Nothing, Nothing, Nothing, "1")
-                                strAccKind = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strAccKind = "全部"
+                                strAccKindName = "全部"
                             End If
                         Case 4
                             acmWorkUnitNoStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acmWorkUnitNoStr <> "" Then
                                 Filter1 &= " acmWorkUnitNo = '" & acmWorkUnitNoStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNoStr, Nothing, Nothing, 0, False, Nothing, "1")
-                                strWorkUnitNo = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strWorkUnitNo = "全部"
+                                strWorkUnitName = "全部"
                             End If
                         Case 5
                             acmBgtUnitNoStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
@@ -459,64 +459,64 @@ Partial Public Class ReportsClass
                                 ' column, the work unit's name is shown as the budget unit.
                                 Filter1 &= " IsNull(acmBgtUnitNo, acmWorkUnitNo) = '" & acmBgtUnitNoStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmBgtUnitNoStr, Nothing, Nothing, 0, False, Nothing, "1")
-                                strBgtUnitNo = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             ElseIf tbOrder.Columns.Contains("acmWorkUnitNo") Then
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", CStr(tbOrder.Rows(rr)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, "1")
-                                strBgtUnitNo = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strBgtUnitNo = "全部"
+                                strBgtUnitName = "全部"
                             End If
                         Case 6
                             ' Biz, plan and outlay names depend on the year, so each of these
                             ' steps reads acvOutlayYear from the group row again.
-                            sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
+                            strOutlayYear = CStr(Val(dr1("acvOutlayYear") & ""))
                             acvBizCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvBizCodeStr <> "" Then
                                 Filter1 &= " acvBizCode = '" & acvBizCodeStr & "' And "
-                                Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", sOrder, acvBizCodeStr, Nothing, Nothing, Nothing, Nothing, "1")
-                                strBizCode = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", strOutlayYear, acvBizCodeStr, Nothing, Nothing, Nothing, Nothing, "1")
+                                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strBizCode = "全部"
+                                strBizName = "全部"
                             End If
                         Case 7
-                            sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
+                            strOutlayYear = CStr(Val(dr1("acvOutlayYear") & ""))
                             acvPlanCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvPlanCodeStr <> "" Then
                                 ' Plan and outlay codes are matched by prefix, so a parent code
                                 ' pulls in every sub-code under it.
                                 Filter1 &= " acvPlanCode Like '" & tbOrder.Rows(rr)("plnPlanCode") & "%' And "
-                                Dim tmpDT2 As DataTable = DB.BasicData.DAT.BasicDataDT.GetPlanDT("", CInt(sOrder), Nothing, Nothing, "2", Nothing, Nothing, False,
+                                Dim tmpDT2 As DataTable = DB.BasicData.DAT.BasicDataDT.GetPlanDT("", CInt(strOutlayYear), Nothing, Nothing, "2", Nothing, Nothing, False,
                                                                                             " and '" & Replace(tbOrder.Rows(rr)("plnPlanCode") & "", "'", "''") & "' Like A.plnPlanCode + '%' ",
                                                                                             Nothing, tmpConn, "codPlanCode")
-                                strPlanCode = ""
-                                acc1name = ""
-                                acc2name = ""
-                                acc3name = ""
-                                If CDbl(sOrder) < acmYear Then strPlanCode &= "(" & sOrder & ")"
+                                strPlanName = ""
+                                strPlanName1 = ""
+                                strPlanName2 = ""
+                                strPlanName3 = ""
+                                If CDbl(strOutlayYear) < acmYear Then strPlanName &= "(" & strOutlayYear & ")"
                                 For i = 0 To tmpDT2.Rows.Count - 1
                                     Select Case i
                                         Case 0
-                                            strPlanCode &= tmpDT2.Rows(i).Item("plnPlanName")
+                                            strPlanName &= tmpDT2.Rows(i).Item("plnPlanName")
                                         Case 1
-                                            acc1name = tmpDT2.Rows(i).Item("plnPlanName")
+                                            strPlanName1 = tmpDT2.Rows(i).Item("plnPlanName")
                                         Case 2
-                                            acc2name = tmpDT2.Rows(i).Item("plnPlanName")
+                                            strPlanName2 = tmpDT2.Rows(i).Item("plnPlanName")
                                         Case 3
-                                            acc3name = tmpDT2.Rows(i).Item("plnPlanName")
+                                            strPlanName3 = tmpDT2.Rows(i).Item("plnPlanName")
                                     End Select
                                 Next
                             Else
-                                strPlanCode = "全部"
+                                strPlanName = "全部"
                             End If
                         Case 8
-                            sOrder = CStr(Val(dr1("acvOutlayYear") & ""))
+                            strOutlayYear = CStr(Val(dr1("acvOutlayYear") & ""))
                             acvOutlayCodeStr = dr1.Item(LevelColumns.GetByIndex(x)) & ""
                             If acvOutlayCodeStr <> "" Then
                                 Filter1 &= " acvOutlayCode Like '" & acvOutlayCodeStr & "%' And "
-                                Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", sOrder, acvOutlayCodeStr, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
-                                strOutlayCode = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", strOutlayYear, acvOutlayCodeStr, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
+                                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
                             Else
-                                strOutlayCode = "全部"
+                                strOutlayName = "全部"
                             End If
                     End Select
                 Next
@@ -625,18 +625,18 @@ Partial Public Class ReportsClass
                                                           Val(dr4("凍結數") & "") - _
                                                           Val(dr4("節約數") & "") - _
                                                           Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
-                            dr4("預算來源") = strBgtSource
-                            dr4("承辦業務") = strBizCode
-                            dr4("支出性質") = strAccKind
-                            dr4("計畫名稱") = strPlanCode
+                            dr4("預算來源") = strBgtSourceName
+                            dr4("承辦業務") = strBizName
+                            dr4("支出性質") = strAccKindName
+                            dr4("計畫名稱") = strPlanName
 
-                            dr4("計畫名稱1") = acc1name
-                            dr4("計畫名稱2") = acc2name
-                            dr4("計畫名稱3") = acc3name
+                            dr4("計畫名稱1") = strPlanName1
+                            dr4("計畫名稱2") = strPlanName2
+                            dr4("計畫名稱3") = strPlanName3
 
-                            dr4("用途別科目") = strOutlayCode
-                            dr4("預算單位") = strBgtUnitNo
-                            dr4("執行單位") = strWorkUnitNo
+                            dr4("用途別科目") = strOutlayName
+                            dr4("預算單位") = strBgtUnitName
+                            dr4("執行單位") = strWorkUnitName
                             '**********************任務300320 呼叫時,起日為1月的動支日期,要顯示出來
                             Select Case parOrderFlag
                                 Case Is = "1"
@@ -644,8 +644,8 @@ Partial Public Class ReportsClass
                                     If .Item(jj)("簽證日期") & "" <> "" Then
                                         ' With parOrderFlag "1", month and day come from the
                                         ' signing date when it has one.
-                                        dr4("acmMonth") = Format(CDate(.Item(jj)("簽證日期")), "yyyy/MM/dd").ToString.Split("/")(1)
-                                        dr4("acmDay") = Format(CDate(.Item(jj)("簽證日期")), "yyyy/MM/dd").ToString.Split("/")(2)
+                                        dr4("acmMonth") = Format(CDate(.Item(jj)("簽證日期")), "yyyy/MM/dd").Split("/")(1)
+                                        dr4("acmDay") = Format(CDate(.Item(jj)("簽證日期")), "yyyy/MM/dd").Split("/")(2)
                                     Else
                                         dr4("acmMonth") = .Item(jj)("acmMonth")
                                         dr4("acmDay") = .Item(jj)("acmDay")
@@ -1146,7 +1146,7 @@ Partial Public Class ReportsClass
                                 End If
 
                                 'Task2427 Founds\dataOutLayBgt
-                                tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Date1, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(sOrder),
+                                tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Date1, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(strOutlayYear),
                                                         IIf(acvBgtSourceCode & "" <> "", acvBgtSourceCode, acvBgtSourceCodeStr),
                                                         IIf(acvAccKind & "" <> "", acvAccKind, acvAccKindStr),
                                                         IIf(acmBgtUnitNo & "" <> "", acmBgtUnitNo, acmBgtUnitNoStr),
@@ -1185,16 +1185,16 @@ Partial Public Class ReportsClass
                                                     Val(dr4("凍結數") & "") - _
                                                     Val(dr4("節約數") & "") - _
                                                     Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
-                                dr4("預算來源") = strBgtSource
-                                dr4("承辦業務") = strBizCode
-                                dr4("支出性質") = strAccKind
-                                dr4("計畫名稱") = strPlanCode
-                                dr4("計畫名稱1") = acc1name
-                                dr4("計畫名稱2") = acc2name
-                                dr4("計畫名稱3") = acc3name
-                                dr4("用途別科目") = strOutlayCode
-                                dr4("預算單位") = strBgtUnitNo
-                                dr4("執行單位") = strWorkUnitNo
+                                dr4("預算來源") = strBgtSourceName
+                                dr4("承辦業務") = strBizName
+                                dr4("支出性質") = strAccKindName
+                                dr4("計畫名稱") = strPlanName
+                                dr4("計畫名稱1") = strPlanName1
+                                dr4("計畫名稱2") = strPlanName2
+                                dr4("計畫名稱3") = strPlanName3
+                                dr4("用途別科目") = strOutlayName
+                                dr4("預算單位") = strBgtUnitName
+                                dr4("執行單位") = strWorkUnitName
                                 ' The label says "本月(M月)合計" only when the range is exactly one
                                 ' whole calendar month. For example 113/2/1 to 113/2/29 qualifies,
                                 ' since 2024 has 29 days in February. Any other range is labelled
@@ -1235,7 +1235,7 @@ Partial Public Class ReportsClass
                                                   Val(tDT2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                                 DataDT1.Rows.Add(dr4)
                                 '截至本月累計數
-                                tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Nothing, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(sOrder),
+                                tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Nothing, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(strOutlayYear),
                                                      IIf(acvBgtSourceCode & "" <> "", acvBgtSourceCode, acvBgtSourceCodeStr),
                                                      IIf(acvAccKind & "" <> "", acvAccKind, acvAccKindStr),
                                                      IIf(acmBgtUnitNo & "" <> "", acmBgtUnitNo, acmBgtUnitNoStr),
@@ -1276,16 +1276,16 @@ Partial Public Class ReportsClass
                                                     Val(dr4("凍結數") & "") - _
                                                     Val(dr4("節約數") & "") - _
                                                     Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
-                                dr4("預算來源") = strBgtSource
-                                dr4("承辦業務") = strBizCode
-                                dr4("支出性質") = strAccKind
-                                dr4("計畫名稱") = strPlanCode
-                                dr4("計畫名稱1") = acc1name
-                                dr4("計畫名稱2") = acc2name
-                                dr4("計畫名稱3") = acc3name
-                                dr4("用途別科目") = strOutlayCode
-                                dr4("預算單位") = strBgtUnitNo
-                                dr4("執行單位") = strWorkUnitNo
+                                dr4("預算來源") = strBgtSourceName
+                                dr4("承辦業務") = strBizName
+                                dr4("支出性質") = strAccKindName
+                                dr4("計畫名稱") = strPlanName
+                                dr4("計畫名稱1") = strPlanName1
+                                dr4("計畫名稱2") = strPlanName2
+                                dr4("計畫名稱3") = strPlanName3
+                                dr4("用途別科目") = strOutlayName
+                                dr4("預算單位") = strBgtUnitName
+                                dr4("執行單位") = strWorkUnitName
                                 If Val(svYearMonthB.Split("/")(0)) = Val(svYearMonthE.Split("/")(0)) And _
                                    Val(svYearMonthB.Split("/")(1)) = Val(svYearMonthE.Split("/")(1)) And _
                                    Val(svYearMonthB.Split("/")(2)) = 1 And _
@@ -1294,7 +1294,7 @@ Partial Public Class ReportsClass
                                 Else
                                     dr4("摘要") = "        截至本期間止累計數 "
                                 End If
-                                dr4("動支編號") = Format(Val(tDT2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""").ToString
+                                dr4("動支編號") = Format(Val(tDT2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
                                 dr4("簽證金額") = Format(Val(tDT2.Rows(0)("會簽數") & "") + _
                                                          Val(tDT2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                                 dr4("決標日期") = Format(Val(tDT2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
@@ -1339,7 +1339,7 @@ Partial Public Class ReportsClass
                         End If
 
                         'Task2427 Founds\dataOutLayBgt
-                        tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Date1, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(sOrder),
+                        tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Date1, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(strOutlayYear),
                                                 IIf(acvBgtSourceCode & "" <> "", acvBgtSourceCode, acvBgtSourceCodeStr),
                                                 IIf(acvAccKind & "" <> "", acvAccKind, acvAccKindStr),
                                                 IIf(acmBgtUnitNo & "" <> "", acmBgtUnitNo, acmBgtUnitNoStr),
@@ -1379,16 +1379,16 @@ Partial Public Class ReportsClass
                                                       Val(dr4("凍結數") & "") - _
                                                       Val(dr4("節約數") & "") - _
                                                       Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
-                        dr4("預算來源") = strBgtSource
-                        dr4("承辦業務") = strBizCode
-                        dr4("支出性質") = strAccKind
-                        dr4("計畫名稱") = strPlanCode
-                        dr4("計畫名稱1") = acc1name
-                        dr4("計畫名稱2") = acc2name
-                        dr4("計畫名稱3") = acc3name
-                        dr4("用途別科目") = strOutlayCode
-                        dr4("預算單位") = strBgtUnitNo
-                        dr4("執行單位") = strWorkUnitNo
+                        dr4("預算來源") = strBgtSourceName
+                        dr4("承辦業務") = strBizName
+                        dr4("支出性質") = strAccKindName
+                        dr4("計畫名稱") = strPlanName
+                        dr4("計畫名稱1") = strPlanName1
+                        dr4("計畫名稱2") = strPlanName2
+                        dr4("計畫名稱3") = strPlanName3
+                        dr4("用途別科目") = strOutlayName
+                        dr4("預算單位") = strBgtUnitName
+                        dr4("執行單位") = strWorkUnitName
                         If Val(svYearMonthB.Split("/")(0)) = Val(svYearMonthE.Split("/")(0)) And _
                            Val(svYearMonthB.Split("/")(1)) = Val(svYearMonthE.Split("/")(1)) And _
                            Val(svYearMonthB.Split("/")(2)) = 1 And _
@@ -1397,7 +1397,7 @@ Partial Public Class ReportsClass
                         Else
                             dr4("摘要") = "        本期間合計"
                         End If
-                        dr4("動支編號") = Format(tDT2.Rows(0)("累計分配數"), "#,##0;(#,##0);""").ToString
+                        dr4("動支編號") = Format(tDT2.Rows(0)("累計分配數"), "#,##0;(#,##0);""")
                         dr4("簽證金額") = Format(Val(tDT2.Rows(0)("會簽數") & "") + _
                                                  Val(tDT2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
                         dr4("決標日期") = Format(Val(tDT2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
@@ -1419,7 +1419,7 @@ Partial Public Class ReportsClass
                                                  Val(tDT2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
                         DataDT1.Rows.Add(dr4)
 
-                        tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Nothing, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(sOrder),
+                        tDT2 = ReportFun.GetPayGroupDT(Nothing, svYearMonthE, Nothing, ToolsFun.StrFun.atoi(acmYear), Nothing, ToolsFun.StrFun.atoi(strOutlayYear),
                                              IIf(acvBgtSourceCode & "" <> "", acvBgtSourceCode, acvBgtSourceCodeStr),
                                              IIf(acvAccKind & "" <> "", acvAccKind, acvAccKindStr),
                                              IIf(acmBgtUnitNo & "" <> "", acmBgtUnitNo, acmBgtUnitNoStr),
@@ -1460,16 +1460,16 @@ Partial Public Class ReportsClass
                                                     Val(dr4("凍結數") & "") - _
                                                     Val(dr4("節約數") & "") - _
                                                     Val(dr4("刪減數") & "") '這裡要扣除 保留標餘款
-                        dr4("預算來源") = strBgtSource
-                        dr4("承辦業務") = strBizCode
-                        dr4("支出性質") = strAccKind
-                        dr4("計畫名稱") = strPlanCode
-                        dr4("計畫名稱1") = acc1name
-                        dr4("計畫名稱2") = acc2name
-                        dr4("計畫名稱3") = acc3name
-                        dr4("用途別科目") = strOutlayCode
-                        dr4("預算單位") = strBgtUnitNo
-                        dr4("執行單位") = strWorkUnitNo
+                        dr4("預算來源") = strBgtSourceName
+                        dr4("承辦業務") = strBizName
+                        dr4("支出性質") = strAccKindName
+                        dr4("計畫名稱") = strPlanName
+                        dr4("計畫名稱1") = strPlanName1
+                        dr4("計畫名稱2") = strPlanName2
+                        dr4("計畫名稱3") = strPlanName3
+                        dr4("用途別科目") = strOutlayName
+                        dr4("預算單位") = strBgtUnitName
+                        dr4("執行單位") = strWorkUnitName
                         If Val(svYearMonthB.Split("/")(0)) = Val(svYearMonthE.Split("/")(0)) And _
                            Val(svYearMonthB.Split("/")(1)) = Val(svYearMonthE.Split("/")(1)) And _
                            Val(svYearMonthB.Split("/")(2)) = 1 And _
