@@ -358,13 +358,13 @@ Partial Public Class FrmPrint04
                         ' two lines even without a date.
                         myrow("暫付日期") = tmpCale & vbLf & "　"
                         '先把所有數值取到C1的變數中
-                        C1 = Format(Val(newdr(i)("繳回款") & ""), "#,##0;(#,##0);""" & "")
+                        C1 = Format(Val(newdr(i)("繳回款") & ""), "#,##0;(#,##0);""")
                         '接著判斷時間是否有值有則呈現反之則不呈現
                         myrow("實支日期") = BaseBiz.WDateToCDate(newdr(i)("實支日期") & "") & vbLf & C1
                         '統一把所有數值取出給C1
                         C1 = newdr(i)("繳回號") & ""
                         '接著判斷時間是否有值有則呈現反之則不呈現
-                        myrow("實支金額") = Format(Val(newdr(i)("實支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf & C1
+                        myrow("實支金額") = Format(Val(newdr(i)("實支金額") & ""), "#,##0;(#,##0);""") & vbLf & C1
 
                         '開始計算簽證金額 and 動支金額 and 決標金額 
                         If c1Value = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "") Then
@@ -389,7 +389,7 @@ Partial Public Class FrmPrint04
                                 ' repeat of the same pair leaves 動支金額 empty and keeps myEndVal
                                 ' from the earlier row, so the balance keeps counting down
                                 ' from that figure.
-                                myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf
+                                myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""") & vbLf
                                 C1 = ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing,
                                                                      newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"),
                                                                      Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
@@ -402,12 +402,9 @@ Partial Public Class FrmPrint04
                                 ' 3800.
                                 myEndVal = Val(Replace(C1, ",", "")) : myEndVal = Val(newdr(i)("動支金額") & "") - myEndVal
 
-                                If C1 <> "" Then
-                                    C1 = C1
-                                End If
                                 ' 決標金額 is filled only when acmNo2 is above zero. Its second
                                 ' line carries "廠商".
-                                If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "") & vbLf & newdr(i)("廠商")
+                                If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""") & vbLf & newdr(i)("廠商")
                                 tmpEndKey = Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
                             End If
                         Else
@@ -416,15 +413,15 @@ Partial Public Class FrmPrint04
                             tmpEndKey = Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
                             ' The 簽證金額 line uses the adjustment sum with the acmNo2/acvNo2
                             ' level zeroed. The 動支金額 figures use the sum including that level.
-                            C1 = Format(ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""), 0, 0, 0, 0, 0, 0, 0, False, Nothing, Nothing), "#,##0;(#,##0);""" & "")
+                            C1 = Format(ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""), 0, 0, 0, 0, 0, 0, 0, False, Nothing, Nothing), "#,##0;(#,##0);""")
 
-                            myrow("簽證金額") = Trim(Format(Val(newdr(i)("簽證金額") & ""), "#,##0;(#,##0);""" & "")) & vbLf & C1
+                            myrow("簽證金額") = Trim(Format(Val(newdr(i)("簽證金額") & ""), "#,##0;(#,##0);""")) & vbLf & C1
 
                             C1 = Format(ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
                                                              Val(newdr(i)("acmNo2") & ""), Val(newdr(i)("acvNo2") & ""),
-                                                             0, 0, 0, 0, 0, True, Nothing, Nothing), "#,##0;(#,##0);""" & "")
+                                                             0, 0, 0, 0, 0, True, Nothing, Nothing), "#,##0;(#,##0);""")
 
-                            myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""" & "") & vbLf
+                            myrow("動支金額") = Format(Val(newdr(i)("動支金額") & ""), "#,##0;(#,##0);""") & vbLf
 
                             C1 = ReportFun.GetSumAdjustMoney(TBEDate.Text, Nothing, newdr(i)("acmYear"), newdr(i)("acmNo"), newdr(i)("acvNo"), Val(newdr(i)("acmNo1") & ""), Val(newdr(i)("acvNo1") & ""),
                                                              Val(newdr(i)("acmNo2") & ""), Val(newdr(i)("acvNo2") & ""),
@@ -434,18 +431,15 @@ Partial Public Class FrmPrint04
                             tmpEndNum = Val(newdr(i)("動支金額") & "")
                             myEndVal = tmpEndNum - myEndVal
 
-                            If C1 <> "" Then
-                                C1 = C1
-                            End If
-                            If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""" & "") & vbLf & newdr(i)("廠商")
+                            If Val(newdr(i)("acmNo2") & "") > 0 Then myrow("決標金額") = Format(Val(newdr(i)("決標金額") & "") - Val(C1 & ""), "#,##0;(#,##0);""") & vbLf & newdr(i)("廠商")
                             '判斷的關鍵是在於 標餘款
-                            C1 = Format(Val(newdr(i)("標餘款") & ""), "#,##0;(#,##0);""" & "")
+                            C1 = Format(Val(newdr(i)("標餘款") & ""), "#,##0;(#,##0);""")
                             '動支金額 = 簽證金額 取動支 and 決標 = 簽證金額 標餘款 
                             myrow("決標日期") = myrow("決標日期") & vbLf & C1
                             c1Value = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "")
                         End If
-                        C1 = Format(Val(newdr(i)("轉正數") & "") * -1, "#,##0;(#,##0);""" & "")
-                        myrow("暫付金額") = Format(Val(newdr(i)("暫付金額") & ""), "#,##0;(#,##0);""" & "")
+                        C1 = Format(Val(newdr(i)("轉正數") & "") * -1, "#,##0;(#,##0);""")
+                        myrow("暫付金額") = Format(Val(newdr(i)("暫付金額") & ""), "#,##0;(#,##0);""")
                         myrow("暫付金額") &= vbLf & C1
                         ' tmpAllID is the full seven-part key including acmNo2:acvNo2. Rows
                         ' with the same key add their acvMoney to myValue when acvMoney_Kind
@@ -473,7 +467,7 @@ Partial Public Class FrmPrint04
                             tmpAllID = Val(newdr(i)("acmYear") & "") & ":" & Val(newdr(i)("acmNo") & "") & ":" & Val(newdr(i)("acvNo") & "") & ":" & Val(newdr(i)("acmNo1") & "") & ":" & Val(newdr(i)("acvNo1") & "") & ":" & Val(newdr(i)("acmNo2") & "") & ":" & Val(newdr(i)("acvNo2") & "")
 
                         End If
-                        myrow("動支餘額") = Format(Val(myEndVal) - myValue, "#,##0;(#,##0);""" & "")
+                        myrow("動支餘額") = Format(Val(myEndVal) - myValue, "#,##0;(#,##0);""")
                         '判斷如果結轉為空白的話 丟回資料集
                         If newdr(i)("結轉") & "" = "" Then
                             '呈現初值
@@ -562,18 +556,18 @@ Partial Public Class FrmPrint04
                             ' holds 累計分配數, 決標日期 holds 標餘款, and 暫付日期 holds the remaining
                             ' allocation. Rows(0) requires each query to return at least one
                             ' row.
-                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("簽證金額") = Format(Val(mydt2.Rows(0)("會簽數") & "") + Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("決標日期") = Format(Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("決標金額") = Format(Val(mydt2.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("動支金額") = Format(Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
+                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
+                            myrow("簽證金額") = Format(Val(mydt2.Rows(0)("會簽數") & "") + Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                            myrow("決標日期") = Format(Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                            myrow("決標金額") = Format(Val(mydt2.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
+                            myrow("動支金額") = Format(Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
                             ' Example: 累計分配數 10000, 標餘款 500, 會簽數 6000 gives 3,500 here and
                             ' 簽證金額 6,500. With 實支數 3000 and 暫付數 1000, 動支餘額 is 2,000.
-                            myrow("暫付日期") = Format(Val(mydt2.Rows(0)("累計分配數") & "") - Val(mydt2.Rows(0)("標餘款") & "") - Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("暫付金額") = Format(Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("實支日期") = Format(Val(mydt2.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("實支金額") = Format(Val(mydt11.Rows(0)("實支數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("動支餘額") = Format(Val(mydt2.Rows(0)("會簽數") & "") - Val(mydt2.Rows(0)("實支數") & "") - Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
+                            myrow("暫付日期") = Format(Val(mydt2.Rows(0)("累計分配數") & "") - Val(mydt2.Rows(0)("標餘款") & "") - Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                            myrow("暫付金額") = Format(Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
+                            myrow("實支日期") = Format(Val(mydt2.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
+                            myrow("實支金額") = Format(Val(mydt11.Rows(0)("實支數") & ""), "#,##0;(#,##0);""")
+                            myrow("動支餘額") = Format(Val(mydt2.Rows(0)("會簽數") & "") - Val(mydt2.Rows(0)("實支數") & "") - Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
 
                             '做完之后加入一列資料
                             newdt.Rows.Add(myrow)
@@ -610,16 +604,16 @@ Partial Public Class FrmPrint04
                             Else
                                 myrow("摘要") = "        截至本期間止累計數 " '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                             End If
-                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("簽證金額") = Format(Val(mydt2.Rows(0)("會簽數") & "") + Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("決標日期") = Format(Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("決標金額") = Format(Val(mydt2.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("動支金額") = Format(Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("暫付日期") = Format(Val(mydt2.Rows(0)("累計分配數") & "") - Val(mydt2.Rows(0)("標餘款") & "") - Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("暫付金額") = Format(Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("實支日期") = Format(Val(mydt2.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""" & "")
-                            myrow("實支金額") = Format(Val(mydt2.Rows(0)("實支數") & ""), "#,##0;(#,##0);""" & "") & " "
-                            myrow("動支餘額") = Format(Val(mydt2.Rows(0)("會簽數") & "") - Val(mydt2.Rows(0)("實支數") & "") - Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
+                            myrow("動支編號") = Format(Val(mydt2.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
+                            myrow("簽證金額") = Format(Val(mydt2.Rows(0)("會簽數") & "") + Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                            myrow("決標日期") = Format(Val(mydt2.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                            myrow("決標金額") = Format(Val(mydt2.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
+                            myrow("動支金額") = Format(Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                            myrow("暫付日期") = Format(Val(mydt2.Rows(0)("累計分配數") & "") - Val(mydt2.Rows(0)("標餘款") & "") - Val(mydt2.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                            myrow("暫付金額") = Format(Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
+                            myrow("實支日期") = Format(Val(mydt2.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
+                            myrow("實支金額") = Format(Val(mydt2.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
+                            myrow("動支餘額") = Format(Val(mydt2.Rows(0)("會簽數") & "") - Val(mydt2.Rows(0)("實支數") & "") - Val(mydt2.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
 
                             '做完之后加入一列資料
                             newdt.Rows.Add(myrow)
@@ -664,16 +658,16 @@ Partial Public Class FrmPrint04
                         myrow("摘要") = "        本期間合計" '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                     End If
 
-                    myrow("動支編號") = Format(mydt1.Rows(0)("累計分配數"), "#,##0;(#,##0);""" & "")
-                    myrow("簽證金額") = Format(Val(mydt1.Rows(0)("會簽數") & "") + Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("決標日期") = Format(Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("決標金額") = Format(Val(mydt1.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("動支金額") = Format(Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("暫付日期") = Format(Val(mydt1.Rows(0)("累計分配數") & "") - Val(mydt1.Rows(0)("標餘款") & "") - Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("暫付金額") = Format(Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("實支日期") = Format(Val(mydt1.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("實支金額") = Format(Val(mydt1.Rows(0)("實支數") & ""), "#,##0;(#,##0);""" & "") & " "
-                    myrow("動支餘額") = Format(Val(mydt1.Rows(0)("會簽數") & "") - Val(mydt1.Rows(0)("實支數") & "") - Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
+                    myrow("動支編號") = Format(mydt1.Rows(0)("累計分配數"), "#,##0;(#,##0);""")
+                    myrow("簽證金額") = Format(Val(mydt1.Rows(0)("會簽數") & "") + Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                    myrow("決標日期") = Format(Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                    myrow("決標金額") = Format(Val(mydt1.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
+                    myrow("動支金額") = Format(Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myrow("暫付日期") = Format(Val(mydt1.Rows(0)("累計分配數") & "") - Val(mydt1.Rows(0)("標餘款") & "") - Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myrow("暫付金額") = Format(Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
+                    myrow("實支日期") = Format(Val(mydt1.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
+                    myrow("實支金額") = Format(Val(mydt1.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
+                    myrow("動支餘額") = Format(Val(mydt1.Rows(0)("會簽數") & "") - Val(mydt1.Rows(0)("實支數") & "") - Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
 
                     newdt.Rows.Add(myrow)
 
@@ -710,16 +704,16 @@ Partial Public Class FrmPrint04
                         myrow("摘要") = "        截至本期間止累計數 " '加入1月的判斷在加入時要加入版本的時候就要判斷隱藏資料
                     End If
 
-                    myrow("動支編號") = Format(Val(mydt1.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("簽證金額") = Format(Val(mydt1.Rows(0)("會簽數") & "") + Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("決標日期") = Format(Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("決標金額") = Format(Val(mydt1.Rows(0)("決標數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("動支金額") = Format(Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("暫付日期") = Format(Val(mydt1.Rows(0)("累計分配數") & "") - Val(mydt1.Rows(0)("標餘款") & "") - Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("暫付金額") = Format(Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("實支日期") = Format(Val(mydt1.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""" & "")
-                    myrow("實支金額") = Format(Val(mydt1.Rows(0)("實支數") & ""), "#,##0;(#,##0);""" & "") & " "
-                    myrow("動支餘額") = Format(Val(mydt1.Rows(0)("會簽數") & "") - Val(mydt1.Rows(0)("實支數") & "") - Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""" & "")
+                    myrow("動支編號") = Format(Val(mydt1.Rows(0)("累計分配數") & ""), "#,##0;(#,##0);""")
+                    myrow("簽證金額") = Format(Val(mydt1.Rows(0)("會簽數") & "") + Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                    myrow("決標日期") = Format(Val(mydt1.Rows(0)("標餘款") & ""), "#,##0;(#,##0);""")
+                    myrow("決標金額") = Format(Val(mydt1.Rows(0)("決標數") & ""), "#,##0;(#,##0);""")
+                    myrow("動支金額") = Format(Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myrow("暫付日期") = Format(Val(mydt1.Rows(0)("累計分配數") & "") - Val(mydt1.Rows(0)("標餘款") & "") - Val(mydt1.Rows(0)("會簽數") & ""), "#,##0;(#,##0);""")
+                    myrow("暫付金額") = Format(Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
+                    myrow("實支日期") = Format(Val(mydt1.Rows(0)("繳回款") & ""), "#,##0;(#,##0);""")
+                    myrow("實支金額") = Format(Val(mydt1.Rows(0)("實支數") & ""), "#,##0;(#,##0);""") & " "
+                    myrow("動支餘額") = Format(Val(mydt1.Rows(0)("會簽數") & "") - Val(mydt1.Rows(0)("實支數") & "") - Val(mydt1.Rows(0)("暫付數") & ""), "#,##0;(#,##0);""")
 
                     newdt.Rows.Add(myrow)
 
