@@ -164,14 +164,14 @@ Partial Public Class ReportsClass
             .Columns.Add("DataDate")
             .Columns.Add("MyField1")
         End With
-        Dim Pay As Double, MyR As Double
-        Dim KeepMoney As Double, MyRes As Double
-        Dim TotalMoney As Double, MyTotal As Double
-        Dim MyT As Double
+        Dim Pay As Double, SumPay As Double
+        Dim KeepMoney As Double, SumKeepMoney As Double
+        Dim TotalMoney As Double, SumTotalMoney As Double
+        Dim SumV2Money As Double
         Dim strPlanCode As String = ""
         Dim strPlanName As String = ""
-        Dim stroutlayCode As String = ""
-        Dim MyT2 As Double = 0
+        Dim strOutlayYear As String = ""
+        Dim SumBudget As Double = 0
         Dim strNowPlanCode As String
         Dim Row As DataRow
         Dim sglBudget As Double
@@ -228,11 +228,11 @@ Partial Public Class ReportsClass
                     Row("TotalMoney") = TotalMoney
                     Row("DataDate") = "中華民國 " & acmYear & " 年度"
 
-                    sglBudget = Val(ReportFun.GetBudgetVal(EDateStr, Nothing, -1, -1, acmYear, Nothing, stroutlayCode, Nothing, Nothing, Nothing, Nothing, Nothing, strPlanCode, Nothing, Nothing, 0, 0, 0, 0) & "")
-                    MyT2 = MyT2 + sglBudget
+                    sglBudget = Val(ReportFun.GetBudgetVal(EDateStr, Nothing, -1, -1, acmYear, Nothing, strOutlayYear, Nothing, Nothing, Nothing, Nothing, Nothing, strPlanCode, Nothing, Nothing, 0, 0, 0, 0) & "")
+                    SumBudget = SumBudget + sglBudget
 
                     ' The budget is shown in thousands; for example 2500000 becomes "預算總數
-                    ' 2500千元". MyT2 adds up the budgets of the plans that have subtotals, for
+                    ' 2500千元". SumBudget adds up the budgets of the plans that have subtotals, for
                     ' the grand total.
                     Row("MyField1") = "預算總數 " & sglBudget / 1000 & "千元"
                     DefDT.Rows.Add(Row)
@@ -245,7 +245,7 @@ Partial Public Class ReportsClass
                     TotalMoney = 0
                 End If
 
-                stroutlayCode = dtTmp.DefaultView(i)("acvOutlayYear")
+                strOutlayYear = dtTmp.DefaultView(i)("acvOutlayYear")
 
                 '小科目標題
                 Row = DefDT.NewRow
@@ -285,11 +285,11 @@ Partial Public Class ReportsClass
 
 
                 '全部
-                MyT = MyT + Val(dtTmp.DefaultView(i)("決標金額") & "")
-                MyR = MyR + Val(dtTmp.DefaultView(i)("實支金額") & "")
-                MyRes = MyRes + Val(dtTmp.DefaultView(i)("保留金額") & "")
+                SumV2Money = SumV2Money + Val(dtTmp.DefaultView(i)("決標金額") & "")
+                SumPay = SumPay + Val(dtTmp.DefaultView(i)("實支金額") & "")
+                SumKeepMoney = SumKeepMoney + Val(dtTmp.DefaultView(i)("保留金額") & "")
 
-                MyTotal = MyTotal + Val(Row("AcpPayMoney") & "") + Val(Row("VisaMoney") & "") + Val(Row("ReserveMoney") & "")
+                SumTotalMoney = SumTotalMoney + Val(Row("AcpPayMoney") & "") + Val(Row("VisaMoney") & "") + Val(Row("ReserveMoney") & "")
 
                 '-------------------------------------------------------
 
@@ -317,9 +317,9 @@ Partial Public Class ReportsClass
                     Row("TotalMoney") = TotalMoney
                     Row("DataDate") = "中華民國 " & acmYear & " 年度"
 
-                    sglBudget = Val(ReportFun.GetBudgetVal(EDateStr, Nothing, -1, -1, acmYear, Nothing, stroutlayCode, Nothing, Nothing, Nothing, Nothing, Nothing, strPlanCode, Nothing, Nothing, 0, 0, 0, 0) & "")
+                    sglBudget = Val(ReportFun.GetBudgetVal(EDateStr, Nothing, -1, -1, acmYear, Nothing, strOutlayYear, Nothing, Nothing, Nothing, Nothing, Nothing, strPlanCode, Nothing, Nothing, 0, 0, 0, 0) & "")
                     Row("MyField1") = "預算總數 " & sglBudget / 1000 & "千元"
-                    MyT2 = MyT2 + sglBudget
+                    SumBudget = SumBudget + sglBudget
                     DefDT.Rows.Add(Row)
                     '*********總計
                     Row = DefDT.NewRow
@@ -328,18 +328,18 @@ Partial Public Class ReportsClass
                     Row("AcmYear") = ""
                     Row("PayName") = ""
                     Row("AcmMemo") = "總計"
-                    Row("Visa2Money") = MyT
+                    Row("Visa2Money") = SumV2Money
                     Row("ContractDate") = ""
                     Row("ContractBDae") = ""
                     Row("ContractEDate") = ""
                     Row("acvPlanCode") = ""
                     Row("PlanName") = ""
-                    Row("AcpPayMoney") = MyR
+                    Row("AcpPayMoney") = SumPay
                     Row("VisaMoney") = "0"
-                    Row("ReserveMoney") = MyRes
-                    Row("TotalMoney") = MyTotal
+                    Row("ReserveMoney") = SumKeepMoney
+                    Row("TotalMoney") = SumTotalMoney
                     Row("DataDate") = "中華民國 " & acmYear & " 年度"
-                    Row("MyField1") = "預算總數 " & MyT2 / 1000 & "千元"
+                    Row("MyField1") = "預算總數 " & SumBudget / 1000 & "千元"
                     DefDT.Rows.Add(Row)
 
                     '*************

@@ -106,7 +106,7 @@ Partial Public Class Tab_08_S
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
 
-        Dim strCodeVer As Integer = 0
+        Dim intCodeVer As Integer = 0
 
         ' The list value is "codeVer:outlayCode" and the text is the code followed by the name.
         ' DISTINCT keeps each pair once. The value format is what LoadDataSet splits on.
@@ -119,7 +119,7 @@ Partial Public Class Tab_08_S
         If parOulCode <> Nothing Then
             '1. 利用函數取得預設索引 
             DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, _
-                                                          IIf(strCodeVer = 0, intDefYear & ":" & parOulCode, strCodeVer & ":" & parOulCode), False)
+                                                          IIf(intCodeVer = 0, intDefYear & ":" & parOulCode, intCodeVer & ":" & parOulCode), False)
         End If
 
     End Sub
@@ -330,7 +330,7 @@ Partial Public Class Tab_08_S
                         ' A row is inserted only when it is ticked and its mark still reads "0".
                         ' Ticking a row that is already marked writes nothing, so no second
                         ' RptDtl08 row is created for the same key.
-                        If CStr(.Items(intRow).Cells(16).Text) = "0" Then   '表示已驗收,始得
+                        If .Items(intRow).Cells(16).Text = "0" Then   '表示已驗收,始得
                             AddData( _
                                     CInt(.Items(intRow).Cells(2).Text), _
                                     CInt(Val(.Items(intRow).Cells(10).Text)), _
@@ -352,8 +352,8 @@ Partial Public Class Tab_08_S
 
                         ' An unticked row loses its RptDtl08 row only if it had a mark. Unticked
                         ' rows without a mark cause no database call.
-                        If CStr(.Items(intRow).Cells(16).Text) <> "0" Then   '表示已驗收,則移除
-                            If CStr(.Items(intRow).Cells(16).Text) <> "0" Then   '表示已驗收,則移除
+                        If .Items(intRow).Cells(16).Text <> "0" Then   '表示已驗收,則移除
+                            If .Items(intRow).Cells(16).Text <> "0" Then   '表示已驗收,則移除
                                 DeleteData( _
                                         CInt(.Items(intRow).Cells(2).Text), _
                                         CInt(Val(.Items(intRow).Cells(10).Text)), _
