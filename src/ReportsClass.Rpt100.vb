@@ -24,7 +24,7 @@ Partial Public Class ReportsClass
     Public Shared Function ShowRpt100(Optional ByVal GroupOrder As String = Nothing, Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing, Optional ByVal acmYear As Integer = 0, Optional ByVal acmTeaCode As String = Nothing, Optional ByVal acvOutlayYear As Integer = 0, Optional ByVal acvBgtSourceCode As String = Nothing, Optional ByVal acvAccKind As String = Nothing, Optional ByVal acmBgtUnitNo As String = Nothing, Optional ByVal acmWorkUnitNo As String = Nothing, Optional ByVal acvBizCode As String = Nothing, Optional ByVal plnPlanCode As String = Nothing, Optional ByVal oulOutlayCode As String = Nothing, Optional ByVal acmWorkUserNo As String = Nothing, Optional ByVal acmMemo As String = Nothing, Optional ByVal acmPayName As String = Nothing, Optional ByVal acmWordNum As String = Nothing, Optional ByVal acmProdCaseNum As String = Nothing, Optional ByVal ChkV2Flag As Boolean = False, Optional ByVal ChkV2ResFlag As Boolean = False, Optional ByVal ChkPrePayFlag As Boolean = False, Optional ByVal ChkNoFinalFlag As Boolean = False, Optional ByVal SelectField As String = Nothing, Optional ByVal plnLevel As String = Nothing, Optional ByVal oulLevel As String = Nothing, Optional ByVal OtherFieldKind As Integer = 0, Optional ByRef SQL As String = Nothing, Optional ByRef Params As System.Data.IDataParameterCollection = Nothing, Optional ByVal parEMonth As Integer = -1, Optional ByVal parSMonth As Integer = -1, Optional ByVal Filter As String = Nothing, Optional ByVal UserRes1Flag As Boolean = True, Optional ByVal Kind1Res2_3_11Flag As Boolean = True, Optional ByVal Kind2Res3_11Flag As Boolean = True, Optional ByVal Kind3Res11Flag As Boolean = True, Optional ByVal Kind11Res12Flag As Boolean = True, Optional ByVal ShowLevelFlag As Integer = 1, Optional ByVal GroupFilter As String = Nothing, Optional ByVal SubPlanLevel As Integer = 3, Optional ByVal TopCnt As Integer = Nothing, Optional ByVal SDateChkMarkFlag As Boolean = False, Optional ByVal parMonthFlag As Boolean = False, Optional ByVal parDownloadFlag As Boolean = True, Optional ByVal parAccNoFlag As String = "0", Optional ByVal parBgtKind As String = "-1", Optional ByVal parReloadFlag As Boolean = False, Optional ByVal parOrderFlag As String = "0", Optional ByVal parReportTitle As String = "預算控制備查簿", Optional ByVal parPassMod As String = Nothing) As System.Data.DataTable
         ' The Optional default applies only when the argument is left out, and VB treats Nothing
         ' as equal to "". A blank or Nothing title therefore also gets the default.
-        If (parReportTitle = "") Then
+        If parReportTitle = "" Then
             parReportTitle = "預算控制備查簿"
         End If
         Dim RunFlag As String
@@ -117,13 +117,13 @@ Partial Public Class ReportsClass
         ' below. With three slash parts the month is read from the text, so "112/3/15" gives 3;
         ' otherwise CDate parses the whole string.
         If parMonthFlag = True Then
-            Dim SDateStr_Array() As String = (SDateStr.Split("/"))
+            Dim SDateStr_Array() As String = SDateStr.Split("/")
             If UBound(SDateStr_Array) > 1 Then '時間為數字格式
                 sMonth = SDateStr.Split("/")(1)
             Else
                 sMonth = Month(CDate(SDateStr))
             End If
-            Dim EDateStr_Array() As String = (EDateStr.Split("/"))
+            Dim EDateStr_Array() As String = EDateStr.Split("/")
             If UBound(EDateStr_Array) > 1 Then '時間為數字格式
                 eMonth = EDateStr.Split("/")(1)
             Else
@@ -132,7 +132,7 @@ Partial Public Class ReportsClass
         Else
             ' In period mode, sMonth and eMonth both come from the end date,
             ' so the loop below runs once.
-            Dim EDateStr_Array() As String = (EDateStr.Split("/"))
+            Dim EDateStr_Array() As String = EDateStr.Split("/")
             If UBound(EDateStr_Array) > 1 Then '時間為數字格式
                 sMonth = EDateStr.Split("/")(1)
                 eMonth = EDateStr.Split("/")(1)
@@ -155,7 +155,7 @@ Partial Public Class ReportsClass
                 ' example, 112/2/10 to 112/4/20 gives 112/2/10–112/2/28, 112/3/1–112/3/31 and
                 ' 112/4/1–112/4/20.
                 If bMonth = sMonth Then
-                    If (SDateStr <> "") = True Then
+                    If SDateStr <> "" Then
                         msDate = SDateStr
                     Else
                         msDate = Nothing
@@ -546,7 +546,7 @@ Partial Public Class ReportsClass
                                         rowA("用途別科目") = mAcvOutlayName
                                         rowA("預算單位") = mBgtUnitName
                                         rowA("執行單位") = mExecUnitName
-                                        If (rs(jj).Item("簽證日期") & "" <> "") Then
+                                        If rs(jj).Item("簽證日期") & "" <> "" Then
                                             rowA("acmMonth") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                             rowA("acmDay") = Format(RptDT.DefaultView(jj)("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                         Else
@@ -612,7 +612,7 @@ Partial Public Class ReportsClass
                                     rowA("用途別科目") = mAcvOutlayName
                                     rowA("預算單位") = mBgtUnitName
                                     rowA("執行單位") = mExecUnitName
-                                    If (rs(jj).Item("簽證日期") & "" <> "") Then
+                                    If rs(jj).Item("簽證日期") & "" <> "" Then
                                         rowA("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                         rowA("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                     Else
@@ -693,7 +693,7 @@ Partial Public Class ReportsClass
                             Case "1"
                                 rowKK("acmMonth") = RptDT.DefaultView(jj)("acmMonth")
                                 rowKK("acmDay") = RptDT.DefaultView(jj)("acmDay")
-                                If (rs(jj).Item("簽證日期") & "" <> "") Then
+                                If rs(jj).Item("簽證日期") & "" <> "" Then
                                     rowKK("acmMonth") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(1)
                                     rowKK("acmDay") = Format(rs(jj).Item("簽證日期"), "yyyy/MM/dd").Split("/")(2)
                                 End If
