@@ -141,26 +141,26 @@ Partial Public Class ReportsClass
         ' A mark is cleared by deleting the matching rows, and set by deleting them and then
         ' inserting one new row in the same batch. Calling it twice with True leaves one row, not
         ' two.
-        Dim SqlSelect As String = " Delete From  RptDtl08 Where        acmYear   =" & parAcmYear & _
+        Dim strSql As String = " Delete From  RptDtl08 Where        acmYear   =" & parAcmYear & _
         "     And  acmNo      = " & parAcmNo
         ' acvNo filters only when above 0. Every other key filters only when above -1, so 0 is a
         ' valid value for them.
-        If parAcvNo > 0 Then SqlSelect &= " And acvNo =  " & parAcvNo
-        If parAcmNo1 > -1 Then SqlSelect &= " And acmNo1 =  " & parAcmNo1
-        If parAcvNo1 > -1 Then SqlSelect &= " And acvNo1 =  " & parAcvNo1
-        If parAcmNo2 > -1 Then SqlSelect &= " And acmNo2 =  " & parAcmNo2
-        If parAcvNo2 > -1 Then SqlSelect &= " And acvNo2 =  " & parAcvNo2
-        If parAcpPayYear > -1 Then SqlSelect &= " And acpPayYear =  " & parAcpPayYear
-        If parAcpPayNo > -1 Then SqlSelect &= " And acpPayNo =  " & parAcpPayNo
-        If parAcvSubNo > -1 Then SqlSelect &= " And AcvSubNo =  " & parAcvSubNo
+        If parAcvNo > 0 Then strSql &= " And acvNo =  " & parAcvNo
+        If parAcmNo1 > -1 Then strSql &= " And acmNo1 =  " & parAcmNo1
+        If parAcvNo1 > -1 Then strSql &= " And acvNo1 =  " & parAcvNo1
+        If parAcmNo2 > -1 Then strSql &= " And acmNo2 =  " & parAcmNo2
+        If parAcvNo2 > -1 Then strSql &= " And acvNo2 =  " & parAcvNo2
+        If parAcpPayYear > -1 Then strSql &= " And acpPayYear =  " & parAcpPayYear
+        If parAcpPayNo > -1 Then strSql &= " And acpPayNo =  " & parAcpPayNo
+        If parAcvSubNo > -1 Then strSql &= " And AcvSubNo =  " & parAcvSubNo
 
-        If parAcpPayNo1 > -1 Then SqlSelect &= " And acpPayNo1 =  " & parAcpPayNo1
-        If parAcvSubNo1 > -1 Then SqlSelect &= " And AcvSubNo1 =  " & parAcvSubNo1
+        If parAcpPayNo1 > -1 Then strSql &= " And acpPayNo1 =  " & parAcpPayNo1
+        If parAcvSubNo1 > -1 Then strSql &= " And AcvSubNo1 =  " & parAcvSubNo1
 
         If parInspect Then
             ' Keys that were left out are still inserted with their defaults: 0 for acvNo, -1 for
             ' the rest.
-            SqlSelect &= "  ; Insert Into RptDtl08 (    acmYear, acmNo,  acvNo  , acmNo1, acvNo1  , acmNo2, acvNo2  , acpPayYear, acpPayNo, acvSubNo  , acpPayNo1, acvSubNo1, inspect  )" & _
+            strSql &= "  ; Insert Into RptDtl08 (    acmYear, acmNo,  acvNo  , acmNo1, acvNo1  , acmNo2, acvNo2  , acpPayYear, acpPayNo, acvSubNo  , acpPayNo1, acvSubNo1, inspect  )" & _
             " Values (    " & parAcmYear & ", " & parAcmNo & ", " & parAcvNo & " , " & parAcmNo1 & ", " & parAcvNo1 & " , " & parAcmNo2 & ", " & parAcvNo2 & " , " & parAcpPayYear & ", " & parAcpPayNo & ", " & parAcvSubNo & " , " & parAcpPayNo1 & ", " & parAcvSubNo1 & " , '1'  ) "
         End If
 
@@ -168,7 +168,7 @@ Partial Public Class ReportsClass
             ' The caller's command is reused, so old parameters are cleared before the command
             ' text is replaced.
             .Parameters.Clear()
-            .CommandText = SqlSelect
+            .CommandText = strSql
             Try
                 MsDbFun.GetDbVal(parSqlCm)
             Catch ex As Exception

@@ -360,7 +360,7 @@ Partial Public Class ReportsClass
             End If
         End If
 
-        Dim dtSysOrg As String = GetSysOrgName()
+        Dim strSysOrg As String = GetSysOrgName()
 
         '申請補助 廠商補助
         Dim dtAct As DataTable = GetPayDetailRpt08DT(parAcmYear, parBgtDepCode, parBDate, parEDate, parWorkDepCode, parOulYear, If(parOulCode <> Nothing, parOulCode, "04"))
@@ -379,7 +379,7 @@ Partial Public Class ReportsClass
         If dtAct.Rows.Count > 0 Then
             For i = 0 To dtAct.Rows.Count - 1
                 dr = dt.NewRow
-                dr("DataTitle") = dtSysOrg & "申請" & BaseBiz.WNumToCNum(dtAct.Rows(i)("acmYear")) & "年度就地審計之補助計畫"
+                dr("DataTitle") = strSysOrg & "申請" & BaseBiz.WNumToCNum(dtAct.Rows(i)("acmYear")) & "年度就地審計之補助計畫"
                 dr("PlanName") = dtAct.Rows(i)("工作計畫")
                 ' For subsidies, the budget is actual spending plus the reserved amount, and the
                 ' same figure is shown as the subsidy amount.
@@ -392,7 +392,7 @@ Partial Public Class ReportsClass
             Next
         Else
             dr = dt.NewRow
-            dr("DataTitle") = dtSysOrg & "申請" & BaseBiz.WNumToCNum(parAcmYear) & "年度就地審計之補助計畫"
+            dr("DataTitle") = strSysOrg & "申請" & BaseBiz.WNumToCNum(parAcmYear) & "年度就地審計之補助計畫"
             dt.Rows.Add(dr)
         End If
 
@@ -409,7 +409,7 @@ Partial Public Class ReportsClass
             For i = 0 To dtAct.Rows.Count - 1
                 dr = dt1.NewRow
                 ' The spaces push the unit label to the right edge of the title line.
-                dr("DataTitle") = dtSysOrg & "申請" & BaseBiz.WNumToCNum(dtAct.Rows(i)("acmYear")) & "年度就地審計之委託或共同辦理事項                                                                                  單位:元"
+                dr("DataTitle") = strSysOrg & "申請" & BaseBiz.WNumToCNum(dtAct.Rows(i)("acmYear")) & "年度就地審計之委託或共同辦理事項                                                                                  單位:元"
                 dr("PlanName") = dtAct.Rows(i)("工作計畫")
                 ' For commissioned items, advance payments replace reserves in the total.
                 dr("Budget") = Val(dtAct.Rows(i)("實支金額") & "") + Val(dtAct.Rows(i)("暫付金額") & "")   '實支金額+暫付金額
@@ -421,7 +421,7 @@ Partial Public Class ReportsClass
             Next
         Else
             dr = dt1.NewRow
-            dr("DataTitle") = dtSysOrg & "申請" & BaseBiz.WNumToCNum(parAcmYear) & "年度就地審計之委託或共同辦理事項                                                                                  單位:元"
+            dr("DataTitle") = strSysOrg & "申請" & BaseBiz.WNumToCNum(parAcmYear) & "年度就地審計之委託或共同辦理事項                                                                                  單位:元"
             dt1.Rows.Add(dr)
         End If
         ' Callers read the two tables by the keys "objDT" and "objDT1".
