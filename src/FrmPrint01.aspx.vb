@@ -572,12 +572,7 @@ Public Class FrmPrint01
         Dim FileName As String
         Dim ShowName As String
         Dim tmpStr As String
-        Dim ShowRptYear As Integer = -1
         Dim ShowWHERE As String
-        Dim YMReportFlag As Boolean
-        Dim YMGroupFlag As Boolean
-        Dim TempShowDetail As Boolean
-        Dim TempFileName As String
         StrRetuen = Me.CheckAllInputData
         If StrRetuen <> "OK" Then
             WebMsgFun.Show(StrRetuen)
@@ -587,10 +582,8 @@ Public Class FrmPrint01
         ' and 1 instead of a plan code.
         If Me.DDLPlan.SelectedValue = "A" Then
             ShowWHERE = " IsNull(M.acmBgtKind ,'0') ='0' "
-            ShowRptYear = 0
         ElseIf Me.DDLPlan.SelectedValue = "B" Then
             ShowWHERE = " IsNull(M.acmBgtKind ,'0') ='1' "
-            ShowRptYear = 1
         Else
             If Me.DDLPlan.SelectedValue <> "" Then
                 tmpOulYear = Me.DDLPlan.SelectedValue.Split(":")(0)
@@ -639,24 +632,15 @@ Public Class FrmPrint01
                                 False, False, False, False, Nothing, strPlanLevel, strOulLevel, 1, Nothing, Nothing, -1, -1, ShowWHERE, True, True, True, True, True, _
                                 IIf(Me.CBShowLevel.Checked, 1, 0), Nothing, 3, Val(Me.TBMaxRec.Text), False, _
                                 IIf(Me.CBMonthly.Checked, True, False), IIf(Me.CBDownLoad.Checked, True, False), "0", "-1", False, "0", "預算控制備查簿", Nothing, "0", Nothing)
-            ' Format with "0#" pads to two digits, so this gives "Report01.xls".
-            ShowName = "Report" & Format(Val(1), "0#") & ".xls"
+            ShowName = "Report01.xls"
             FileName = "DataGroupNo"
-            TempFileName = strGroupValue & "群"
-            YMReportFlag = True
-            YMGroupFlag = True
-            TempShowDetail = True
         ElseIf CDbl(strRptFlag) > 200 And CDbl(strRptFlag) < 220 Or strRptFlag = "2" Then
             ShowRpt = ReportsClass.ShowRpt02(strGroupValue, TBEDate.Text, Nothing, intDefYear, Nothing, _
                                 tmpOulYear, Nothing, Nothing, DDLBgtDep.SelectedValue, Nothing, Nothing, _
                                 tmpPlanCode, tmpOulCode, Nothing, Nothing, Nothing, Nothing, Nothing, False, False, False, False, Nothing, strPlanLevel, strOulLevel, 2, tmpStr, Nothing, _
                                 -1, -1, ShowWHERE, True, True, True, True, True, 1, Nothing, 3, Val(Me.TBMaxRec.Text), True, "0", "-1", False, Nothing, Nothing, "1")
-            ShowName = "Report" & Format(Val(2), "0#") & ".xls"
+            ShowName = "Report02.xls"
             FileName = "DataGroupNo"
-            TempFileName = strGroupValue & "群"
-            YMReportFlag = True
-            YMGroupFlag = True
-            TempShowDetail = True
         ElseIf strRptFlag = "3" Then
             ShowRpt = ReportsClass.ShowRpt03("預", TBEDate.Text, TBBDate.Text, _
                                              intDefYear, Nothing, atoi(tmpOulYear), _
@@ -668,10 +652,6 @@ Public Class FrmPrint01
                                              Nothing, Nothing, Nothing, 2, tmpStr, Nothing, -1, -1, Nothing, True, True, True, True, True, 1, Nothing, 3, 0)
 
             ShowName = "Report" & Format(Val(strRptFlag), "0#") & ".xls"
-            TempFileName = "預"
-            YMReportFlag = False
-            YMGroupFlag = False
-            TempShowDetail = True
         ElseIf strRptFlag = "4" Then
             ' Report 4 always uses the default year as the outlay year.
             tmpOulYear = intDefYear
@@ -686,10 +666,6 @@ Public Class FrmPrint01
                                              strPlanLevel, strOulLevel, 2, tmpStr, Nothing, -1, -1, Nothing, False, False, False, False, False, 1, Nothing, 3, Val(Me.TBMaxRec.Text), False, "0", 0)
             ShowName = "Report" & Format(Val(strRptFlag), "0#") & ".xls"
             FileName = "DataGroupNo"
-            TempFileName = "門工用計流群項"
-            YMReportFlag = True
-            YMGroupFlag = True
-            TempShowDetail = True
         ElseIf strRptFlag = "5" Then
             ShowWHERE = ""
             ' Report 5 replaces ShowWHERE with its own fixed outlay-code and money-kind filter.
@@ -709,12 +685,10 @@ Public Class FrmPrint01
                 WebMsgFun.Show(ex.Message) : Return
             End Try
             ShowName = "Report06.xls"
-            TempFileName = ""
         ElseIf strRptFlag = "7" Then
             ShowRpt = ReportsClass.ShowRpt071(intDefYear, Me.TBBDate.Text, Me.TBEDate.Text, Nothing, 0)
             ShowName = "Report07.xls"
             FileName = "DataNo"
-            TempFileName = ""
         ElseIf strRptFlag = "8" Then
             Dim ShowRpt08 As SortedList
             ShowRpt08 = ReportsClass.ShowRpt08(intDefYear, DDLBgtDep.SelectedValue, Me.TBBDate.Text, Me.TBEDate.Text, DDLWorkDep.SelectedValue, tmpOulYear, tmpOulCode)
@@ -772,7 +746,6 @@ Public Class FrmPrint01
             End Try
             ShowName = "Report09.xls"
             FileName = "DataNo"
-            TempFileName = ""
         End If
         ' An empty result gets one blank row, so ShowExcel always receives at least one row.
         If ShowRpt.Rows.Count = 0 Then

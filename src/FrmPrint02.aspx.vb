@@ -455,8 +455,6 @@ Public Class FrmPrint02
             dtbRpt.Columns.Add("BgtDepName")
             dtbRpt.Columns.Add("WorkDepName")
             dtbRpt.Columns.Add("AccKindName")
-            Dim dblTotalIn As Double = 0
-            Dim dblTotalOut As Double = 0
             For i = 0 To dtbRpt.Rows.Count - 1
                 dtbRpt.Rows(i)("chtDate") = strDate
                 ' Income (_I) and expenditure (_O) sides each get the full plan path, a hyphen and
@@ -470,8 +468,6 @@ Public Class FrmPrint02
                 dtbRpt.Rows(i)("BgtDepName") = IIf(DDLBgtDep.SelectedValue <> "", DDLBgtDep.SelectedItem.Text, "全部")
                 dtbRpt.Rows(i)("WorkDepName") = If(DDLWorkDep.SelectedValue <> "", DDLWorkDep.SelectedItem.Text, "全部")
                 dtbRpt.Rows(i)("AccKindName") = If(DDLAccKind.SelectedValue <> "", DDLAccKind.SelectedItem.Text, "全部")
-                dblTotalIn += Val(dtbRpt.Rows(i)("bgtMoney_I") & "")
-                dblTotalOut += Val(dtbRpt.Rows(i)("bgtMoney_O") & "")
             Next
             Finally
             Call CloseConn(tmpCn)

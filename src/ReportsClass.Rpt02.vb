@@ -60,11 +60,7 @@ Partial Public Class ReportsClass
                                      , Optional ByVal acpIsAudit As String = "1" _
                                      ) As DataTable
         Dim conn As SqlConnection = NewConn(Nothing, Nothing)
-        Dim PlanstrYear As String
-        Dim PlanstrCode1 As String
-        Dim PlanstrCode2 As String
-        Dim PlanstrCode3 As String
-        Dim PlanstrCode4 As String
+        Dim PlanName As String
         Dim BizName As String
         Dim BudgetName As String
         Dim BudgetName2 As String
@@ -150,28 +146,19 @@ Partial Public Class ReportsClass
             ' Like test matches every plan whose code is a prefix of plnPlanCode, so the chosen
             ' plan and its parents are listed. For "0102" that is plans "01" and "0102".
             PlanDT = GetPlanDT("", acvOutlayYear,,, "2",,, False, " and '" & plnPlanCode.Replace("'", "''") & "' Like A.plnPlanCode + '%' ",, Nothing)
-            PlanstrYear = ""
+            PlanName = ""
             For i = 0 To PlanDT.Rows.Count - 1
                 ' PlanName shows every matched name, one per line, in the order GetPlanDT returns
                 ' them.
-                PlanstrYear = PlanstrYear & PlanDT.Rows(i).Item("plnPlanName") & vbLf
-                If i = 0 Then
-                    PlanstrCode1 = PlanDT.Rows(i).Item("plnPlanName")
-                ElseIf i = 1 Then
-                    PlanstrCode2 = PlanDT.Rows(i).Item("plnPlanName")
-                ElseIf i = 2 Then
-                    PlanstrCode3 = PlanDT.Rows(i).Item("plnPlanName")
-                ElseIf i = 3 Then
-                    PlanstrCode4 = PlanDT.Rows(i).Item("plnPlanName")
-                End If
+                PlanName = PlanName & PlanDT.Rows(i).Item("plnPlanName") & vbLf
             Next
         Else
-            PlanstrYear = "全部"
+            PlanName = "全部"
         End If
         ' With parDownLoadFlag False, 應付費用 is never filled and stays as loaded.
         If parDownLoadFlag Then
             For i = 0 To MyTable.Rows.Count - 1
-                MyTable.Rows(i).Item("PlanName") = PlanstrYear
+                MyTable.Rows(i).Item("PlanName") = PlanName
                 MyTable.Rows(i).Item("OulName") = OulName
                 MyTable.Rows(i).Item("BgtSource") = BudgetName
                 MyTable.Rows(i).Item("AccKind") = AccKind
@@ -267,7 +254,7 @@ Partial Public Class ReportsClass
             Next
         Else
             For i = 0 To MyTable.Rows.Count - 1
-                MyTable.Rows(i).Item("PlanName") = PlanstrYear
+                MyTable.Rows(i).Item("PlanName") = PlanName
                 MyTable.Rows(i).Item("OulName") = OulName
                 MyTable.Rows(i).Item("BgtSource") = BudgetName
                 MyTable.Rows(i).Item("AccKind") = AccKind

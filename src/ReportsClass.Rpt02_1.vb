@@ -73,10 +73,6 @@ Optional ByVal SDateStr As String = Nothing, _
         MyDT1.Columns.Add("MyPayBackMoney")
         Dim OulStr As String
         Dim PlanStr As String
-        Dim Plan1Str As String
-        Dim Plan2Str As String
-        Dim Plan3Str As String
-        Dim Plan4Str As String
         Dim BudgetStr As String
         Dim DepStr As String
         Dim BizStr As String
@@ -120,17 +116,6 @@ Optional ByVal SDateStr As String = Nothing, _
             For I = 0 To MYDT2.Rows.Count - 1
                 ' Names are joined with line feeds, which leaves a trailing line feed.
                 PlanStr = PlanStr & (MYDT2.Rows(I).Item("plnPlanName") & vbLf)
-                Select Case I
-                    Case 0
-                        Plan1Str = MYDT2.Rows(I).Item("plnPlanName")
-                    Case 1
-                        Plan2Str = MYDT2.Rows(I).Item("plnPlanName")
-                    Case 2
-                        Plan3Str = MYDT2.Rows(I).Item("plnPlanName")
-                    Case 3
-                        Plan4Str = MYDT2.Rows(I).Item("plnPlanName")
-                End Select
-
             Next
         Else
             PlanStr = "全部"

@@ -330,7 +330,6 @@ Partial Public Class ReportsClass
             For i = 0 To RptDT1.Rows.Count - 1
                 OnlyRunCheck(RunFlag, "_OnlyRunCheck_")
                 Dim wFilter As String = ""
-                Dim IsACT_Visa As Boolean = False
 
                 GroupRow = RptDT1.Rows(i)
                 ' wFilter becomes a DataView RowFilter of the form " acvOutlayYear = 112 And
@@ -783,7 +782,6 @@ Partial Public Class ReportsClass
                                         ReportReNo = ReportFun.GetSumAdjustMoney(EDateStr, Nothing, rs(jj)("acmYear"), rs(jj)("acmNo"), rs(jj)("acvNo"), Val(rs(jj)("acmNo1") & ""), Val(rs(jj)("acvNo1") & ""), Val(rs(jj)("acmNo2") & ""), Val(rs(jj)("acvNo2") & ""), , , , , , True)
                                     End If
                                     NowTotalMoney = Val(Replace(ReportReNo, ",", ""))
-                                    IsACT_Visa = True
                                     ' For example, a commitment of 100,000 with 5,000 of
                                     ' adjustments gives 95,000.
                                     NowTotalMoney = Val(rs(jj)("動支金額") & "") - NowTotalMoney

@@ -67,7 +67,7 @@ Partial Public Class ReportsClass
                                         , Optional ByVal parReloadFlag As Boolean = False _
                                         ) As DataTable
         OnlyRunCheck()
-        Dim i, j, pcnt, SMonth, EMonth, DataGroupNo As Integer
+        Dim i, j, SMonth, EMonth, DataGroupNo As Integer
         Dim PayBookDT As DataTable
         Dim V2Str As String
         Dim DataRow As DataRow
@@ -372,17 +372,14 @@ Partial Public Class ReportsClass
                 If acvOutlayYear1 & "" = "" Then acvOutlayYear1 = acvOutlayYear
             End If
 
-            pcnt = PayGroupDT.Rows.Count - 1
             Dim tmpFilter As String
             Dim tmpFilter1 As String
-            Dim chkMark As Boolean
 
             ' Each group row becomes a RowFilter over PayBookDT. Every term ends in " And " so
             ' that the month term added last can close the expression.
             For i = 0 To PayGroupDT.Rows.Count - 1
                 OnlyRunCheck()
                 tmpFilter = ""
-                chkMark = False
                 DataRow = PayGroupDT.Rows(i)
 
                 Dim PKey As Integer
@@ -683,7 +680,6 @@ Partial Public Class ReportsClass
 
                                         totFenBeiNum = Val(Replace(payMoney, ",", ""))
 
-                                        chkMark = True
                                         ' The remaining commitment is 動支金額 minus the adjusted sum.
                                         ' For example, 50000 - 5000 = 45000.
                                         totFenBeiNum = Val(PayBookDT.DefaultView(j)("動支金額") & "") - totFenBeiNum

@@ -403,7 +403,6 @@ Partial Public Class ReportsClass
             For rr = 0 To tbOrder.Rows.Count - 1
                 ToolsFun.WebScriptFun.OnlyRunCheck(rStr, "_OnlyRunCheck_", False)
                 Dim Filter1 As String = ""
-                Dim NoPassFlag As Boolean = False
                 Dim dr1 As DataRow = tbOrder.Rows(rr)   '一筆
 
                 Dim Sum0 As Double
@@ -768,7 +767,6 @@ Partial Public Class ReportsClass
                                         ' the draw amount minus adjustments, so a draw of 1000
                                         ' with adjustments "200" gives 800.
                                         SumRes = Val(Replace(tmpstr, ",", ""))
-                                        NoPassFlag = True
                                         SumRes = Val(.Item(jj)("動支金額") & "") - SumRes
                                         If idx >= 0 AndAlso idx <= DataDT1.Rows.Count - 1 Then
                                             ' If the voucher's first row still shows a zero draw,
