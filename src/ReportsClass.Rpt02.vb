@@ -166,7 +166,7 @@ Partial Public Class ReportsClass
                 MyTable.Rows(i).Item("BizName") = BizName
                 ' 預算金額 arrives as one ";"-joined string of at least three parts. Part 0 is kept as
                 ' the base amount, part 1 goes to 預備金或追加減預算金額 and part 2 goes to 流入流出金額. Every
-                ' read of parts 1 and 2 must come before 176 overwrites the column with part 0.
+                ' read of parts 1 and 2 must come before the line that overwrites the column with part 0.
                 ' After that the split has a single part and index 1 throws.
                 MyTable.Rows(i).Item("AdjustBudget") = Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(1)), "#,##0;(#,##0);-") & vbLf & Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(2)), "#,##0;(#,##0);-")
                 MyTable.Rows(i).Item("預備金或追加減預算金額") = MyTable.Rows(i).Item("預算金額").split(";")(1)
@@ -260,7 +260,7 @@ Partial Public Class ReportsClass
                 MyTable.Rows(i).Item("AccKind") = AccKind
                 MyTable.Rows(i).Item("BgtDep") = BudgetName2
                 MyTable.Rows(i).Item("BizName") = BizName
-                ' The same order applies here: parts 1 and 2 are read before 241 replaces 預算金額
+                ' The same order applies here: parts 1 and 2 are read before 預算金額 is replaced
                 ' with part 0.
                 MyTable.Rows(i).Item("AdjustBudget") = Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(1)), "#,##0;(#,##0);-") & vbLf & Format(Val(MyTable.Rows(i).Item("預算金額").split(";")(2)), "#,##0;(#,##0);-")
                 MyTable.Rows(i).Item("預備金或追加減預算金額") = MyTable.Rows(i).Item("預算金額").split(";")(1)

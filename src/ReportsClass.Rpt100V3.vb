@@ -648,8 +648,8 @@ Partial Public Class ReportsClass
                                 '同動支編號
                                 If layer < 0 Then
                                     ' Records the index of the last row added, which is this
-                                    ' commitment's head row. The back-fill at 624 and the row
-                                    ' removal at 813 use it. It is reset to -1 whenever a new
+                                    ' commitment's head row. The back-fill of 動支金額 and the
+                                    ' removal of rows before the period use it. It is reset to -1 whenever a new
                                     ' commitment starts.
                                     layer = DataDT.Rows.Count - 1
                                 End If
@@ -941,7 +941,7 @@ Partial Public Class ReportsClass
                                                     '將期初以前之資料刪除
                                                     For varI As Integer = DataDT.Rows.Count - 1 To layer Step -1
                                                         ' The first line of 實支日期 holds the date; the second
-                                                        ' line holds the returned amount written at 566.
+                                                        ' line holds the returned amount written with the detail row.
                                                         SDateStr1_ = DataDT.Rows(varI)("實支日期").ToString.Split(vbLf)(0)
                                                         If SDateStr1_ <> "" Then
                                                             SDateStr1_ = StrToDate(SDateStr1_, 0)
