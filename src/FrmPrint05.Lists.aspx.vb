@@ -24,7 +24,7 @@ Partial Public Class FrmPrint05
                 Dim strAsOfDate As String
                 Dim ss() As String
                 If DDLPlan.SelectedValue <> "" Then
-                    ss = (DDLPlan.SelectedValue.Split(":"c))
+                    ss = DDLPlan.SelectedValue.Split(":"c)
                     ' A plan value needs exactly one colon, as "version:name". Any other shape
                     ' falls back to version 0 and an empty name.
                     If UBound(ss) = 1 Then
@@ -50,7 +50,7 @@ Partial Public Class FrmPrint05
                 Dim strAsOfDate As String
                 If DDLPlan.SelectedValue <> "" Then
                     Dim ss() As String
-                    ss = (DDLPlan.SelectedValue.Split(":"c))
+                    ss = DDLPlan.SelectedValue.Split(":"c)
                     If UBound(ss) = 1 Then
                         CodeVer = CInt(Val(ss(0)))
                         AcmName = ss(1)

@@ -117,26 +117,26 @@ Partial Public Class FrmPrint05
         Select Case DDLVisa.SelectedValue
             Case "0"
                 If strPayment <> "" Then
-                    strPayment += (", ")
+                    strPayment += ", "
                 End If
-                strPayment += ("10,11")
+                strPayment += "10,11"
             Case "1"
                 If strPayment <> "" Then
-                    strPayment += (", ")
+                    strPayment += ", "
                 End If
-                strPayment += ("1")
+                strPayment += "1"
         End Select
         Select Case DDLPay.SelectedValue
             Case "0"
                 If strPayment <> "" Then
-                    strPayment += (", ")
+                    strPayment += ", "
                 End If
-                strPayment += ("60,70")
+                strPayment += "60,70"
             Case "1"
                 If strPayment <> "" Then
-                    strPayment += (", ")
+                    strPayment += ", "
                 End If
-                strPayment += ("6,7")
+                strPayment += "6,7"
         End Select
 
 

@@ -364,9 +364,9 @@ Partial Public Class FrmPrint05
 
                         ' AllID joins the raw key parts with ":" and null parts become empty.
                         ' Example: acmNo 15, acvNo 2 and the rest null give "15:2:::".
-                        Dim structAllID As String = (mView(DataNo)("acmNo") & ":" & mView(DataNo)("acvNo") & ":" & _
+                        Dim structAllID As String = mView(DataNo)("acmNo") & ":" & mView(DataNo)("acvNo") & ":" & _
                                                      mView(DataNo)("acmNo1") & ":" & mView(DataNo)("acvNo1") & ":" & _
-                                                     mView(DataNo)("acmNo2"))
+                                                     mView(DataNo)("acmNo2")
 
                         myDesigneDR("AllID") = structAllID
                         myDesigneDR("DataGroupNo") = Format(DataID, "00#")
