@@ -368,9 +368,9 @@ Public Class FrmPrint01
         Dim tmpPlan As DataTable
         Dim i As Integer
         If strModFlag = "2" Then
-            tmpPlan = GetDBTable(GetLastPlanCodeSQL(0, , , , , , , , , , 2, , ":"), Nothing, Nothing, Nothing, -1)
+            tmpPlan = GetDBTable(GetLastPlanCodeSQL(0, , , , , , , , , , 2, , ":"))
         Else
-            tmpPlan = GetDBTable(GetLastPlanCodeSQL(0, Me.DDLBgtDep.SelectedValue, , , , , , , , , 2, , ":"), Nothing, Nothing, Nothing, -1)
+            tmpPlan = GetDBTable(GetLastPlanCodeSQL(0, Me.DDLBgtDep.SelectedValue, , , , , , , , , 2, , ":"))
         End If
         For i = 0 To tmpPlan.Rows.Count - 1
             WebDDListFun.AddItem(Me.DDLPlan.Items, tmpPlan.Rows(i)(0), tmpPlan.Rows(i)(1), -1)
@@ -537,7 +537,7 @@ Public Class FrmPrint01
                     ' The DDLBiz value has the form "year:code". Its year goes in as a number and
                     ' its code as a quoted literal.
                     Dim tmpSQL As String = " Select Distinct dpzDepCode From codCtrlDepBiz Where codCodeVer =" & Val(Me.DDLBiz.SelectedValue.Split(":")(0)) & " And dpzBizCode ='" & Replace(Me.DDLBiz.SelectedValue.Split(":")(1), "'", "''") & "' And dpzDepCode ='" & Replace(strDefDepNo, "'", "''") & "' "
-                    Dim strDepCode As String = GetDBVal(tmpSQL, Nothing, Nothing, Nothing, -1)
+                    Dim strDepCode As String = GetDBVal(tmpSQL)
                     If (strDepCode & "") = "" Then
                         Return "因為經費單位、執行單位皆位選取，因此控帳業務別，選擇本組室的業務。"
                     End If
@@ -926,7 +926,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("acvBgtSourceCode") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acvBgtSourceCode = " & PayBook.Rows(k)("acvBgtSourceCode")
-                                strMyBgtSourceName = GetDBVal(DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, PayBook.Rows(k)("acvBgtSourceCode"), Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBgtSourceName = GetDBVal(DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, PayBook.Rows(k)("acvBgtSourceCode"), Nothing, 1, Nothing, Nothing, Nothing, 1))
                                 strMyBgtSource = PayBook.Rows(k)("acvBgtSourceCode")
                             Else
                                 strMyBgtSourceName = "全部"
@@ -936,7 +936,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("acvAccKind") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acvAccKind = " & PayBook.Rows(k)("acvAccKind")
-                                strMyAccKindName = GetDBVal(DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", PayBook.Rows(k)("acvAccKind"), Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyAccKindName = GetDBVal(DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", PayBook.Rows(k)("acvAccKind"), Nothing, Nothing, Nothing, 1))
                                 strMyAccKind = PayBook.Rows(k)("acvAccKind")
                             Else
                                 strMyAccKindName = "全部"
@@ -946,7 +946,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("acmWorkUnitNo") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acmWorkUnitNo = " & PayBook.Rows(k)("acmWorkUnitNo")
-                                strMyWorkDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyWorkDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 strMyWorkUnitNo = PayBook.Rows(k)("acmWorkUnitNo")
                             Else
                                 strMyWorkDepName = "全部"
@@ -957,9 +957,9 @@ Public Class FrmPrint01
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & PayBook.Rows(k)("acmBgtUnitNo")
                                 If PayBook.Rows(k)("acmBgtUnitNo") & "" = "" Then
-                                    strMyBgtDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 Else
-                                    strMyBgtDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmBgtUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = GetDBVal(DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", PayBook.Rows(k)("acmBgtUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 End If
                                 strMyBgtUnitNo = PayBook.Rows(k)("acmBgtUnitNo")
                             Else
@@ -970,7 +970,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("acvBizCode") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acvBizCode = " & PayBook.Rows(k)("acvBizCode")
-                                strMyBizName = GetDBVal(DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", PayBook.Rows(k)("acvOutlayYear"), PayBook.Rows(k)("acvBizCode"), Nothing, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBizName = GetDBVal(DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", PayBook.Rows(k)("acvOutlayYear"), PayBook.Rows(k)("acvBizCode"), Nothing, Nothing, Nothing, Nothing, 1))
                                 strMyBizCode = PayBook.Rows(k)("acvBizCode")
                             Else
                                 strMyBizName = "全部"
@@ -1007,7 +1007,7 @@ Public Class FrmPrint01
                             If PayBook.Rows(k)("oulOutlayCode") & "" <> "" Then
                                 If tmpstr <> "" Then tmpstr += " And "
                                 tmpstr += " acvOutlayCode Like '" & PayBook.Rows(k)("oulOutlayCode") & "%'"
-                                strMyOulName = GetDBVal(DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", PayBook.Rows(k)("acvOutlayYear"), PayBook.Rows(k)("oulOutlayCode"), Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode"), Nothing, Nothing, Nothing, -1)
+                                strMyOulName = GetDBVal(DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", PayBook.Rows(k)("acvOutlayYear"), PayBook.Rows(k)("oulOutlayCode"), Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode"))
                                 strMyOulCode = PayBook.Rows(k)("oulOutlayCode")
                             Else
                                 strMyOulName = "全部"

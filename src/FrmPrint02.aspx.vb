@@ -393,7 +393,7 @@ Public Class FrmPrint02
                 If DDLBiz.SelectedValue <> "" Then
                     Dim strCmd As String = " Select Distinct dpzDepCode From codCtrlDepBiz Where codCodeVer =" & Val(DDLBiz.SelectedValue.Split(":"c)(0)) & " And dpzBizCode ='" & Replace(DDLBiz.SelectedValue.Split(":"c)(1), "'", "''") & "' And dpzDepCode ='" & Replace(strDefDepNo, "'", "''") & "' "
                     Dim strRtn As String
-                    strRtn = GetDbVal(strCmd, , Nothing, Nothing)
+                    strRtn = GetDbVal(strCmd)
                     If strRtn & "" = "" Then Return "因為經費單位、執行單位皆未選取，因此控帳業務別，選擇本組室的業務。"
                 Else
                     Return "經費單位、執行單位、控帳業務別，其中一項必須選擇本組室。"

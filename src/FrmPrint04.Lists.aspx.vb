@@ -113,9 +113,9 @@ Partial Public Class FrmPrint04
         Dim ii As Integer
         Dim msgStr As String = " A.oulOutlayCode as Code,A.oulOutlayCode +' '+'(以前年度)'+  A.oulOutlayName  As Name "
         If strModFlag = "2" Then
-            dtbYear = MsDbFun.GetDbTable(GetLastOulCodeSQL(0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, Nothing, msgStr, Nothing, 2, False, ":"), Nothing, Nothing, Nothing, -1)
+            dtbYear = MsDbFun.GetDbTable(GetLastOulCodeSQL(0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, Nothing, msgStr, Nothing, 2, False, ":"))
         Else
-            dtbYear = MsDbFun.GetDbTable(GetLastOulCodeSQL(0, DDLBgtDep.SelectedValue, Nothing, Nothing, Nothing, Nothing, 0, Nothing, msgStr, Nothing, 2, False, ":"), Nothing, Nothing, Nothing, -1)
+            dtbYear = MsDbFun.GetDbTable(GetLastOulCodeSQL(0, DDLBgtDep.SelectedValue, Nothing, Nothing, Nothing, Nothing, 0, Nothing, msgStr, Nothing, 2, False, ":"))
         End If
         ' The placeholder is added only when the list is empty, so a filled list gets no second
         ' one.
@@ -160,7 +160,7 @@ Partial Public Class FrmPrint04
                     Dim strSQL As String = " Select Distinct dpzDepCode From codCtrlDepBiz Where " & _
                                            "codCodeVer =" & CInt(Val(DDLBiz.SelectedValue.Split(":"c)(0))) & " And dpzBizCode ='" & _
                                            Replace(DDLBiz.SelectedValue.Split(":"c)(1), "'", "''") & "' And dpzDepCode ='" & Replace(strDefDepNo, "'", "''") & "' "
-                    Dim strDepCode As String = MsDbFun.GetDbVal(strSQL, Nothing, Nothing, Nothing, -1)
+                    Dim strDepCode As String = MsDbFun.GetDbVal(strSQL)
                     ' A null result counts the same as no match.
                     If If(strDepCode, "") = "" Then
                         Return "因為經費單位、執行單位皆未選取，因此控帳業務別，選擇本組室的業務。"

@@ -482,11 +482,11 @@ Partial Class FrmPrint04
         If strModFlag = "2" Then
             mySql = GetLastPlanCodeSQL(0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, _
                                           Nothing, Nothing, Nothing, 2, False, ":")
-            mydt = ToolsFun.MsDbFun.GetDbTable(mySql, Nothing, Nothing, Nothing, -1)
+            mydt = ToolsFun.MsDbFun.GetDbTable(mySql)
         Else
             mySql = GetLastPlanCodeSQL(0, DDLBgtDep.SelectedValue, Nothing, Nothing, Nothing, Nothing, 0, _
                                            Nothing, Nothing, Nothing, 2, False, ":")
-            mydt = ToolsFun.MsDbFun.GetDbTable(mySql, Nothing, Nothing, Nothing, -1)
+            mydt = ToolsFun.MsDbFun.GetDbTable(mySql)
         End If
         For i = 0 To mydt.Rows.Count - 1
             ' Column 0 of each row is the value and column 1 is the display text. The value is

@@ -168,7 +168,7 @@ Partial Public Class FrmPrint04
                             If mydt.Rows(k)("acvBgtSourceCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvBgtSourceCode = " & mydt.Rows(k)("acvBgtSourceCode")
-                                strMyBgtSourceName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", Nothing, mydt.Rows(k)("acvBgtSourceCode"), Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBgtSourceName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", Nothing, mydt.Rows(k)("acvBgtSourceCode"), Nothing, 1, Nothing, Nothing, Nothing, 1))
                                 strMyBgtSource = mydt.Rows(k)("acvBgtSourceCode")
                             Else
                                 ' "全部" marks a dimension that is not split out for this group.
@@ -179,7 +179,7 @@ Partial Public Class FrmPrint04
                             If mydt.Rows(k)("acvAccKind") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvAccKind = " & mydt.Rows(k)("acvAccKind")
-                                strMyAccKindName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", mydt.Rows(k)("acvAccKind"), Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyAccKindName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", mydt.Rows(k)("acvAccKind"), Nothing, Nothing, Nothing, 1))
                                 strMyAccKind = mydt.Rows(k)("acvAccKind")
                             Else
                                 strMyAccKindName = "全部" : strMyAccKind = ""
@@ -188,7 +188,7 @@ Partial Public Class FrmPrint04
                             If mydt.Rows(k)("acmWorkUnitNo") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acmWorkUnitNo = " & mydt.Rows(k)("acmWorkUnitNo")
-                                strMyWorkDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyWorkDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 strMyWorkUnitNo = mydt.Rows(k)("acmWorkUnitNo")
                             Else
                                 strMyWorkDepName = "全部" : strMyWorkUnitNo = ""
@@ -201,9 +201,9 @@ Partial Public Class FrmPrint04
                                 ' unit instead.
                                 tmpCaleSQL = tmpCaleSQL & " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & mydt.Rows(k)("acmBgtUnitNo")
                                 If mydt.Rows(k)("acmBgtUnitNo") & "" = "" Then
-                                    strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmWorkUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 Else
-                                    strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmBgtUnitNo"), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", mydt.Rows(k)("acmBgtUnitNo"), Nothing, Nothing, 0, False, Nothing, 1))
                                 End If
                                 strMyBgtUnitNo = mydt.Rows(k)("acmBgtUnitNo")
                             Else
@@ -213,7 +213,7 @@ Partial Public Class FrmPrint04
                             If mydt.Rows(k)("acvBizCode") & "" <> "" Then
                                 If tmpCaleSQL <> "" Then tmpCaleSQL = tmpCaleSQL & " And "
                                 tmpCaleSQL = tmpCaleSQL & " acvBizCode = " & mydt.Rows(k)("acvBizCode")
-                                strMyBizName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBizNameSql(" Select BizName ", mydt.Rows(k)("acvOutlayYear"), mydt.Rows(k)("acvBizCode"), Nothing, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBizName = ToolsFun.MsDbFun.GetDbVal(BasicData.GetBizNameSql(" Select BizName ", mydt.Rows(k)("acvOutlayYear"), mydt.Rows(k)("acvBizCode"), Nothing, Nothing, Nothing, Nothing, 1))
                                 strMyBizCode = mydt.Rows(k)("acvBizCode")
                                 strMyYear = mydt.Rows(k)("acvOutlayYear")
                             Else

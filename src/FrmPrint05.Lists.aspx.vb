@@ -80,10 +80,10 @@ Partial Public Class FrmPrint05
         ' Mode "2" passes no funding unit, so items of all units are read.
         If strModFlag = "2" Then '當模式為3 只取疑似錯誤的資料
             StrSql = GetLastOulCodeSQL(0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, Nothing, StrField, Nothing, 2, False, ":")
-            DTab = MsDbFun.GetDbTable(StrSql, Nothing, Nothing, Nothing, -1)
+            DTab = MsDbFun.GetDbTable(StrSql)
         Else '列印經費單位預算設定資料表
             StrSql = GetLastOulCodeSQL(0, DDLBgtDep.SelectedValue, Nothing, Nothing, Nothing, Nothing, 0, Nothing, StrField, Nothing, 2, False, ":")
-            DTab = MsDbFun.GetDbTable(StrSql, Nothing, Nothing, Nothing, -1)
+            DTab = MsDbFun.GetDbTable(StrSql)
         End If
         ' The placeholder is added only when the list is empty. In case "B" the list has just been
         ' cleared, so the placeholder is added here. Otherwise earlier-year items follow the items
@@ -127,7 +127,7 @@ Partial Public Class FrmPrint05
                          " Where codCodeVer =" & Val(DDLBiz.SelectedValue.Split(":"c)(0)) & _
                          " And dpzBizCode ='" & Replace(DDLBiz.SelectedValue.Split(":"c)(1), "'", "''") & "'" & _
                          " And dpzDepCode ='" & Replace(strDefDepNo & "", "'", "''") & "' "
-                strDepNos = CStr(MsDbFun.GetDbVal(StrSql, Nothing, Nothing, Nothing, -1))
+                strDepNos = CStr(MsDbFun.GetDbVal(StrSql))
                 If (strDepNos & "") = "" Then
                     Return "因為經費單位、執行單位皆未選取，因此控帳業務別，選擇本組室的業務。"
                 End If

@@ -188,7 +188,7 @@ Partial Public Class FrmPrint05
                                     strWordNo &= " And "
                                 End If
                                 strWordNo &= " acvBgtSourceCode = " & myCheckDT.Rows(RowCnt)("acvBgtSourceCode")
-                                strMyBgtSourceName = MsDbFun.GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", Nothing, CStr(myCheckDT.Rows(RowCnt)("acvBgtSourceCode")), Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBgtSourceName = MsDbFun.GetDbVal(BasicData.GetBgtSourceSql(" Select orgName ", Nothing, CStr(myCheckDT.Rows(RowCnt)("acvBgtSourceCode")), Nothing, 1, Nothing, Nothing, Nothing, 1))
                                 strMyBgtSource = CStr(myCheckDT.Rows(RowCnt)("acvBgtSourceCode"))
                             Else
                                 strMyBgtSourceName = "全部"
@@ -200,7 +200,7 @@ Partial Public Class FrmPrint05
                                     strWordNo &= " And "
                                 End If
                                 strWordNo &= " acvAccKind = " & myCheckDT.Rows(RowCnt)("acvAccKind")
-                                strMyAccKindName = MsDbFun.GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", CStr(myCheckDT.Rows(RowCnt)("acvAccKind")), Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyAccKindName = MsDbFun.GetDbVal(BasicData.GetAccKindSql(" Select accKindName ", CStr(myCheckDT.Rows(RowCnt)("acvAccKind")), Nothing, Nothing, Nothing, 1))
                                 strMyAccKind = CStr(myCheckDT.Rows(RowCnt)("acvAccKind"))
                             Else
                                 strMyAccKindName = "全部"
@@ -212,7 +212,7 @@ Partial Public Class FrmPrint05
                                     strWordNo &= " And "
                                 End If
                                 strWordNo &= " acmWorkUnitNo = " & myCheckDT.Rows(RowCnt)("acmWorkUnitNo")
-                                strMyWorkDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyWorkDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, 1))
                                 strMyWorkUnitNo = CStr(myCheckDT.Rows(RowCnt)("acmWorkUnitNo"))
                             Else
                                 strMyWorkDepName = "全部"
@@ -227,9 +227,9 @@ Partial Public Class FrmPrint05
                                 ' instead.
                                 strWordNo &= " IsNull(acmBgtUnitNo, acmWorkUnitNo) = " & myCheckDT.Rows(RowCnt)("acmBgtUnitNo")
                                 If myCheckDT.Rows(RowCnt)("acmBgtUnitNo") & "" = "" Then
-                                    strMyBgtDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, 1))
                                 Else
-                                    strMyBgtDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmBgtUnitNo")), Nothing, Nothing, 0, False, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                    strMyBgtDepName = MsDbFun.GetDbVal(BasicData.GetDepSql(" Select dptName ", CStr(myCheckDT.Rows(RowCnt)("acmBgtUnitNo")), Nothing, Nothing, 0, False, Nothing, 1))
                                 End If
                                 strMyBgtUnitNo = CStr(myCheckDT.Rows(RowCnt)("acmBgtUnitNo"))
                             Else
@@ -244,7 +244,7 @@ Partial Public Class FrmPrint05
                                 strWordNo &= " acvBizCode = " & myCheckDT.Rows(RowCnt)("acvBizCode")
                                 ' The name is looked up with the group's outlay year as well as
                                 ' the code.
-                                strMyBizName = MsDbFun.GetDbVal(BasicData.GetBizNameSql(" Select BizName ", CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear")), CStr(myCheckDT.Rows(RowCnt)("acvBizCode")), Nothing, Nothing, Nothing, Nothing, 1), Nothing, Nothing, Nothing, -1)
+                                strMyBizName = MsDbFun.GetDbVal(BasicData.GetBizNameSql(" Select BizName ", CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear")), CStr(myCheckDT.Rows(RowCnt)("acvBizCode")), Nothing, Nothing, Nothing, Nothing, 1))
                                 strMyBizCode = CStr(myCheckDT.Rows(RowCnt)("acvBizCode"))
                                 strMyYear = CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear"))
                             Else
@@ -301,7 +301,7 @@ Partial Public Class FrmPrint05
                                     strWordNo &= " And "
                                 End If
                                 strWordNo &= " acvOutlayCode Like '" & myCheckDT.Rows(RowCnt)("oulOutlayCode") & "%'"
-                                strMyOulName = MsDbFun.GetDbVal(BasicData.GetOutlaySql(" select oulOutlayName ", CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear")), CStr(myCheckDT.Rows(RowCnt)("oulOutlayCode")), Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode"), Nothing, Nothing, Nothing, -1)
+                                strMyOulName = MsDbFun.GetDbVal(BasicData.GetOutlaySql(" select oulOutlayName ", CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear")), CStr(myCheckDT.Rows(RowCnt)("oulOutlayCode")), Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode"))
                                 strMyOulCode = CStr(myCheckDT.Rows(RowCnt)("oulOutlayCode"))
                                 strMyYear = CStr(myCheckDT.Rows(RowCnt)("acvOutlayYear"))
                             Else

@@ -222,7 +222,7 @@ Partial Public Class ReportsClass
         pSQL += " ORDER BY acmBgtUnitNo,acvOutlayYear,CP.plnPlanCode,acvAccKind,acvBizCode,oulOutlayCode) EV "
         ' Empty plan or outlay codes sort after all real codes.
         pSQL += " ORDER BY acmBgtUnitNo,acvOutlayYear,(CASE WHEN plnPlanCode='' THEN 'zzzzzz' ELSE plnPlanCode END),acvAccKind,acvBizCode,(CASE WHEN oulOutlayCode='' THEN 'zzzzzz' ELSE oulOutlayCode END)"
-        Return MsDbFun.GetDbTable(pSQL, Nothing, Nothing, Nothing, -1)
+        Return MsDbFun.GetDbTable(pSQL)
     End Function
 
 End Class

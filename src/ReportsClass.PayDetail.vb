@@ -359,7 +359,7 @@ Partial Public Class ReportsClass
         Dim selectDt As DataTable
 
         selectSqlSt = " Select * From  actVisa Where acmYear=" & parAcmYear & " And acmNo= " & parAcmNo & " And acvPlanCode ='" & Replace(parPlanCode, "'", "''") & "' And acvOutlayCode ='" & Replace(parOulCode, "'", "''") & "' And acvOutlayYear =" & parOulYear & ""
-        selectDt = MsDbFun.GetDbTable(selectSqlSt, Nothing)
+        selectDt = MsDbFun.GetDbTable(selectSqlSt)
 
 
         '先查第1層

@@ -80,28 +80,28 @@ Optional ByVal SDateStr As String = Nothing, _
 
         ' A String compared with Nothing counts as "", so an empty filter also falls to "全部".
         If oulOutlayCode <> Nothing Then
-            OulStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetOutlaySql("Select oulOutlayName ", acvOutlayYear, oulOutlayCode, Nothing, 1, Nothing, Nothing, 1, "codOutlayCode"), Nothing, conn, Nothing, -1)
+            OulStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetOutlaySql("Select oulOutlayName ", acvOutlayYear, oulOutlayCode, Nothing, 1, Nothing, Nothing, 1, "codOutlayCode"), Nothing, conn)
         Else
             OulStr = "全部"
         End If
         If acvBgtSourceCode <> Nothing Then
-            BudgetStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select A.OrgName ", Nothing, acvBgtSourceCode, Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, conn, Nothing, -1)
+            BudgetStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select A.OrgName ", Nothing, acvBgtSourceCode, Nothing, 1, Nothing, Nothing, Nothing, 1), Nothing, conn)
         Else
             BudgetStr = "全部"
         End If
 
         If acvAccKind <> Nothing Then
-            AccKindStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetAccKindSql(" Select A.accKindName ", acvAccKind, Nothing, Nothing, Nothing, 1), Nothing, conn, Nothing, -1)
+            AccKindStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetAccKindSql(" Select A.accKindName ", acvAccKind, Nothing, Nothing, Nothing, 1), Nothing, conn)
         Else
             AccKindStr = "全部"
         End If
         If acmBgtUnitNo <> Nothing Then
-            DepStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetDepSql("Select dptName ", acmBgtUnitNo, Nothing, Nothing, 0, False, Nothing, 1), Nothing, conn, Nothing, -1)
+            DepStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetDepSql("Select dptName ", acmBgtUnitNo, Nothing, Nothing, 0, False, Nothing, 1), Nothing, conn)
         Else
             DepStr = "全部"
         End If
         If acvBizCode <> Nothing Then
-            BizStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBizNameSql("Select bizName ", acvOutlayYear, acvBizCode, Nothing, Nothing, Nothing, Nothing, 1), Nothing, conn, Nothing, -1)
+            BizStr = MsDbFun.GetDbVal(DB.BasicData.DAT.BasicData.GetBizNameSql("Select bizName ", acvOutlayYear, acvBizCode, Nothing, Nothing, Nothing, Nothing, 1), Nothing, conn)
 
         Else
             BizStr = "全部"

@@ -55,7 +55,7 @@ Partial Public Class ReportsClass
             Dim Trans As SqlClient.SqlTransaction = Nothing
             ' The select-into and the grouped read must both run on Conn before it closes. The
             ' temp table is dropped once its creating session ends.
-            MsDbFun.GetDbVal(MyTmp, Params, Conn, Trans, -1)
+            MsDbFun.GetDbVal(MyTmp, Params, Conn, Trans)
             MyTmp = " Select   "
             MyTmp = MyTmp & "  Max(簽證日期) AS 簽證日期, Max(結轉) As 結轉 ,  Max(承辦人) As 承辦人, Max( 摘要) As 摘要  , Max( 動支編號) As  動支編號, Max( 簽證金額 ) As 簽證金額, Max( 調整數) As 調整數, Max( 決標日期) As 決標日期  , Sum( 標餘款) As 標餘款, Max( 決標金額) As 決標金額, Max( 廠商) As 廠商, Max( 動支金額 ) As 動支金額  , Max(暫付日期)  AS 暫付日期,Sum(暫付金額) AS 暫付金額,Max  (轉正數) AS 轉正數, Max( 實支日期) AS 實支日期  , Sum(繳回款) AS 繳回款, Sum(實支金額 ) AS 實支金額 , Max(繳回號)  AS 繳回號, max(動支餘額) AS 動支餘額  , Max( acvOutlayYear) As acvOutlayYear , Max(acvOutlaycode) As acvOutlaycode , Max(acvPlanCode)  As acvPlanCode  , Max(acmYear) As acmYear , Max(acmProdCaseVDate) as acmProdCaseVDate , Max( acmProdCaseEDate) As acmProdCaseEDate  , Sum(acvMoney) As  acvMoney , Max(acmWorkUnitNo) As acmWorkUnitNo "
             MyTmp = MyTmp & " From  "
@@ -66,7 +66,7 @@ Partial Public Class ReportsClass
             MyTmp = MyTmp & "  Group By 動支編號, acmNo1, 廠商 " _
                           & "  Order By 實支日期 "
             Trans = Nothing
-            dt = MsDbFun.GetDbTable(MyTmp, Nothing, Conn, Trans, -1)
+            dt = MsDbFun.GetDbTable(MyTmp, Nothing, Conn, Trans)
             If dt.Rows.Count > 0 Then
                 Dim n As Integer = 0
                 For i = 0 To dt.Rows.Count - 1
@@ -83,7 +83,7 @@ Partial Public Class ReportsClass
                         Dim DepSql As String = BasicData.GetDepSql(" Select A.dptName ", CStr(dt.Rows(i).Item("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, "1")
                         MyDB = Nothing
                         Trans = Nothing
-                        aRow("WorkDepName") = MsDbFun.GetDbVal(DepSql, Nothing, MyDB, Trans, -1)
+                        aRow("WorkDepName") = MsDbFun.GetDbVal(DepSql, Nothing, MyDB, Trans)
                         aRow("acmPayName") = dt.Rows(i).Item("廠商")
                         If dt.Rows(i).Item("實支日期") & "" <> "" Then
                             aRow("acpMarkDate") = dt.Rows(i).Item("實支日期")

@@ -344,7 +344,7 @@ Partial Public Class ReportsClass
         Dim strSQL As String = ""
         strSQL = " SELECT  Top 1  sysOrgName From basBaseData "
         ' Only the first row basBaseData returns is used.
-        Return MsDbFun.GetDbVal(strSQL, Nothing, Nothing, Nothing, -1)
+        Return MsDbFun.GetDbVal(strSQL)
     End Function
 
     '繳交表(二)  廠商補助款

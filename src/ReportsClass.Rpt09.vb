@@ -126,7 +126,7 @@ Partial Public Class ReportsClass
             Params = Nothing
 
         End With
-        MyDT = GetDbTable(cm, Nothing, Nothing, -1)
+        MyDT = GetDbTable(cm)
         CloseConn(cn)
         Return MyDT
 
@@ -190,7 +190,7 @@ Partial Public Class ReportsClass
                     ' code, joined by "—". Quotes are doubled because the code is embedded as a
                     ' literal.
                     Dim sPlanCode As String = " Select plnPlanName From codPlanCode Where codCodeVer=" & Val(dt.Rows(i)("acvOutlayYear") & "") & " And '" & Replace(dt.Rows(i)("acvPlanCode") & "", "'", "''") & "'  Like plnPlanCode + '%' " & " And (plnLevel >= 3 AND plnLevel <= 4 )  "
-                    Dim dtPlanCode As DataTable = GetDbTable(sPlanCode, Nothing, Conn, Nothing, -1)
+                    Dim dtPlanCode As DataTable = GetDbTable(sPlanCode, Nothing, Conn)
                     Dim k As Integer
                     For k = 0 To dtPlanCode.Rows.Count - 1
                         If dtrow("AccSubject") & "" <> "" Then dtrow("AccSubject") &= "—"
@@ -202,7 +202,7 @@ Partial Public Class ReportsClass
                 ' line, and later names are joined by "—".
                 If dt.Rows(i)("acvOutlayCode") & "" <> "" Then
                     Dim sOutlayCode As String = " Select oulOutlayName From codOutlayCode Where codCodeVer=" & Val(dt.Rows(i)("acvOutlayYear") & "") & " And '" & Replace(dt.Rows(i)("acvOutlayCode") & "", "'", "''") & "'  Like oulOutlayCode + '%' " & " And (oulLevel >= 1) AND (ISNULL(oulLevelEnd, oulLevel) <= 99) "
-                    Dim dtOutlayCode As DataTable = GetDbTable(sOutlayCode, Nothing, Conn, Nothing, -1)
+                    Dim dtOutlayCode As DataTable = GetDbTable(sOutlayCode, Nothing, Conn)
                     Dim k As Integer
                     For k = 0 To dtOutlayCode.Rows.Count - 1
                         If k = 0 Then

@@ -334,27 +334,27 @@ Partial Public Class ReportsClass
             ' replace them per group when that parameter is open.
             If acvBgtSourceCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCode, Nothing, 1, Nothing, Nothing, Nothing, "1")
-                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acvBgtSourceCodeStr = acvBgtSourceCode
             End If
             If acvAccKind <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKind, Nothing, Nothing, Nothing, "1")
-                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acvAccKindStr = acvAccKind
             End If
             If acmWorkUnitNo <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNo, Nothing, Nothing, 0, False, Nothing, "1")
-                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acmWorkUnitNoStr = acmWorkUnitNo
             End If
             If acmBgtUnitNo <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmBgtUnitNo, Nothing, Nothing, 0, False, Nothing, "1")
-                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acmBgtUnitNoStr = acmBgtUnitNo
             End If
             If acvBizCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", CStr(acvOutlayYear), acvBizCode, Nothing, Nothing, Nothing, Nothing, "1")
-                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acvBizCodeStr = acvBizCode
                 strOutlayYear = CStr(acvOutlayYear)
             End If
@@ -391,7 +391,7 @@ Partial Public Class ReportsClass
             End If
             If oulOutlayCode <> Nothing Then
                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", CStr(acvOutlayYear), oulOutlayCode, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
-                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                 acvOutlayCodeStr = oulOutlayCode
                 If strOutlayYear & "" = "" Then strOutlayYear = CStr(acvOutlayYear)
             End If
@@ -427,7 +427,7 @@ Partial Public Class ReportsClass
                             If acvBgtSourceCodeStr <> "" Then
                                 Filter1 &= " acvBgtSourceCode = '" & acvBgtSourceCodeStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBgtSourceSql(" Select orgName ", Nothing, acvBgtSourceCodeStr, Nothing, 1, Nothing, Nothing, Nothing, "1")
-                                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtSourceName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strBgtSourceName = "全部"
                             End If
@@ -436,7 +436,7 @@ Partial Public Class ReportsClass
                             If acvAccKindStr <> "" Then
                                 Filter1 &= " acvAccKind = '" & acvAccKindStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetAccKindSql(" Select accKindName ", acvAccKindStr, Nothing, Nothing, Nothing, "1")
-                                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strAccKindName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strAccKindName = "全部"
                             End If
@@ -445,7 +445,7 @@ Partial Public Class ReportsClass
                             If acmWorkUnitNoStr <> "" Then
                                 Filter1 &= " acmWorkUnitNo = '" & acmWorkUnitNoStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmWorkUnitNoStr, Nothing, Nothing, 0, False, Nothing, "1")
-                                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strWorkUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strWorkUnitName = "全部"
                             End If
@@ -458,10 +458,10 @@ Partial Public Class ReportsClass
                                 ' column, the work unit's name is shown as the budget unit.
                                 Filter1 &= " IsNull(acmBgtUnitNo, acmWorkUnitNo) = '" & acmBgtUnitNoStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", acmBgtUnitNoStr, Nothing, Nothing, 0, False, Nothing, "1")
-                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             ElseIf tbOrder.Columns.Contains("acmWorkUnitNo") Then
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetDepSql(" Select dptName ", CStr(tbOrder.Rows(rr)("acmWorkUnitNo")), Nothing, Nothing, 0, False, Nothing, "1")
-                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBgtUnitName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strBgtUnitName = "全部"
                             End If
@@ -473,7 +473,7 @@ Partial Public Class ReportsClass
                             If acvBizCodeStr <> "" Then
                                 Filter1 &= " acvBizCode = '" & acvBizCodeStr & "' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetBizNameSql(" Select BizName ", strOutlayYear, acvBizCodeStr, Nothing, Nothing, Nothing, Nothing, "1")
-                                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strBizName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strBizName = "全部"
                             End If
@@ -513,7 +513,7 @@ Partial Public Class ReportsClass
                             If acvOutlayCodeStr <> "" Then
                                 Filter1 &= " acvOutlayCode Like '" & acvOutlayCodeStr & "%' And "
                                 Dim tSQL As String = DB.BasicData.DAT.BasicData.GetOutlaySql(" select oulOutlayName ", strOutlayYear, acvOutlayCodeStr, Nothing, 1, Nothing, Nothing, " 1", "codOutlayCode")
-                                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn, Nothing, -1)
+                                strOutlayName = ToolsFun.MsDbFun.GetDbVal(tSQL, Nothing, tmpConn)
                             Else
                                 strOutlayName = "全部"
                             End If

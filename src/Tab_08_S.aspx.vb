@@ -264,7 +264,7 @@ Partial Public Class Tab_08_S
         End With
 
         '執行命令,取回DataTable
-        GetPayDetailDT = MsDbFun.GetDbTable(MyCm, Nothing, Nothing, -1)
+        GetPayDetailDT = MsDbFun.GetDbTable(MyCm)
 
     End Function
 
