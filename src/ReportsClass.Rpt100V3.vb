@@ -254,10 +254,10 @@ Partial Public Class ReportsClass
                                           , , TmpTable1, myConn, False, Nothing)
             End If
 
-            ' LevelColumns maps level numbers 1–8 to the column index of each grouping dimension the caller
-            ' left open. KeyColumns maps every dimension column name to its index, so the group keys can
-            ' be copied onto each detail row. SortedList keeps LevelColumns in level order, so the outlay
-            ' year (level 1) is read before levels 6–8.
+            ' LevelColumns maps level numbers 1–8 to the column index of each grouping dimension
+            ' the caller left open. KeyColumns maps every dimension column name to its index, so the
+            ' group keys can be copied onto each detail row. SortedList keeps LevelColumns in level
+            ' order, so the outlay year (level 1) is read before levels 6–8.
             Dim LevelColumns As New SortedList
             Dim KeyColumns As New SortedList
 
@@ -649,8 +649,8 @@ Partial Public Class ReportsClass
                                 If layer < 0 Then
                                     ' Records the index of the last row added, which is this
                                     ' commitment's head row. The back-fill of 動支金額 and the
-                                    ' removal of rows before the period use it. It is reset to -1 whenever a new
-                                    ' commitment starts.
+                                    ' removal of rows before the period use it. It is reset to
+                                    ' -1 whenever a new commitment starts.
                                     layer = DataDT.Rows.Count - 1
                                 End If
 
